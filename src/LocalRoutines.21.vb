@@ -31,7 +31,7 @@ Partial Module LocalRoutines
             Aux_File = Temp_Folder & "\DomainAccount_" & Computer_Identifier(Computer_Name, Computer_Serial_Number) & ".LOG"
             ' The "net user /domain" output goes to a file so the same parser can read a fresh
             ' answer or a saved one.
-            Call ComSpec("Net User ""%UserName%"" /Domain>""" & Aux_File & """")
+            Call Launch_External_Command(Command_Processor, " /C Net User ""%UserName%"" /Domain>""" & Aux_File & """", True, True, False)
             If File_Exists(Aux_File) Then
                 '==========================
                 'I can review the file NOW

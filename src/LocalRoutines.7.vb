@@ -57,20 +57,20 @@ Partial Module LocalRoutines
     Public Sub Review_Backups()
         ' The whole review is skipped when running as the FullBackup process.
         If Process_Name <> "FullBackup" Then
-            Advance_ProgressBar()
+            Advance_ProgressBar(1)
             Log_Separator()
             Detail_Feedback(Get_Text("Reviewing Backups"))
             Log_Indent("+")
             If Is_Licensed Then
-                Advance_ProgressBar()
+                Advance_ProgressBar(1)
                 Review_Internal_Backups()
-                Advance_ProgressBar()
-                Advance_ProgressBar()
+                Advance_ProgressBar(1)
+                Advance_ProgressBar(1)
                 Review_Synology_Data_Replicator_Backups()
             Else
                 Log_Message("Normal", "Not licensed. Skipping process")
             End If
-            Advance_ProgressBar()
+            Advance_ProgressBar(1)
             Log_Indent("-")
         End If
     End Sub
@@ -200,7 +200,7 @@ Partial Module LocalRoutines
         Log_Separator()
         Log_Message("Normal", "History")
         Log_Indent("+")
-        Custom_Message("Show History", "ShowHistory", 0)
+        Custom_Message("Show History", "ShowHistory", 0, True)
         Log_Indent("-")
         ' After the history is shown, control goes back to the main process.
         Main_Process
@@ -247,7 +247,7 @@ Partial Module LocalRoutines
         Else
             Log_Message("Normal", "Not licensed. Skipping process")
         End If
-        Advance_ProgressBar()
+        Advance_ProgressBar(1)
         Log_Indent("-")
     End Sub
 #End Region

@@ -66,6 +66,8 @@ Partial Module LocalRoutines
         'HKEY_LOCAL_MACHINE\Software\Microsoft\Windows\CurrentVersion\Uninstall
         '>>> Note: QFEs will not be included in this list, that's why we need to "Add_QFEs_To_Inventory()"
         '*******************************************************************************************************************
+        Dim j, DisplayName_Found, Package_Line, Selected_Package_Name, Registration_Exceptions, Selected_Version, Package_On_Exception_List, Version_Found, Package_Tracking
+        Dim Other_Names, Minimum_Required_Version, Ignore_Version_Change, OS_Exception, Selected_Version_Parts, Package_Inventory_Line
         Log_Message("Debug", "Analyzing key: " & Aux_Uninstall_Key)
         Log_Indent("+")
         ' Writing starts at the current UBound, which is the empty trailing slot left by the
