@@ -23,22 +23,22 @@ Partial Module GlobalRoutines
         Delete_From_System_Folder("Startup", Aux_Task_Name)
 
         'From Registry - Tree
-        For Each Aux_Registry In Enumerate_Registry("Subkeys", "HKEY_LOCAL_MACHINE\" & Registry_Software_Current & "\Microsoft\Windows NT\CurrentVersion\Schedule\TaskCache\Tree")
+        For Each Aux_Tree_Key In Enumerate_Registry("Subkeys", "HKEY_LOCAL_MACHINE\" & Registry_Software_Current & "\Microsoft\Windows NT\CurrentVersion\Schedule\TaskCache\Tree")
             ' Matching is a case-insensitive substring test, so every subkey whose name contains
             ' the task name is removed, not only an exact match.
-            If InStr(UCase(Aux_Registry), UCase(Aux_Task_Name)) Then
-                Dim Aux_Key_ID As String = "HKEY_LOCAL_MACHINE\" & Registry_Software_Current & "\Microsoft\Windows NT\CurrentVersion\Schedule\TaskCache\Tree\" & Aux_Registry & "\ID"
+            If InStr(UCase(Aux_Tree_Key), UCase(Aux_Task_Name)) Then
+                Dim Aux_Key_ID As String = "HKEY_LOCAL_MACHINE\" & Registry_Software_Current & "\Microsoft\Windows NT\CurrentVersion\Schedule\TaskCache\Tree\" & Aux_Tree_Key & "\ID"
                 ' The ID must be read before the Tree key is deleted, because it names the
                 ' matching key under Tasks and cannot be found afterwards.
                 Dim Aux_ID = Registry_Read(Aux_Key_ID)
 
                 Registry_Delete_Key("HKEY_LOCAL_MACHINE\" & Registry_Software_Current & "\Microsoft\Windows NT\CurrentVersion\Schedule\TaskCache\Tasks\" & Aux_ID)
-                Registry_Delete_Key("HKEY_LOCAL_MACHINE\" & Registry_Software_Current & "\Microsoft\Windows NT\CurrentVersion\Schedule\TaskCache\Tree\" & Aux_Registry)
+                Registry_Delete_Key("HKEY_LOCAL_MACHINE\" & Registry_Software_Current & "\Microsoft\Windows NT\CurrentVersion\Schedule\TaskCache\Tree\" & Aux_Tree_Key)
             End If
 
             ' This keeps the window responsive while the registry keys are enumerated.
             Application.DoEvents()
-        Next Aux_Registry
+        Next Aux_Tree_Key
 
         Log_Indent("-")
     End Sub

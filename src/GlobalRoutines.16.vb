@@ -219,7 +219,7 @@ Partial Module GlobalRoutines
         If Process_Name <> "Support" Then
 
             'Send the file to the FTP
-            WinSCP_FTP("Send", Aux_FSO.GetFile(Aux_License_File).ParentFolder.Path, "LicenseRequests", Aux_FSO.GetFile(Aux_License_File).Name)
+            WinSCP_FTP("Send", "LicenseRequests", Aux_FSO.GetFile(Aux_License_File).ParentFolder.Path, Aux_FSO.GetFile(Aux_License_File).Name)
 
             'Encrypt the local file if it is in the home folder, otherwise delete it
             If UCase(Aux_FSO.GetFile(Aux_License_File).ParentFolder.Path) = UCase(Home_Folder) Then

@@ -261,7 +261,7 @@ Partial Module GlobalRoutines
 		Log_Message("Debug", "Get_License_Value: " & Aux_Section & " - " & Aux_Key & " - " & Len(Aux_Contents))
 		Log_Indent("+")
 		Get_License_Value = ""
-		If Not Is_Empty(License_Contents) Then Get_License_Value = Get_INI_Value(Aux_Contents, Aux_Section, Aux_Key, " =")
+		If Not Is_Empty(Aux_Contents) Then Get_License_Value = Get_INI_Value(Aux_Contents, Aux_Section, Aux_Key, " =")
 		Log_Indent("-")
 
 	End Function

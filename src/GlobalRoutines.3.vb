@@ -32,12 +32,12 @@ Partial Module GlobalRoutines
 			If License_Temporary_Request And InStr(License_Autocomments, Aux_Comment) <> 0 Then
 				If Is_Empty(License_PackagesToInstall) And Is_Empty(License_PackagesToReInstall) Then
 					Log_Message("Normal", "Nothing else to install/reinstall. Deleting temporary license request")
-					WinSCP_FTP("Delete", "", "LicenseRequests", Aux_FSO.GetFileName(License_File))
+					WinSCP_FTP("Delete", "LicenseRequests", "", Aux_FSO.GetFileName(License_File))
 					Delete_File(License_File)
 				Else
 					If Not Local_Admin_Rights Then
 						Log_Message("Normal", "No local admin rights. Deleting temporary license request")
-						WinSCP_FTP("Delete", "", "LicenseRequests", Aux_FSO.GetFileName(License_File))
+						WinSCP_FTP("Delete", "LicenseRequests", "", Aux_FSO.GetFileName(License_File))
 						Delete_File(License_File)
 					Else
 						Log_Message("Normal", "Creating temporary license request")

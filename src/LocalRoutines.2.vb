@@ -58,7 +58,7 @@ Partial Module LocalRoutines
 
 				Decrypt_File(Temp_Folder & "\" & Aux_FSO.GetFileName(License_File))
 
-				WinSCP_FTP("Send", Temp_Folder, "OldLicenseFiles", Aux_FSO.GetFileName(License_File))
+				WinSCP_FTP("Send", "OldLicenseFiles", Temp_Folder, Aux_FSO.GetFileName(License_File))
 
 				Delete_File(Temp_Folder & "\" & Aux_FSO.GetFileName(License_File))
 

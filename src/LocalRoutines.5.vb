@@ -178,7 +178,7 @@ Partial Module LocalRoutines
                 Aux_Calculated_Backups_To_Keep = CInt(Aux_Force_Number)
             End If
         Else
-            If License_BackupsToKeep < Aux_Backups_That_Could_Be_Kept Then
+            If License_BackupsToKeep <> "" AndAlso License_BackupsToKeep < Aux_Backups_That_Could_Be_Kept Then
                 'If there is no forcing scenario (manual backup command)
                 'Then if the lciense backups to keep restricts how many
                 'backups we would allow taking account of physical space

@@ -36,7 +36,7 @@ Partial Module LocalRoutines
             If Found_Text_On_File(Aux_Backup_Folder & "\" & "RoboCopy.LOG", "Ended :") = 0 And Found_Text_On_File(Aux_Backup_Folder & "\" & "RoboCopy.LOG", "Finalizado:") = 0 Then
                 Aux_Error_Description = "Incomplete log file: " & Aux_Backup_Folder & "\" & "RoboCopy.LOG"
                 Aux_Backup_Validated = False
-                Append_To_Log(Temp_Folder & "\RoboCopy.LOG", "")
+                Append_To_Log(Aux_Backup_Folder & "\" & "RoboCopy.LOG", "")
             Else
                 Log_Message("Debug", "Log file validated: " & Aux_Backup_Folder & "\" & "RoboCopy.LOG")
             End If

@@ -21,8 +21,8 @@ Module PackageReviewRoutines
 
                 ' Holds the version of the first office edition found. The Professional lookup
                 ' runs only when the Standard one is empty.
-                Dim Aux_PowerPoint_Version = Get_Registered_Version("Microsoft Office Standard", "Microsoft Office Standard", Get_Registered_Key("Microsoft Office Standard", Get_Package_Definition_Value("Microsoft Office Standard", "Registration_Names", ""), Get_Package_Definition_Value("Microsoft Office Standard", "Registration_Exceptions", ""), False), True)
-                If Is_Empty(Aux_PowerPoint_Version) Then Aux_PowerPoint_Version = Get_Registered_Version("Microsoft Office Professional", "Microsoft Office Professional", Get_Registered_Key("Microsoft Office Professional", Get_Package_Definition_Value("Microsoft Office Professional", "Registration_Names", ""), Get_Package_Definition_Value("Microsoft Office Professional", "Registration_Exceptions", ""), False), True)
+                Dim Aux_PowerPoint_Version = Get_Registered_Version("Microsoft Office Standard", "Microsoft Office Standard", Get_Registered_Key("Microsoft Office Standard", Get_Package_Definition_Value("Microsoft Office Standard", "Other_Registration_Names", ""), Get_Package_Definition_Value("Microsoft Office Standard", "Registration_Exceptions", ""), False), True)
+                If Is_Empty(Aux_PowerPoint_Version) Then Aux_PowerPoint_Version = Get_Registered_Version("Microsoft Office Professional", "Microsoft Office Professional", Get_Registered_Key("Microsoft Office Professional", Get_Package_Definition_Value("Microsoft Office Professional", "Other_Registration_Names", ""), Get_Package_Definition_Value("Microsoft Office Professional", "Registration_Exceptions", ""), False), True)
                 ' Only the empty case writes back. When an edition is found, the caller's current
                 ' version stays unchanged.
                 If Is_Empty(Aux_PowerPoint_Version) Then Aux_Current_Version = "NotFound"
