@@ -21,6 +21,19 @@ Public Class RulesTests
     End Sub
 
     <Fact>
+    Public Sub Combine_License_Value_Joins_Licence_Admin_Group_And_All()
+        License_AdminGroup = "Corp"
+        AdminGroup_Contents = "[AdminGroup_Corp]" & vbCrLf & "TasksToDelete = GroupTask" & vbCrLf
+        All_Admingroups_Contents = "[AdminGroup_All]" & vbCrLf & "TasksToDelete = AllTask" & vbCrLf
+        License_Contents = "[Commands]" & vbCrLf & "TasksToDelete = OwnTask" & vbCrLf
+        Assert.Equal("OwnTask;GroupTask;AllTask", Combine_License_Value("Commands", "TasksToDelete", True, ";"))
+        Assert.Equal("OwnTask", Combine_License_Value("Commands", "TasksToDelete", False, ";"))
+        ' Without a licence the admin group and All values are still read.
+        License_Contents = ""
+        Assert.Equal("GroupTask", Combine_License_Value("Commands", "TasksToDelete", False, ";"))
+    End Sub
+
+    <Fact>
     Public Sub Is_On_List_Matches_Whole_Items_Or_Parts()
         Assert.True(Is_On_List("Alpha;Beta", "beta", "Match"))
         Assert.False(Is_On_List("Alpha;Beta", "Bet", "Match"))
