@@ -7,7 +7,7 @@ Public Class RequestsTests
     <InlineData("MY", "Custom_Message: My Account")>
     <InlineData("APPLICATIONS", "Custom_Message: Applications Request")>
     Public Sub Process_Special_Requests_Opens_The_Requested_Window(Request As String, Expected As String)
-        Background_Session = True
+        TestMachine.Prepare()
         Requested_Function = Request
         Current_Process_Log_Contents = ""
         Process_Special_Requests("Main")
