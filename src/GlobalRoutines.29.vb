@@ -206,9 +206,11 @@ Partial Module GlobalRoutines
 
             Case UCase("StartMenu")
                 System_Folder_Path = Environment.GetFolderPath(Environment.SpecialFolder.StartMenu)
+                If Is_Empty(System_Folder_Path) Then System_Folder_Path = Registry_Read("HKEY_CURRENT_USER\Software\Microsoft\Windows\CurrentVersion\Explorer\Shell Folders\Start Menu")
 
             Case UCase("CommonStartMenu")
                 System_Folder_Path = Environment.GetFolderPath(Environment.SpecialFolder.CommonStartMenu)
+                If Is_Empty(System_Folder_Path) Then System_Folder_Path = Registry_Read("HKEY_LOCAL_MACHINE\SOFTWARE\Microsoft\Windows\CurrentVersion\Explorer\Shell Folders\Common Start Menu")
 
             Case Else
                 Log_Error_Message("System folder type not registered: " & Aux_Type, 0, 0)

@@ -3,7 +3,25 @@
 ' Microsoft.Win32.Registry, where every registry read of the code looks. Hives are StdRegProv's
 ' numbers (&H80000001 HKEY_CURRENT_USER, &H80000002 HKEY_LOCAL_MACHINE; negative Integers).
 ' Results are WMI's: 0 done, 2 not found, 5 access denied.
+' The first one created writes the stand-in machine's registry values that are missing (the
+' [Registry] section of WMI_Machine.ini), before the program reads them.
 Public Class StdRegProv
+
+    Private Shared Machine_Values_Written As Boolean = False
+
+    Public Sub New()
+        If Machine_Values_Written Then Return
+        Machine_Values_Written = True
+        For Each Aux_Item In Stand_In_Machine.Instances()
+            If Aux_Item.ClassName = "Registry" Then
+                For Each Aux_Path In Aux_Item.Values.Keys
+                    Dim Aux_Key = Left(Aux_Path, InStrRev(Aux_Path, "\") - 1)
+                    Dim Aux_Name = Mid(Aux_Path, InStrRev(Aux_Path, "\") + 1)
+                    If Microsoft.Win32.Registry.GetValue(Aux_Key, Aux_Name, Nothing) Is Nothing Then Microsoft.Win32.Registry.SetValue(Aux_Key, Aux_Name, CStr(Aux_Item(Aux_Path)))
+                Next
+            End If
+        Next
+    End Sub
 
     Public Function CreateKey(ByVal Aux_Hive, ByVal Aux_Key) As Integer
         Try
