@@ -89,7 +89,7 @@ Partial Module LocalRoutines
         Log_Indent("+")
         Advance_ProgressBar(5)
         'Auxiliary routine used to "clean up" the target backup folder from special characters before calling backup routine.
-        Aux_Clean_Source_Folder = Trim(Replace(Replace(Replace(Aux_Source, ":", ""), "\", "_"), " ", ""))
+        Aux_Clean_Source_Folder = Trim(Replace(Replace(Replace(Replace(Aux_Source, ":", ""), "\", "_"), "/", "_"), " ", ""))
         'Create temp folder to host backup results
         Aux_Target_Aux_Folder = Aux_Target_Folder & "\" & Aux_Clean_Source_Folder
         Create_Folder(Aux_Target_Aux_Folder)

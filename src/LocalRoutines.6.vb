@@ -193,10 +193,10 @@ Partial Module LocalRoutines
                     Delete_File(Aux_Target_Backup_Folder & "\" & "*.*")
                     For Each Aux_Folder In GlobalVariables.Aux_FSO.GetFolder(Aux_Target_Backup_Folder).SubFolders
                         ' A subfolder is kept only if its upper-cased name is contained in the
-                        ' source path. The source first has colons removed, backslashes turned
-                        ' into underscores and spaces removed. For example, "C:\My Data" becomes
+                        ' source path. The source first has colons removed, backslashes and slashes
+                        ' turned into underscores and spaces removed. For example, "C:\My Data" becomes
                         ' "C_MYDATA", so "C_MYDATA" and also "C" survive.
-                        If InStr(UCase(Trim(Replace(Replace(Replace(License_BackupSource, ":", ""), "\", "_"), " ", ""))), UCase(Aux_Folder.Name)) = 0 Then
+                        If InStr(UCase(Trim(Replace(Replace(Replace(Replace(License_BackupSource, ":", ""), "\", "_"), "/", "_"), " ", ""))), UCase(Aux_Folder.Name)) = 0 Then
                             Delete_Folder(Aux_Folder.Path)
                         End If
                     Next
@@ -205,7 +205,7 @@ Partial Module LocalRoutines
                 For Each Aux_Folder In GlobalVariables.Aux_FSO.GetFolder(Aux_Target_Backup_Folder).Subfolders
                     ' Same test, but the folder name is normalized too. A name like "C_My Data"
                     ' still matches.
-                    If InStr(UCase(Trim(Replace(Replace(Replace(License_BackupSource, ":", ""), "\", "_"), " ", ""))), UCase(Trim(Replace(Replace(Replace(Aux_Folder.Name, ":", ""), "\", "_"), " ", "")))) = 0 Then
+                    If InStr(UCase(Trim(Replace(Replace(Replace(Replace(License_BackupSource, ":", ""), "\", "_"), "/", "_"), " ", ""))), UCase(Trim(Replace(Replace(Replace(Aux_Folder.Name, ":", ""), "\", "_"), " ", "")))) = 0 Then
                         Delete_Folder(Aux_Folder.Path)
                     End If
                 Next
