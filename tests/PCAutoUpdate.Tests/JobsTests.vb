@@ -1,0 +1,175 @@
+Imports System.IO
+Imports System.Diagnostics
+Imports Microsoft.Win32
+
+' The jobs, each through the program's own code on the stand-in machine: the main maintenance run
+' started as users start it, and the backup, install and uninstall begun behind the licence and
+' installation-code checks, from the state those checks leave when they pass.
+Public Class JobsTests
+
+    ' The stand-in machine's root folder, the part of "C:" (stubs/machine).
+    Private Shared ReadOnly Machine_Root As String = Environment.GetEnvironmentVariable("SystemDrive")
+
+    <Fact>
+    Public Sub Main_Run_Completes_With_The_Machine_Inventory()
+        TestMachine.Prepare()
+        Dim Package_Key = "SOFTWARE\Microsoft\Windows\CurrentVersion\Uninstall\jobstests_sample"
+        Using Aux_Key = Registry.LocalMachine.CreateSubKey(Package_Key)
+            Aux_Key.SetValue("DisplayName", "Jobs Sample Tool")
+            Aux_Key.SetValue("DisplayVersion", "2.5.1")
+            Aux_Key.Flush()
+        End Using
+        ' The first run of a new machine only forces an update; later runs find the previous log.
+        Dim Log_Path = Home_Folder & "\Main_" & Computer_Identifier(Computer_Name, Computer_Serial_Number) & ".LOG"
+        If Not File.Exists(Log_Path) Then File.WriteAllText(Log_Path, Get_System_Time_Stamp() & " - Process completed successfully" & vbCrLf, Text.Encoding.Unicode)
+        Try
+            Dim Folder = New DirectoryInfo(AppDomain.CurrentDomain.BaseDirectory)
+            Do Until File.Exists(Path.Combine(Folder.FullName, "stubs", "start"))
+                Folder = Folder.Parent
+            Loop
+            Dim Start As New ProcessStartInfo("bash", """" & Path.Combine(Folder.FullName, "stubs", "start") & """ Main") With {
+                .UseShellExecute = False, .RedirectStandardOutput = True, .RedirectStandardError = True}
+            Start.EnvironmentVariables("UserName") = Computer_Name & "$"
+            Start.EnvironmentVariables("PCAUTOUPDATE_MACHINE") = Machine_Root
+            Using Run = Process.Start(Start)
+                Run.BeginOutputReadLine()
+                Run.BeginErrorReadLine()
+                If Not Run.WaitForExit(180000) Then
+                    Run.Kill()
+                    Assert.Fail("The main run did not end within 3 minutes")
+                End If
+            End Using
+
+            Dim Contents = File.ReadAllText(Log_Path, Text.Encoding.Unicode)
+            Dim Package_Line = "SoftInv:" & vbTab & "Jobs Sample Tool" & vbTab & "2.5.1.0" & vbTab & "HKEY_LOCAL_MACHINE\" & Package_Key & vbTab & "Jobs Sample Tool"
+            Assert.Contains(Package_Line, Contents)
+            Assert.True(Contents.IndexOf("Process completed successfully") > Contents.IndexOf(Package_Line))
+            Assert.Contains("Operating System: Microsoft Windows 10 Pro (x64)", Contents)
+            Assert.Contains("SN:6A3C91F2 - Type: Local Fixed Disk - Name: Windows", Contents)
+        Finally
+            Registry.LocalMachine.DeleteSubKeyTree(Package_Key, False)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub Full_Backup_Process_Copies_The_Sources_And_Mirrors_Their_Changes()
+        TestMachine.Prepare()
+        ' The settings as users write them, "C:\Data" (the machine root is "C:").
+        Dim Source = Machine_Root & "\JobsTests\Source"
+        Dim Target = Machine_Root & "\JobsTests\Target"
+        Directory.CreateDirectory(Path.Combine(Source, "Letters"))
+        Directory.CreateDirectory(Target)
+        File.WriteAllText(Path.Combine(Source, "Notes.txt"), New String("n"c, 2048))
+        File.WriteAllText(Path.Combine(Source, "Letters", "Letter.txt"), New String("l"c, 1024))
+        Dim Slot = Target & "\" & System_Name & "_Backups_" & Computer_Identifier(Computer_Name, Computer_Serial_Number) & "\D1\" & Source.Replace("/", "_").Replace("\", "_")
+        Dim Saved_Background_Session = Background_Session
+        Try
+            ' The licensed state Process_License leaves, with the licence's backup settings; the
+            ' backup a user starts from the menu.
+            Is_Licensed = True
+            License_BackupSource = Source
+            License_BackupTarget = Target
+            License_BackupsToKeep = "1"
+            License_BackupAfterAction = ""
+            Process_Name = "FullBackup"
+            Requested_Function = "FullBackup"
+            Background_Session = False
+
+            Full_Backup_Process()
+
+            Assert.Equal(New String("n"c, 2048), File.ReadAllText(Path.Combine(Slot, "Notes.txt")))
+            Assert.Equal(New String("l"c, 1024), File.ReadAllText(Path.Combine(Slot, "Letters", "Letter.txt")))
+            ' RoboCopy's log is read: its size reaches the process log and the history.
+            Assert.Contains("Source " & Source & " - Target: " & Slot & " - 3 Kb - Time ", Current_Process_Log_Contents)
+            Assert.Contains("Internal Backup: " & Target & " (D1) - 3 Kb - ", File.ReadAllText(History_Log, Text.Encoding.Unicode))
+
+            File.Delete(Path.Combine(Source, "Letters", "Letter.txt"))
+            Current_Process_Log_Contents = ""
+            Full_Backup_Process()
+
+            ' The same slot is mirrored, not emptied and copied again.
+            Assert.Contains("Source " & Source & " - Target: " & Slot & " - 2 Kb - Time ", Current_Process_Log_Contents)
+            Assert.DoesNotContain("Delete_Folder: " & Slot, Current_Process_Log_Contents)
+            Assert.True(File.Exists(Path.Combine(Slot, "Notes.txt")))
+            Assert.False(File.Exists(Path.Combine(Slot, "Letters", "Letter.txt")))
+        Finally
+            Is_Licensed = False
+            License_BackupSource = ""
+            License_BackupTarget = ""
+            License_BackupsToKeep = ""
+            Background_Session = Saved_Background_Session
+            Directory.Delete(Path.Combine(Machine_Root, "JobsTests"), True)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub Install_Requests_A_Licence_And_Registers_The_Program()
+        TestMachine.Prepare()
+        Dim Program_Key = Registry_Uninstall_32 & "\" & System_Name
+        Dim Menu_Folder = System_Folder_Path("CommonStartMenu") & "\" & System_Name
+        Assert.StartsWith(Machine_Root & "\ProgramData\", Menu_Folder)
+        Registry.LocalMachine.DeleteSubKeyTree(Program_Key, False)
+        If Directory.Exists(Menu_Folder) Then Directory.Delete(Menu_Folder, True)
+        ' Initialize_Process has put the program in its home folder before the installation code.
+        Dim Program_Path = Home_Folder & "\" & System_Name & ".EXE"
+        Dim Program_Copied = Not File.Exists(Program_Path)
+        If Program_Copied Then File.Copy(GetType(FormMain).Assembly.Location, Program_Path)
+        Dim Saved_Background_Session = Background_Session
+        Try
+            Process_Name = "Install"
+            Requested_Function = "Install"
+
+            ' In the background session the licence agreement takes its default answer, which
+            ' declines; an accepted agreement goes on to Create_License_File, as here.
+            Assert.False(Request_New_License())
+            Create_License_File(License_File, License_Affiliate, License_AdminGroup, Computer_Name, Computer_Serial_Number, License_Subscriber, License_Email, License_Phone, License_Comments, License_Purchase_Date, License_Language, License_RequestUpdateConfirmation, License_NotFrequentlyUsed, License_ReceiveEmailAlerts, License_EnableWSUS, License_DNSProtection, License_SystemFlavor, License_TerminateEnabled, License_SilentMode, License_BackupSource, License_BackupTarget, License_BackupsToKeep, License_BackupAfterAction, License_BackupSchedule, License_BackupWarning, License_TasksToDelete, License_PackagesToRemove, License_PackagesToReport, License_PackagesToInstall, License_PackagesToReInstall, License_AutoStartUpServicesReviewExceptions, License_AutoStartUpServicesToSetManual, License_PackagesToIgnoreDuringInventory, License_ShortcutsToRemoveFromDesktop, License_NewInstallDetectionExceptions, License_IEAddOnsToDisable, License_FoldersToDelete, License_FilesToDelete, License_Other, License_Ping, License_PackagesToTrack, "New License request")
+            ' The shortcuts are made in the user's session only.
+            Background_Session = False
+            Review_System("Install")
+
+            Dim Request = Decrypt_String(Read_File(License_File, False))
+            Assert.Contains("ComputerName = " & Computer_Name & vbCrLf, Request)
+            Assert.Contains("ComputerSerialNumber = " & Computer_Serial_Number & vbCrLf, Request)
+            Assert.Equal(System_Name, Registry.GetValue("HKEY_LOCAL_MACHINE\" & Program_Key, "DisplayName", Nothing))
+            Assert.Equal("""" & Program_Path & """ UnInstall", Registry.GetValue("HKEY_LOCAL_MACHINE\" & Program_Key, "UninstallString", Nothing))
+            Assert.Contains("TargetPath=" & Program_Path & vbCrLf & "Arguments=Menu", File.ReadAllText(Menu_Folder & "\" & System_Name & ".LNK"))
+            Assert.True(File.Exists(Menu_Folder & "\" & Get_Text("Full Backup") & ".LNK"))
+        Finally
+            Background_Session = Saved_Background_Session
+            ' The licence request must not license later runs.
+            File.Delete(License_File)
+            If Program_Copied Then File.Delete(Program_Path)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub UnInstall_Process_Removes_The_Registration_And_Shortcuts()
+        TestMachine.Prepare()
+        Dim Program_Key = Registry_Uninstall_32 & "\" & System_Name
+        Dim Menu_Folder = System_Folder_Path("CommonStartMenu") & "\" & System_Name
+        Assert.StartsWith(Machine_Root & "\ProgramData\", Menu_Folder)
+        ' What an install leaves, written as Review_System writes it.
+        Registry_Write("HKEY_LOCAL_MACHINE", Program_Key, "DisplayName", System_Name, "String")
+        Registry_Write("HKEY_LOCAL_MACHINE", Program_Key, "UninstallString", """" & Home_Folder & "\" & System_Name & ".EXE"" UnInstall", "String")
+        Create_Folder(Menu_Folder)
+        Dim Program_Path = GetType(FormMain).Assembly.Location
+        Create_Shortcut(Menu_Folder, System_Name, Program_Path, "Menu", "")
+        Create_Shortcut(Menu_Folder, Get_Text("History"), Program_Path, "History", "")
+        Assert.True(File.Exists(Menu_Folder & "\" & System_Name & ".LNK"))
+        Dim Saved_Flavor = License_SystemFlavor
+        Try
+            Process_Name = "UnInstall"
+            Requested_Function = "UnInstall"
+
+            UnInstall_Process(False)
+
+            Assert.Null(Registry.LocalMachine.OpenSubKey(Program_Key))
+            Assert.False(Directory.Exists(Menu_Folder))
+        Finally
+            ' UnInstall_Process forces these for its own run.
+            Is_Licensed = False
+            License_SystemFlavor = Saved_Flavor
+        End Try
+    End Sub
+
+End Class
