@@ -17,6 +17,8 @@ Public Module TestMachine
             Initialize_Environment()
             Initialized = True
         End If
+        ' Each test starts as the default function, Main, with an empty log.
+        Process_Name = "Main"
         Current_Process_Log_Contents = ""
     End Sub
 End Module
