@@ -23,7 +23,7 @@ Friend Module Stand_In_Machine
     ' Property =, <> or Like (with %) a quoted string (\ escapes), True, False or a number, joined
     ' by And and Or, with parentheses; keywords in any case.
     Private Const Query_Pattern = "^\s*select\s+\*\s+from\s+(\w+)(?:\s+where\s+(.+?))?\s*$"
-    Private Const Token_Pattern = "'(?:\\.|[^'\\])*'|""(?:\\.|[^""\\])*""|<>|!=|[=()]|[^\s=()<>!'""]+"
+    Private Const Token_Pattern = "'(?:\\.|[^'\\])*'|<>|[=()]|[^\s=()<>']+"
 
     Friend Function Instances() As List(Of Management.ManagementObject)
         If Machine_Instances Is Nothing Then
@@ -125,7 +125,7 @@ Friend Module Stand_In_Machine
         Dim Aux_Operator = LCase(Token(Aux_Tokens, Aux_Position + 1))
         Dim Aux_Wanted = Token(Aux_Tokens, Aux_Position + 2)
         Aux_Position += 3
-        If Aux_Wanted.StartsWith("'") Or Aux_Wanted.StartsWith("""") Then
+        If Aux_Wanted.StartsWith("'") Then
             Aux_Wanted = Text.RegularExpressions.Regex.Replace(Mid(Aux_Wanted, 2, Len(Aux_Wanted) - 2), "\\(.)", "$1")
         End If
         Dim Aux_Value As Object = Nothing
@@ -136,7 +136,7 @@ Friend Module Stand_In_Machine
         Select Case Aux_Operator
             Case "="
                 Return String.Equals(Aux_Text, Aux_Wanted, StringComparison.OrdinalIgnoreCase)
-            Case "<>", "!="
+            Case "<>"
                 Return Not String.Equals(Aux_Text, Aux_Wanted, StringComparison.OrdinalIgnoreCase)
             Case "like"
                 Dim Aux_Pattern = "^" & Text.RegularExpressions.Regex.Escape(Aux_Wanted).Replace("%", ".*").Replace("_", ".") & "$"
