@@ -25,18 +25,11 @@ Public Class LicenceTests
         TestMachine.Prepare()
         Dim Text = "[Notepad Plus]" & vbCrLf & "Install_File = NotepadPlus.EXE"
         IO.File.WriteAllText(Temp_Folder & "\" & Definitions, Text)
-        Dim Contents As Object = Nothing
-        Try
-            Process_Definition_File(Definitions, Contents)
-            Assert.Equal(Text, Contents)
-            Dim Stored = Read_File(Home_Folder & "\" & Definitions, False)
-            Assert.StartsWith("###", Stored)
-            Assert.Equal(Text, Decrypt_String(Stored))
-            Assert.False(IO.File.Exists(Temp_Folder & "\" & Definitions))
-        Finally
-            IO.File.Delete(Temp_Folder & "\" & Definitions)
-            IO.File.Delete(Home_Folder & "\" & Definitions)
-        End Try
+        Dim Read = Read_Definitions()
+        Assert.Equal(Text, Read.Contents)
+        Assert.StartsWith("###", Read.Stored)
+        Assert.Equal(Text, Decrypt_String(Read.Stored))
+        Assert.False(Read.Left_In_Temp)
     End Sub
 
     <Fact>
@@ -44,31 +37,32 @@ Public Class LicenceTests
         TestMachine.Prepare()
         Dim Text = "[Notepad Plus]" & vbCrLf & "Install_File = NotepadPlus.EXE"
         IO.File.WriteAllText(Home_Folder & "\" & Definitions, Encrypt_String(Text), System.Text.Encoding.Unicode)
-        Dim Contents As Object = Nothing
-        Try
-            Process_Definition_File(Definitions, Contents)
-            Assert.Equal(Text, Contents)
-            Assert.StartsWith("###", Read_File(Home_Folder & "\" & Definitions, False))
-            Assert.False(IO.File.Exists(Temp_Folder & "\" & Definitions))
-        Finally
-            IO.File.Delete(Temp_Folder & "\" & Definitions)
-            IO.File.Delete(Home_Folder & "\" & Definitions)
-        End Try
+        Dim Read = Read_Definitions()
+        Assert.Equal(Text, Read.Contents)
+        Assert.StartsWith("###", Read.Stored)
+        Assert.False(Read.Left_In_Temp)
     End Sub
 
     <Fact>
     Public Sub Process_Definition_File_Refuses_Text_Not_Starting_With_A_Section()
         TestMachine.Prepare()
         IO.File.WriteAllText(Temp_Folder & "\" & Definitions, "<html>Not found</html>")
+        Assert.Equal("", Read_Definitions().Contents)
+    End Sub
+
+    ' Runs Process_Definition_File on the test's definition file, notes what it leaves in Home
+    ' and Temp, then deletes both copies.
+    Private Function Read_Definitions() As (Contents As Object, Stored As String, Left_In_Temp As Boolean)
         Dim Contents As Object = Nothing
         Try
             Process_Definition_File(Definitions, Contents)
-            Assert.Equal("", Contents)
+            Dim Stored = If(IO.File.Exists(Home_Folder & "\" & Definitions), Read_File(Home_Folder & "\" & Definitions, False), Nothing)
+            Return (Contents, Stored, IO.File.Exists(Temp_Folder & "\" & Definitions))
         Finally
             IO.File.Delete(Temp_Folder & "\" & Definitions)
             IO.File.Delete(Home_Folder & "\" & Definitions)
         End Try
-    End Sub
+    End Function
 
     ' A licence as the program leaves it once read: its text in License_Contents, its computer
     ' name and serial upper-cased in License_ComputerName and License_ComputerSerialNumber, and
