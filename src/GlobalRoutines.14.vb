@@ -137,7 +137,7 @@ Partial Module GlobalRoutines
             Aux_String = Replace(Aux_String, vbNewLine, "!@!")
             For Aux_i = 1 To Len(Aux_String)
                 Aux_Char = Mid(Aux_String, Aux_i, 1)
-                Aux_Char = Hex(Asc(Aux_Char) - 3)
+                Aux_Char = Right("0" & Hex(Asc(Aux_Char) - 3), 2)
                 Aux_Char = Replace(Aux_Char, "A", "J")
                 Aux_Char = Replace(Aux_Char, "D", "M")
                 Aux_Char = Replace(Aux_Char, "F", "P")

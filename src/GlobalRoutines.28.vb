@@ -83,10 +83,10 @@ Partial Module GlobalRoutines
         If Not Is_Empty(Aux_Folder_Path) Then
             If Folder_Exists(Aux_Folder_Path) Then
 
-                Dim Aux_Folder_Size = 0
-                Dim Aux_Folder_Time_Stamp = 0
-                Dim Aux_File_Count = 0
-                Dim Aux_Folder_Count = 0
+                Dim Aux_Folder_Size As Object = 0
+                Dim Aux_Folder_Time_Stamp As Object = 0
+                Dim Aux_File_Count As Object = 0
+                Dim Aux_Folder_Count As Object = 0
 
                 Try
                     Aux_Folder_Size = Get_Size(Aux_Folder_Path, True)

@@ -55,7 +55,7 @@ Partial Module LocalRoutines
                         ' the next division from dividing by zero when a run takes under one
                         ' second.
                         Aux_Backup_Start_Time = DateDiff("s", Aux_Backup_Start_Time, Now) + 1
-                        Aux_Backup_Speed = Format_Size(Aux_Backup_Size / Aux_Backup_Start_Time)
+                        Aux_Backup_Speed = Format_Size(Aux_Backup_Size / Aux_Backup_Start_Time * 60)
                         Add_History_Log("System", "Internal Backup: " & Aux_Target_Drive & " (" & Right(Backup_Target_Folder, 2) & ") - " & _
                                         Format_Size(Aux_Backup_Size) & " - " & Format_Time(Aux_Backup_Start_Time) & " - " & Aux_Backup_Speed & "/Minute" & " - " & _
                                         Requested_Function & " - Background:" & Background_Session)

@@ -62,6 +62,16 @@ Public Class BackupRulesTests
     End Sub
 
     <Fact>
+    Public Sub Report_Existing_Backups_Lists_The_Slots_With_Their_Counts()
+        TestMachine.Prepare()
+        Using Target As New Backup_Target("W1:0 D1:0")
+            Report_Existing_Backups(Target.Folder)
+            Assert.Contains(" - 2 folders and 0 files", Current_Process_Log_Contents)
+            Assert.Contains(Target.Slot("D1") & " - " & Get_Folder_Time_Stamp(Target.Slot("D1")) & " - ", Current_Process_Log_Contents)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub Read_Value_From_Log_Reads_The_Figures_Of_A_RoboCopy_Summary()
         TestMachine.Prepare()
         Dim Log = Environment.ExpandEnvironmentVariables("%Temp%") & "\RoboCopy.LOG"

@@ -81,7 +81,10 @@ Public Class JobsTests
             Assert.Equal(New String("l"c, 1024), File.ReadAllText(Path.Combine(Slot, "Letters", "Letter.txt")))
             ' RoboCopy's log is read: its size reaches the process log and the history.
             Assert.Contains("Source " & Source & " - Target: " & Slot & " - 3 Kb - Time ", Current_Process_Log_Contents)
-            Assert.Contains("Internal Backup: " & Target & " (D1) - 3 Kb - ", File.ReadAllText(History_Log, Text.Encoding.Unicode))
+            Dim Backup_Line = Text.RegularExpressions.Regex.Match(File.ReadAllText(History_Log, Text.Encoding.Unicode), "Internal Backup: (.*) \(D1\) - 3 Kb - (\d+) seconds? - (.*)/Minute", Text.RegularExpressions.RegexOptions.RightToLeft)
+            Assert.Equal(Target, Backup_Line.Groups(1).Value)
+            ' The speed is the size over the time shown, per minute.
+            Assert.Equal(Format_Size(3072 / CInt(Backup_Line.Groups(2).Value) * 60), Backup_Line.Groups(3).Value)
 
             File.Delete(Path.Combine(Source, "Letters", "Letter.txt"))
             Current_Process_Log_Contents = ""

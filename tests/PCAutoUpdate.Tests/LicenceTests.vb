@@ -35,10 +35,11 @@ Public Class LicenceTests
     <Fact>
     Public Sub Process_Definition_File_Decrypts_The_Home_Copy_When_Nothing_Was_Downloaded()
         TestMachine.Prepare()
-        Dim Text = "[Notepad Plus]" & vbCrLf & "Install_File = NotepadPlus.EXE"
+        ' A tab is stored as every other character, and read as a space.
+        Dim Text = "[Notepad Plus]" & vbCrLf & "Install_File = NotepadPlus.EXE" & vbTab & "/S" & vbCrLf & "[7-Zip]"
         IO.File.WriteAllText(Home_Folder & "\" & Definitions, Encrypt_String(Text), System.Text.Encoding.Unicode)
         Dim Read = Read_Definitions()
-        Assert.Equal(Text, Read.Contents)
+        Assert.Equal(Replace(Text, vbTab, " "), Read.Contents)
         Assert.StartsWith("###", Read.Stored)
         Assert.False(Read.Left_In_Temp)
     End Sub
