@@ -44,6 +44,30 @@ Public Class DialogsTests
     End Sub
 
     <Fact>
+    Public Sub New_Licence_Request_Holds_What_Was_Typed_In_My_Account()
+        TestMachine.Prepare()
+        Try
+            ' The agreement is accepted, then My Account is filled in and closed.
+            Show_Dialog(Sub(Dialog)
+                            If Dialog.GroupBoxMyAccount.Visible Then
+                                Dialog.SubscriberTextBox.Text = "Ana Tester"
+                                Dialog.EmailTextBox.Text = "ana.tester@example.org"
+                                Dialog.ScheduleTextBox.Text = "02:30"
+                            End If
+                            Dialog.ButtonTrue.PerformClick()
+                        End Sub,
+                        Sub() Assert.True(Request_New_License()))
+            Dim Request = Decrypt_String(Read_File(License_File, False))
+            Assert.Contains("Subscriber = Ana Tester" & vbCrLf, Request)
+            Assert.Contains("Email = ana.tester@example.org" & vbCrLf, Request)
+            Assert.Contains("BackupSchedule = 02:30" & vbCrLf, Request)
+        Finally
+            ' The licence request must not license later runs.
+            IO.File.Delete(License_File)
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub Applications_Button_Adds_The_Checked_Package_To_The_Reinstall_List()
         TestMachine.Prepare()
         Dim Saved_Definitions = Package_Definitions_Contents
@@ -137,19 +161,19 @@ Public Class DialogsTests
     End Sub
 
     ' Runs Body outside the background session (unless In_Background), so the dialogs show, and
-    ' hands the first dialog that opens to Answer. A dialog still open after 5 s is closed, so a
+    ' hands each dialog that opens to Answer. A dialog still open after 5 s is closed, so a
     ' broken rule fails the test instead of holding it for the dialog's own timeout.
     Private Shared Sub Show_Dialog(Answer As Action(Of FormMultiPurposeReport), Body As Action, Optional In_Background As Boolean = False)
         Dim Was_Background = Background_Session
         Dim Started = Now
-        Dim Answered = False
+        Dim Answered As FormMultiPurposeReport = Nothing
         Dim Watch As New Timer With {.Interval = 100}
         AddHandler Watch.Tick,
             Sub()
                 Dim Dialog = Application.OpenForms.OfType(Of FormMultiPurposeReport)().FirstOrDefault()
                 If Dialog Is Nothing Then Return
-                If Not Answered AndAlso Answer IsNot Nothing Then
-                    Answered = True
+                If Dialog IsNot Answered AndAlso Answer IsNot Nothing Then
+                    Answered = Dialog
                     Answer(Dialog)
                 ElseIf (Now - Started).TotalSeconds > 5 Then
                     Dialog.Close()
