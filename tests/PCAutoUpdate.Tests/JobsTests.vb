@@ -175,4 +175,42 @@ Public Class JobsTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub Standard_Uninstall_Runs_The_Package_Uninstall_Program()
+        TestMachine.Prepare()
+        Dim Package_Key = Registry_Uninstall_Current & "\contoso_cleaner"
+        Dim Folder = Path.Combine(Machine_Root, "Program Files", "Contoso")
+        Dim Marker = Path.Combine(Folder, "ran.txt")
+        Directory.CreateDirectory(Folder)
+        ' The package's uninstall program: it notes its arguments and removes its entry from the
+        ' file-backed registry, as an uninstaller does from another process.
+        File.WriteAllText(Path.Combine(Folder, "uninstall.exe"), "#!/bin/sh" & vbLf &
+            "echo ""$@"" > """ & Marker & """" & vbLf &
+            "rm -r ""$MONO_REGISTRY_PATH/LocalMachine/" & Package_Key.ToLower().Replace("\", "/") & """" & vbLf)
+        Process.Start("chmod", "+x """ & Path.Combine(Folder, "uninstall.exe") & """").WaitForExit()
+        Using Aux_Key = Registry.LocalMachine.CreateSubKey(Package_Key)
+            Aux_Key.SetValue("DisplayName", "Contoso Cleaner")
+            Aux_Key.SetValue("DisplayVersion", "3.1")
+            Aux_Key.SetValue("UninstallString", """" & Machine_Root & "\Program Files\Contoso\uninstall.exe"" /S")
+            Aux_Key.Flush()
+        End Using
+        Dim History_Start = If(File.Exists(History_Log), File.ReadAllText(History_Log, Text.Encoding.Unicode).Length, 0)
+        ' Mono keeps the values of a key this process has read even once its folder is gone; the
+        ' list of subkeys is read afresh, as another process would see it.
+        Dim Listed = Function() Registry.LocalMachine.OpenSubKey(Registry_Uninstall_Current).GetSubKeyNames().Contains("contoso_cleaner")
+        Try
+            Is_Licensed = True
+
+            Assert.True(Standard_Uninstall("Contoso Cleaner", "", "", ""))
+
+            Assert.Equal("/S", File.ReadAllText(Marker).Trim())
+            Assert.False(Listed())
+            Assert.Contains(Get_Text("Removed") & ": Contoso Cleaner (3.1.0.0)", File.ReadAllText(History_Log, Text.Encoding.Unicode).Substring(History_Start))
+        Finally
+            Is_Licensed = False
+            If Listed() Then Registry.LocalMachine.DeleteSubKeyTree(Package_Key)
+            Directory.Delete(Folder, True)
+        End Try
+    End Sub
+
 End Class
