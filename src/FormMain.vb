@@ -14,7 +14,7 @@ Public Class FormMain
         ' Only a close while Closing_Application is False is logged and ends the program.
         If Closing_Application = False Then
             Log_Message("Normal", "Application terminated by user request")
-            Application.Exit()
+            End
         End If
 
     End Sub

@@ -23,17 +23,7 @@ Public Class JobsTests
         Dim Log_Path = Home_Folder & "\Main_" & Computer_Identifier(Computer_Name, Computer_Serial_Number) & ".LOG"
         If Not File.Exists(Log_Path) Then File.WriteAllText(Log_Path, Get_System_Time_Stamp() & " - Process completed successfully" & vbCrLf, Text.Encoding.Unicode)
         Try
-            Dim Folder = New DirectoryInfo(AppDomain.CurrentDomain.BaseDirectory)
-            Do Until File.Exists(Path.Combine(Folder.FullName, "stubs", "start"))
-                Folder = Folder.Parent
-            Loop
-            Dim Start As New ProcessStartInfo("bash", """" & Path.Combine(Folder.FullName, "stubs", "start") & """ Main") With {
-                .UseShellExecute = False, .RedirectStandardOutput = True, .RedirectStandardError = True}
-            Start.EnvironmentVariables("UserName") = Computer_Name & "$"
-            Start.EnvironmentVariables("PCAUTOUPDATE_MACHINE") = Machine_Root
-            Using Run = Process.Start(Start)
-                Run.BeginOutputReadLine()
-                Run.BeginErrorReadLine()
+            Using Run = Start_Program("Main", Computer_Name, Computer_Name & "$")
                 If Not Run.WaitForExit(180000) Then
                     Run.Kill()
                     Assert.Fail("The main run did not end within 3 minutes")
@@ -49,6 +39,26 @@ Public Class JobsTests
         Finally
             Registry.LocalMachine.DeleteSubKeyTree(Package_Key, False)
         End Try
+    End Sub
+
+    <Fact>
+    Public Sub Closing_The_Main_Window_Ends_The_Program()
+        TestMachine.Prepare()
+        ' A server computer's main window has its close box (License_TerminateEnabled).
+        Dim Log_Path = Home_Folder & "\Main_" & Computer_Identifier("WINSERVER01", Computer_Serial_Number) & ".LOG"
+        Dim Display = XOpenDisplay(IntPtr.Zero)
+        Using Run = Start_Program("Menu", "WINSERVER01", Environment.UserName)
+            Try
+                ' The user closes the licence agreement unanswered, then the main window during the run.
+                Close_Window(Display, Wait_For_Window(Display, System_Name & ": " & Get_Text("License Agreement")))
+                Close_Window(Display, Wait_For_Window(Display, System_Name & " by " & Legal_Corporation))
+                Assert.True(Run.WaitForExit(30000), "The program went on after its window was closed")
+            Finally
+                If Not Run.HasExited Then Run.Kill()
+                XCloseDisplay(Display)
+            End Try
+        End Using
+        Assert.Contains("Application terminated by user request", File.ReadAllText(Log_Path, Text.Encoding.Unicode))
     End Sub
 
     <Fact>
@@ -211,6 +221,64 @@ Public Class JobsTests
             If Listed() Then Registry.LocalMachine.DeleteSubKeyTree(Package_Key)
             Directory.Delete(Folder, True)
         End Try
+    End Sub
+
+    ' Starts the built program as users start it (stubs/start) on the test's machine, as the given
+    ' computer and user.
+    Private Shared Function Start_Program(Aux_Function As String, Aux_Computer As String, Aux_User As String) As Process
+        Dim Folder = New DirectoryInfo(AppDomain.CurrentDomain.BaseDirectory)
+        Do Until File.Exists(Path.Combine(Folder.FullName, "stubs", "start"))
+            Folder = Folder.Parent
+        Loop
+        Dim Start As New ProcessStartInfo("bash", """" & Path.Combine(Folder.FullName, "stubs", "start") & """ " & Aux_Function) With {
+            .UseShellExecute = False, .RedirectStandardOutput = True, .RedirectStandardError = True}
+        Start.EnvironmentVariables("ComputerName") = Aux_Computer
+        Start.EnvironmentVariables("UserName") = Aux_User
+        Start.EnvironmentVariables("PCAUTOUPDATE_MACHINE") = Machine_Root
+        Dim Run = Process.Start(Start)
+        Run.BeginOutputReadLine()
+        Run.BeginErrorReadLine()
+        Return Run
+    End Function
+
+    ' The program's windows, on the X display the tests run on: the first top-level window with
+    ' the title, and the close a window manager's close box sends (WM_DELETE_WINDOW).
+    Private Declare Function XOpenDisplay Lib "libX11.so.6" (Name As IntPtr) As IntPtr
+    Private Declare Function XCloseDisplay Lib "libX11.so.6" (Display As IntPtr) As Integer
+    Private Declare Function XDefaultRootWindow Lib "libX11.so.6" (Display As IntPtr) As IntPtr
+    Private Declare Function XQueryTree Lib "libX11.so.6" (Display As IntPtr, Window As IntPtr, ByRef Root As IntPtr, ByRef Parent As IntPtr, ByRef Children As IntPtr, ByRef Count As Integer) As Integer
+    Private Declare Function XFetchName Lib "libX11.so.6" (Display As IntPtr, Window As IntPtr, ByRef Name As IntPtr) As Integer
+    Private Declare Function XInternAtom Lib "libX11.so.6" (Display As IntPtr, Name As String, Only_If_Exists As Boolean) As IntPtr
+    Private Declare Function XSendEvent Lib "libX11.so.6" (Display As IntPtr, Window As IntPtr, Propagate As Boolean, Mask As IntPtr, Message As Long()) As Integer
+    Private Declare Function XFlush Lib "libX11.so.6" (Display As IntPtr) As Integer
+
+    Private Shared Function Wait_For_Window(Display As IntPtr, Title As String) As IntPtr
+        Dim Started = Now
+        Do While (Now - Started).TotalSeconds < 60
+            Dim Root, Parent, Children, Name As IntPtr
+            Dim Count As Integer
+            XQueryTree(Display, XDefaultRootWindow(Display), Root, Parent, Children, Count)
+            For Index = 0 To Count - 1
+                Dim Window = Runtime.InteropServices.Marshal.ReadIntPtr(Children, Index * IntPtr.Size)
+                If XFetchName(Display, Window, Name) <> 0 AndAlso Runtime.InteropServices.Marshal.PtrToStringAnsi(Name) = Title Then Return Window
+            Next
+            Threading.Thread.Sleep(20)
+        Loop
+        Throw New TimeoutException("No window: " & Title)
+    End Function
+
+    Private Shared Sub Close_Window(Display As IntPtr, Window As IntPtr)
+        ' An XClientMessageEvent in the 24 longs of an XEvent: type ClientMessage (33), serial,
+        ' send_event, display, window, message_type WM_PROTOCOLS, format 32, data WM_DELETE_WINDOW.
+        Dim Message(23) As Long
+        Message(0) = 33
+        Message(3) = Display.ToInt64()
+        Message(4) = Window.ToInt64()
+        Message(5) = XInternAtom(Display, "WM_PROTOCOLS", False).ToInt64()
+        Message(6) = 32
+        Message(7) = XInternAtom(Display, "WM_DELETE_WINDOW", False).ToInt64()
+        XSendEvent(Display, Window, False, IntPtr.Zero, Message)
+        XFlush(Display)
     End Sub
 
 End Class
