@@ -70,7 +70,8 @@ Public Class FormMultiPurposeReport
                 ' The file is written where Home_Folder in License_File is replaced by
                 ' Temp_Folder.
                 Call Create_License_File(Replace(License_File, Home_Folder, Temp_Folder), License_Affiliate, AdminGroupTextBox.Text, Computer_Name, Computer_Serial_Number, SubscriberTextBox.Text, EmailTextBox.Text, PhoneTextBox.Text, License_Comments, License_Purchase_Date, LanguageComboBox.Text, ConfirmationsComboBox.Text, False, AlertsComboBox.Text, True, License_DNSProtection, License_SystemFlavor, License_TerminateEnabled, License_SilentMode, SourceTextBox.Text, TargetTextBox.Text, CStr(CopiesToKeepUpDown.Text), ComboBoxAfterAction.Text, ScheduleTextBox.Text, WarningUpDown.Text, License_TasksToDelete, License_PackagesToRemove, License_PackagesToReport, License_PackagesToInstall, License_PackagesToReInstall, License_AutoStartUpServicesReviewExceptions, License_AutoStartUpServicesToSetManual, License_PackagesToIgnoreDuringInventory, License_ShortcutsToRemoveFromDesktop, License_NewInstallDetectionExceptions, License_IEAddOnsToDisable, License_FoldersToDelete, License_FilesToDelete, License_Other, License_Ping, License_PackagesToTrack, "User preferences changed")
-                ' What the user left in the boxes also goes into every request written later in the run.
+                ' What the user left in the boxes also goes into every request written later in
+                ' the run.
                 License_AdminGroup = AdminGroupTextBox.Text
                 License_Subscriber = SubscriberTextBox.Text
                 License_Email = EmailTextBox.Text
