@@ -66,6 +66,7 @@ Partial Module GlobalRoutines
                 ' Without waiting, the exit code is unknown, so success is assumed.
                 ReturnCode = 0
             End If
+            oProc.Dispose()
 
         Catch
             Log_Error_Message("Problem running external command: " & Aux_Command & " - " & Error_Message, 0, 0)
@@ -74,9 +75,9 @@ Partial Module GlobalRoutines
 
         End Try
 
-        ' Exit codes 1 and -1, and any RoboCopy or MsiExec command, are reported as 0, even the 99
-        ' from a failed start.
-        If ReturnCode = 1 Or ReturnCode = -1 Or InStr(UCase(Aux_Command), UCase("RoboCopy")) <> 0 Or InStr(UCase(Aux_Command), UCase("MsiExec")) <> 0 Then
+        ' Exit codes 1 and -1, RoboCopy's success codes (below 8) and MsiExec's success with
+        ' reboot (3010 and 1641) are reported as 0. The 99 from a failed start is kept.
+        If ReturnCode = 1 Or ReturnCode = -1 Or (InStr(UCase(Aux_Command), UCase("RoboCopy")) <> 0 And ReturnCode < 8) Or (InStr(UCase(Aux_Command), UCase("MsiExec")) <> 0 And (ReturnCode = 3010 Or ReturnCode = 1641)) Then
             ReturnCode = 0
         End If
 

@@ -129,7 +129,7 @@ Partial Module GlobalRoutines
         Dim Aux_Temp_File_Exists = False
         Dim Aux_Download_Done = True
         ' A file already in the temp folder counts as a new download. Because of that, it is later
-        ' encrypted and copied to the home folder.
+        ' encrypted and copied to the home folder, if its contents are valid.
         If File_Exists(Temp_Folder & "\" & Aux_File_Name) = True Then
             'If Definitions  file already exists (possibly downloaded in previous step)
             Log_Message("Normal", "New defifnitions file downloaded succesfully")
@@ -165,11 +165,12 @@ Partial Module GlobalRoutines
             Log_Message("Normal", "Created: " & Aux_FSO.GetFile(Temp_Folder & "\" & Aux_File_Name).DateCreated)
             Aux_Contents = Read_File(Temp_Folder & "\" & Aux_File_Name, True)
             ' Valid definitions must start with a section header. Otherwise the output variable
-            ' stays empty.
+            ' stays empty and the local definitions file is kept.
             If Left(Aux_Contents, 1) = "[" Then
                 Aux_Contents_Variable = Aux_Contents
             Else
                 Log_Error_Message(Get_Text("Inproper definitions contents") & ": " & Aux_File_Name, 0, 0)
+                Aux_Download_Done = False
             End If
             If Aux_Download_Done Then
                 Log_Message("Normal", "New definitions downloaded. Discarding local definitions file")

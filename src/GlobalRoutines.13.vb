@@ -159,8 +159,11 @@ Partial Module GlobalRoutines
                     Log_Message("Debug", "Replacing original file")
 
                     Dim FSO_File_Out = Aux_FSO.CreateTextFile(Aux_File_Input, True, FSO_IsUnicode)
-                    FSO_File_Out.Write(Aux_String_New)
-                    FSO_File_Out.Close()
+                    Try
+                        FSO_File_Out.Write(Aux_String_New)
+                    Finally
+                        FSO_File_Out.Close()
+                    End Try
                 Else
                     Log_Message("Debug", "Nothing to replace")
                 End If

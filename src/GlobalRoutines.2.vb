@@ -114,8 +114,6 @@ Partial Module GlobalRoutines
 
         ' RoboCopy (Microsoft Copy and Syncronization Utility)
         If File_Exists(OS_System_Folder_Current & "\RoboCopy.EXE") Then
-            ' This is not assigned when RoboCopy.EXE is missing, so callers need to check it
-            ' before use.
             RoboCopy_Path = OS_System_Folder_Current & "\RoboCopy.EXE"
         End If
 
@@ -171,6 +169,8 @@ Partial Module GlobalRoutines
         End If
 
         Create_Folder(Home_Folder)
+        ' Without the system copy, RoboCopy is the one downloaded to the home folder.
+        If Not File_Exists(OS_System_Folder_Current & "\RoboCopy.EXE") Then RoboCopy_Path = Home_Folder & "\RoboCopy.EXE"
 
         ' If the home folder could not be created, temporary files go to a PCAutoUpdate subfolder
         ' of the system temp folder.

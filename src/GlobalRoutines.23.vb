@@ -46,7 +46,7 @@ Partial Module GlobalRoutines
             Else
                 Log_Message("Normal", "Incomplete previous log found")
                 'We can not distinguish if the previous process did end complete, so we assume it was not and keep the current log
-                Previous_Process_Log_Complete = True
+                Previous_Process_Log_Complete = False
                 Copy_Flag = False
             End If
         Else
@@ -245,7 +245,7 @@ Partial Module GlobalRoutines
 
                 'We calculate the file location and the wildcard
                 Aux_Wildcard = Last_Part(Aux_Wildcard_File_Path, "\")
-                Aux_Path = Replace(Aux_Wildcard_File_Path, "\" & Aux_Wildcard, "")
+                Aux_Path = Left(Aux_Wildcard_File_Path, Len(Aux_Wildcard_File_Path) - Len(Aux_Wildcard))
 
                 'Check if we have a protected folder
                 Deletion_Authorized = False
@@ -327,8 +327,8 @@ Partial Module GlobalRoutines
             Else
                 Log_Message("Debug", "Folder did not exist in the first place")
             End If
+            Log_Indent("-")
         End If
-        Log_Indent("-")
     End Sub   'Delete_Folder
 
     Public Sub Empty_Folder(ByVal Aux_Target As String)

@@ -37,7 +37,7 @@ Partial Module GlobalRoutines
 			' name.
 			If Right(Aux_Target_Folder, 1) = "\" Then Aux_Target_Folder = Left(Aux_Target_Folder, Len(Aux_Target_Folder) - 1)
 			Dim Aux_File_Name = Last_Part(Aux_Source_Wildcard_File_Name, "\")
-			Dim Aux_Folder = Replace(Aux_Source_Wildcard_File_Name, "\" & Aux_File_Name, "")
+			Dim Aux_Folder = Left(Aux_Source_Wildcard_File_Name, Len(Aux_Source_Wildcard_File_Name) - Len(Aux_File_Name))
 			' Only the top level of the source folder is searched. A file that fails to copy is
 			' skipped and the loop continues.
 			For Each foundFile As String In My.Computer.FileSystem.GetFiles(Aux_Folder, FileIO.SearchOption.SearchTopLevelOnly, Aux_File_Name)
@@ -61,6 +61,7 @@ Partial Module GlobalRoutines
 				' An existing target file is overwritten.
 				My.Computer.FileSystem.CopyFile(Aux_Source_File, Aux_Target_File, True)
 			Catch
+				Log_Error_Message("File could not be copied: " & Aux_Source_File & " - " & Aux_Target_File & " - " & Error_Message(), 0, 0)
 			End Try
 		End If
 		Log_Indent("-")
@@ -77,6 +78,7 @@ Partial Module GlobalRoutines
 				' with the same name.
 				My.Computer.FileSystem.CopyDirectory(Aux_Source, Aux_Target, True)
 			Catch
+				Log_Error_Message("Folder could not be copied: " & Aux_Source & " - " & Aux_Target & " - " & Error_Message(), 0, 0)
 			End Try
 		End If
 		Log_Indent("-")
@@ -119,7 +121,7 @@ Partial Module GlobalRoutines
 		Dim Aux_Folder = "NotFound"
 		If Not Is_Empty(Aux_Wildcard_File_Name) Then
 			Aux_File_Name = Last_Part(Aux_Wildcard_File_Name, "\")
-			Aux_Folder = Replace(Aux_Wildcard_File_Name, "\" & Aux_File_Name, "")
+			Aux_Folder = Left(Aux_Wildcard_File_Name, Len(Aux_Wildcard_File_Name) - Len(Aux_File_Name))
 			If Folder_Exists(Aux_Folder) Then
 				Try
 					' The match count converts to Boolean, so any nonzero count is True. Wildcards

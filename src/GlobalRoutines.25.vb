@@ -141,10 +141,12 @@ Partial Module GlobalRoutines
         Aux_Result = False
 
         If Not Is_Empty(Aux_Key) Then
-            If Get_Registry_Key(Aux_Key, False) Is Nothing Then
+            Dim Aux_Aux_Key As RegistryKey = Get_Registry_Key(Aux_Key, False)
+            If Aux_Aux_Key Is Nothing Then
                 Aux_Result = False
             Else
                 Aux_Result = True
+                Aux_Aux_Key.Close()
             End If
         End If
 
@@ -159,7 +161,7 @@ Partial Module GlobalRoutines
 
         Aux_Result = Registry_Read_Silent(Aux_Value)
 
-        Log_Message("Debug", "Registry_Read: " & Aux_Value & " - " & Aux_Result)
+        Log_Message("Debug", "Registry_Read: " & Aux_Value & " - " & Convert.ToString(Aux_Result))
         Registry_Read = Aux_Result
     End Function
 
@@ -186,6 +188,7 @@ Partial Module GlobalRoutines
                     Else
                         Aux_Result = Aux_Aux_Key.GetValue(Aux_Entry, "")
                     End If
+                    Aux_Aux_Key.Close()
                 End If
             End If
         Catch
@@ -212,6 +215,7 @@ Partial Module GlobalRoutines
             Else
                 Aux_Value_Elements = UBound(Aux_Aux_Key.GetValueNames)
                 Aux_Subkey_Elements = UBound(Aux_Aux_Key.GetSubKeyNames)
+                Aux_Aux_Key.Close()
 
                 ' UBound of an empty array is -1, so the sum is below -1 only when the key has no
                 ' values and no subkeys. For example, none of either gives -1 + -1 = -2, which is
@@ -247,6 +251,7 @@ Partial Module GlobalRoutines
                 Else
                     Aux_Result = Aux_Aux_Key.GetSubKeyNames
                 End If
+                Aux_Aux_Key.Close()
 
             End If
         Else

@@ -152,6 +152,7 @@ Partial Module GlobalRoutines
             ' When the value is missing, GetValue returns 0. The loop over it then throws, so the
             ' profile is logged as an error.
             RegistryHive = Profile_Key.GetValue(GUID_Word_2, 0)
+            Profile_Key.Close()
 
             For Each Key In RegistryHive
                 ' Single-digit hex is padded with a leading zero so every byte adds exactly two
@@ -190,12 +191,15 @@ Partial Module GlobalRoutines
         Dim Aux_Word_1 As Object = ""
         Dim Aux_Word_2 As Object = ""
         Dim RegistryHive As Object
+        Dim ProfileKey As Microsoft.Win32.RegistryKey = Nothing
+        Dim Aux_Indent = Current_Log_Indent
 
         PST_Display_Name = ""
 
         Try
             'Identify PST file path and name
-            RegistryHive = Registry.CurrentUser.OpenSubKey(Aux_GUID).GetValue("001f6700", 0)
+            ProfileKey = Registry.CurrentUser.OpenSubKey(Aux_GUID)
+            RegistryHive = ProfileKey.GetValue("001f6700", 0)
 
             ' Every non-zero byte becomes one character, and zero bytes are dropped.
             For Each SubKey In RegistryHive
@@ -207,8 +211,8 @@ Partial Module GlobalRoutines
             Log_Message("Normal", "PST File: " & PST_File)
             Log_Indent("+")
 
-            Aux_Word_1 = Registry.CurrentUser.OpenSubKey(Aux_GUID).GetValue("001e3001", 0)
-            Aux_Word_2 = Registry.CurrentUser.OpenSubKey(Aux_GUID).GetValue("001f3001", 0)
+            Aux_Word_1 = ProfileKey.GetValue("001e3001", 0)
+            Aux_Word_2 = ProfileKey.GetValue("001f3001", 0)
             ' When 001e3001 is missing it reads as 0. The display name then comes from the
             ' 001f3001 byte array, with its zero bytes dropped.
             If Aux_Word_1 = "0" Then
@@ -234,9 +238,13 @@ Partial Module GlobalRoutines
 
         Catch
             Log_Error_Message("Document_PST_File: " & PST_File & " - " & Aux_GUID & " - " & PST_Display_Name & " - " & Error_Message, 0, 0)
+        Finally
+            If Not ProfileKey Is Nothing Then ProfileKey.Close()
         End Try
 
-        Log_Indent("-")
+        ' The indent is undone only if it was raised, which a failure before the PST file line
+        ' skips.
+        If Current_Log_Indent > Aux_Indent Then Log_Indent("-")
 
     End Sub
 
@@ -265,13 +273,15 @@ Partial Module GlobalRoutines
         Catch
             Log_Message("Normal", "Is_PST: " & Aux_GUID & " - " & Total & " - " & Error_Message)
             Is_PST = False
+        Finally
+            If Not ProfileKey Is Nothing Then ProfileKey.Close()
         End Try
 
     End Function
 
     Function PST_Registry_Key(ByVal Aux_GUID As Object) As Object
         Dim Key As Object
-        Dim ProfileKey As Microsoft.Win32.RegistryKey
+        Dim ProfileKey As Microsoft.Win32.RegistryKey = Nothing
 
         PST_Registry_Key = ""
 
@@ -292,6 +302,8 @@ Partial Module GlobalRoutines
             Log_Error_Message("PST_Registry_Key: " & Aux_GUID & " - " & PST_Registry_Key & " - " & Error_Message, 0, 0)
             ' On failure the caller receives "", so it opens the profile key itself.
             PST_Registry_Key = ""
+        Finally
+            If Not ProfileKey Is Nothing Then ProfileKey.Close()
         End Try
 
     End Function

@@ -187,10 +187,12 @@ Partial Module GlobalRoutines
             End If
 
             Pause_Execution(3)
-            Dim Aux_Location_Stream_Reader As New StreamReader(Aux_Location_Stream)
+            Using Aux_Location_Stream_Reader As New StreamReader(Aux_Location_Stream)
 
-            'Read the stream
-            Aux_File_Contents = Aux_Location_Stream_Reader.ReadToEnd
+                'Read the stream
+                Aux_File_Contents = Aux_Location_Stream_Reader.ReadToEnd
+            End Using
+            Aux_Client.Dispose()
 
             Pause_Execution(2)
 

@@ -94,6 +94,7 @@ Partial Module GlobalRoutines
                     Aux_File_Count = Aux_FSO.GetFolder(Aux_Folder_Path).Files.Count
                     Aux_Folder_Count = Aux_FSO.GetFolder(Aux_Folder_Path).SubFolders.Count
                 Catch ex As Exception
+                    Log_Message("Normal", "Problem analyzing folder: " & Aux_Folder_Path & " - " & Error_Message())
                 End Try
 
                 Log_Message("Normal", Aux_Folder_Path & " - " & Aux_Folder_Time_Stamp & " - " & Format_Size(Aux_Folder_Size) & " - " & Aux_Folder_Count & " folders and " & Aux_File_Count & " files")

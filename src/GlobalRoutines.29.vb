@@ -104,10 +104,6 @@ Partial Module GlobalRoutines
         ' guarantees that the indent opened above is closed below.
         On Error Resume Next
 
-        ' This placeholder is what an unregistered type returns. It is not empty, so the Is_Empty
-        ' fallbacks below only run after a lookup has cleared it.
-        System_Folder_Path = Temp_Folder & "\" & "FolderDummy"
-
         Select Case UCase(Aux_Type)
 
             Case UCase("Startup")
@@ -214,6 +210,8 @@ Partial Module GlobalRoutines
 
             Case Else
                 Log_Error_Message("System folder type not registered: " & Aux_Type, 0, 0)
+                ' This placeholder is what an unregistered type returns.
+                System_Folder_Path = Temp_Folder & "\" & "FolderDummy"
 
         End Select
 

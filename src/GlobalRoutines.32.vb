@@ -21,8 +21,8 @@ Partial Module GlobalRoutines
 
             If (Right(Aux_Remote_Folder, 1) <> "\") Then
                 Aux_Remote_Folder = Aux_Remote_Folder & "\"
-                Aux_Remote_Folder = Replace(Aux_Remote_Folder, "\", "/")
             End If
+            Aux_Remote_Folder = Replace(Aux_Remote_Folder, "\", "/")
 
             Log_Message("Debug", "User: " & Central_Account)
             Log_Message("Debug", "Key: " & Central_Key)
@@ -130,11 +130,11 @@ Partial Module GlobalRoutines
 
             Aux_file2 = Aux_FSO.CreateTextFile(Aux_Command_BAT, True, False)
             If Aux_Local_Folder <> "" Then
-                Aux_file2.WriteLine("C:")
+                Aux_file2.WriteLine(Aux_FSO.GetDriveName(Aux_Local_Folder))
                 Aux_file2.WriteLine("CD """ & Aux_Local_Folder & """")
             End If
             Aux_file2.WriteLine("""" & Home_Folder & "\WinSCP.COM "" /ini=nul /Script=""" & Aux_Command_File & """ /log=""" & Aux_Command_LOG & """ /LogLevel=0")
-            Aux_file2.WriteLine("Dir " & Aux_Local_Folder & " >> " & Aux_Command_LOG)
+            Aux_file2.WriteLine("Dir """ & Aux_Local_Folder & """ >> """ & Aux_Command_LOG & """")
             Aux_file2.WriteLine("Exit")
             Aux_file2.Close()
 
@@ -148,7 +148,11 @@ Partial Module GlobalRoutines
                 Case UCase("Send")
                     Aux_Result = Read_Value_From_Log(Aux_Command_LOG, "Transfer done: ", "Last", "After")
                 Case UCase("Receive")
-                    If File_Exists(Aux_Local_Folder & Aux_Files) Then
+                    Aux_Value = True
+                    For Each Aux_File In Split(Aux_Files, ";")
+                        Aux_Value = Aux_Value And File_Exists(Aux_Local_Folder & Aux_File)
+                    Next
+                    If Aux_Value Then
                         Log_Message("Normal", "Files have been received")
                     Else
                         Log_Error_Message("FTP: No files have been received: " & Aux_Remote_Folder & Aux_Files, 0, 0)
@@ -191,7 +195,7 @@ Partial Module GlobalRoutines
 
             If ((Aux_Result = "Error") Or (License_SystemFlavor = "Alpha")) Then
                 Append_To_Log(Aux_Command_BAT, "")
-                Append_To_Log(Aux_Command_File, "")
+                Append_To_Log(Aux_Command_File, Central_Password)
                 Append_To_Log(Aux_Command_LOG, "")
             End If
 

@@ -16,7 +16,7 @@ Partial Module GlobalRoutines
 
         Aux_Random = Get_Random(1, 2)
 
-        Launch_External_Command(Command_Processor, " /C IPConfig.EXE > " & Temp_Folder & "\IPConfig.TXT", True, True, False)
+        Launch_External_Command(Command_Processor, " /C IPConfig.EXE > """ & Temp_Folder & "\IPConfig.TXT""", True, True, False)
 
         ' A result of 0 selects FTP mode and an empty key; any other result selects SFTP with a
         ' fixed host key.

@@ -82,7 +82,7 @@ Partial Module GlobalRoutines
                             objItem.ChangeStartMode("Manual")
 
                             If Not Is_Lower_Version(OS_Version_Number, "5.1") Then
-                                Launch_External_Command(OS_System_Folder_Current & "\SC.EXE", " config " & objItem.Name & "=demand", True, False, False)
+                                Launch_External_Command(OS_System_Folder_Current & "\SC.EXE", " config " & objItem.Name & " start= demand", True, False, False)
                             End If
 
                             ' A Start value of 3 means demand start, the same mode as "Manual" and

@@ -97,7 +97,7 @@ Partial Module GlobalRoutines
         Aux_Result = "NotFound"
 
         For Each Aux_Key_List In Enumerate_Registry("Subkeys", Aux_Key)
-            If Is_Empty(Aux_Result) Then
+            If Is_Empty(Aux_Result) Or Aux_All Then
                 If Is_Key_Name_Related(Aux_Key & "\" & Aux_Key_List, Aux_Probable_Names, Aux_Registration_Exceptions) Then
                     If Aux_All Then
                         Manage_List("Get_Registered_Key_Scan", Aux_Result, "Add", Aux_Key & "\" & Aux_Key_List)
@@ -121,7 +121,7 @@ Partial Module GlobalRoutines
         Is_Key_Name_Related = False
         Aux_Entry = Last_Part(Aux_Key, "\")
         ' This passes the parent path. For "A\B\C" the entry is "C" and the tree is "A\B".
-        Aux_Result = Get_Key_Display_Name(Left(Aux_Key, InStr(Aux_Key, "\" & Aux_Entry) - 1), Aux_Entry)
+        Aux_Result = Get_Key_Display_Name(Left(Aux_Key, InStrRev(Aux_Key, "\" & Aux_Entry) - 1), Aux_Entry)
 
         If Is_Empty(Aux_Result) Then
             Is_Key_Name_Related = False

@@ -22,7 +22,7 @@ Partial Module GlobalRoutines
 		' Errors from here on are raised to the caller again.
 		On Error GoTo 0
 
-		Select Case intOriginalLanguage
+		Select Case Val(intOriginalLanguage)
 			Case 1, 1025
 				Get_OS_Language = "Arabic"
 			' The codes are locale IDs whose low byte is the base language. For example, 2057

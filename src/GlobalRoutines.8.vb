@@ -31,7 +31,7 @@ Partial Module GlobalRoutines
             'Setting up NTFS premissions
             Log_Message("Normal", "Setting NTFS permissions")
             Launch_External_Command(OS_System_Folder_Current & "\CACLS.EXE", " " & Chr(34) & Home_Folder & Chr(34) & " /E /C /T /G Everyone:F", True, False, False)
-            Launch_External_Command(OS_System_Folder_Current & "\CACLS.EXE", " " & Chr(34) & Environment.ExpandEnvironmentVariables("%Temp%") & Chr(34) & " /E /C /T /G Everyone:F", True, False, False)
+            Launch_External_Command(OS_System_Folder_Current & "\CACLS.EXE", " " & Chr(34) & Environment.ExpandEnvironmentVariables("%Temp%") & Chr(34) & " /E /C /T /G Administrators:F", True, False, False)
 
             'Checking versions
             Log_Message("Normal", "Version validation")

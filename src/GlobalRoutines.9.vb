@@ -67,9 +67,9 @@ Partial Module GlobalRoutines
                                         If InStr(UCase(Aux_Task_Name), UCase(System_Name & "_Idle")) Then Scheduled_System_Task_Idle = True
                                         If InStr(UCase(Aux_Task_Name), UCase(System_Name & "_Startup")) Then Scheduled_System_Task_Startup = True
 
-                                        ' A start failure is matched in English in the task name,
-                                        ' or in Spanish anywhere in the line.
-                                        If InStr(UCase(Aux_Task_Name), UCase("Could not start")) <> 0 Or InStr(UCase(Aux_Line), UCase("No se pudo ini")) <> 0 Then
+                                        ' A start failure is matched in English or in Spanish
+                                        ' anywhere in the line.
+                                        If InStr(UCase(Aux_Line), UCase("Could not start")) <> 0 Or InStr(UCase(Aux_Line), UCase("No se pudo ini")) <> 0 Then
                                             Log_Message("Normal", "Forcing auto update: " & Aux_Line)
                                             Force_Auto_Update("Scheduled system task could not start: " & Trim(Mid(Aux_Line, 17, 25)), True, False)
                                         End If

@@ -110,8 +110,7 @@ Module GlobalVariables
     ''' </summary>
     Public Not_Found_Date As Date = "1/1/1990"
     ''' <summary>
-    ''' Computed once at module initialization from Home_Folder's value at that moment. Later
-    ''' assignments to Home_Folder don't change it.
+    ''' Initialize_Environment sets it: the system copy, or else the copy in Home_Folder.
     ''' </summary>
     Public RoboCopy_Path As String = Home_Folder & "\RoboCopy.EXE"
     ''' <summary>

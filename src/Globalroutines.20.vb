@@ -49,8 +49,8 @@ Partial Module GlobalRoutines
                 If Temp_Member.Class = "Group" Then
                     ' Aux_Already_Checked is passed ByRef and grows across the whole recursion, so
                     ' a group nested in more than one place, or in a cycle, is expanded once. The
-                    ' test is a case-insensitive substring search of the ";"-joined list.
-                    If InStr(UCase(Aux_Already_Checked), UCase(Temp_Member_Parent)) = 0 Then
+                    ' test is a case-insensitive match of a whole entry of the ";"-joined list.
+                    If InStr(UCase(Aux_Already_Checked & ";"), UCase(";" & Temp_Member_Parent & ";")) = 0 Then
                         Aux_Already_Checked = Aux_Already_Checked & ";" & Temp_Member_Parent
                         ' Nested groups add their members, never their own name, to the result.
                         Aux_Temp_Result = Aux_Temp_Result & Enumerate_Group(Temp_Member_Parent, Aux_Already_Checked, Aux_Verbose)

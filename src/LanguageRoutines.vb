@@ -175,11 +175,10 @@ Module LanguageRoutines
         Prepare_Language_Environment = Prepare_Language_Environment & "Please investigate or contact us = Por favor, investíguelos o pongase en contacto con nosotros" & vbNewLine
         Prepare_Language_Environment = Prepare_Language_Environment & "All controls and validations successfully completed = Todos los controles y validaciones fueron superados con éxito" & vbNewLine
         Prepare_Language_Environment = Prepare_Language_Environment & "Errors and Warnings = Alarmas y Errores" & vbNewLine
-        ' "Send" is appended twice, here as "Enviando" and later as "Enviar". The same applies to
-        ' "Software Updates", which is mapped to "Actualizaciones" and later to "Actualizaciones
-        ' de Programas".
+        ' "Software Updates" is mapped to "Actualizaciones" and later to "Actualizaciones de
+        ' Programas".
         Prepare_Language_Environment = Prepare_Language_Environment & "Receive = Recibiendo" & vbNewLine
-        Prepare_Language_Environment = Prepare_Language_Environment & "Send = Enviando" & vbNewLine
+        Prepare_Language_Environment = Prepare_Language_Environment & "Sending = Enviando" & vbNewLine
         Prepare_Language_Environment = Prepare_Language_Environment & "Delete = Borrando" & vbNewLine
         Prepare_Language_Environment = Prepare_Language_Environment & "Update Confirmations = Confirmaciones" & vbNewLine
         Prepare_Language_Environment = Prepare_Language_Environment & "Backup Schedule = Planificación de Backups" & vbNewLine
@@ -222,7 +221,7 @@ Module LanguageRoutines
         Prepare_Language_Environment = Prepare_Language_Environment & "License Agreement = Licencia de uso" & vbNewLine
         Prepare_Language_Environment = Prepare_Language_Environment & "License = Licencia" & vbNewLine
         Prepare_Language_Environment = Prepare_Language_Environment & "Contact Support = Soporte" & vbNewLine
-        ' The second "Send" entry, with a different Spanish text from the one above.
+        ' The only "Send" entry: the Send button of the support message form.
         Prepare_Language_Environment = Prepare_Language_Environment & "Send = Enviar" & vbNewLine
         Prepare_Language_Environment = Prepare_Language_Environment & "Type your message for tecnical support here = Escriba su mensaje para soporte tecnico aquí" & vbNewLine
         ' System_Name is inserted into both sides, so this key is only known at run time. A caller

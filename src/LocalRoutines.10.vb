@@ -58,6 +58,7 @@ Partial Module LocalRoutines
                 End If
             Next
         Catch
+            Log_Message("Normal", "Could not verify startup services: " & Aux_Application_Name & " - " & Error_Message())
             Verify_Auto_StartUp_Services = False
         End Try
 
@@ -229,7 +230,7 @@ Partial Module LocalRoutines
         'Review Microsoft Updates via PowerShell
         'Requires administrative rights and verification of application impact
         If Not Is_Lower_Version(OS_Version_Number, "10.0") And Not Is_Server() And Is_Licensed Then
-            Launch_External_Command(Command_Processor, " /C powershell.exe -noprofile -executionpolicy bypass -file " & Home_Folder & "\WindowsUpdates.PS1 > " & Home_Folder & "\WindowsUpdates_" & Computer_Identifier(Computer_Name, Computer_Serial_Number) & ".LOG", True, False, False)
+            Launch_External_Command(Command_Processor, " /C powershell.exe -noprofile -executionpolicy bypass -file """ & Home_Folder & "\WindowsUpdates.PS1"" > """ & Home_Folder & "\WindowsUpdates_" & Computer_Identifier(Computer_Name, Computer_Serial_Number) & ".LOG""", True, False, False)
         Else
             Log_Message("Normal", "Not supported on this OS: " & OS_Version & " - " & OS_Version_Number)
         End If

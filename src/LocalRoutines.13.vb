@@ -291,6 +291,7 @@ Partial Module LocalRoutines
         Catch
             Log_Message("Normal", "Could not retrieve hardware details")
         End Try
+        Log_Indent("-")
 
         ' The progress bar advances once, after all sections, whether or not any of them failed.
         Advance_ProgressBar(5)

@@ -38,7 +38,8 @@ Partial Module LocalRoutines
 
         ' Any failure in the WMI connection, the query or a property read leaves this block and
         ' stops listing the remaining printers. The progress bar and the final indent below still
-        ' run.
+        ' run, and the indent goes back to its level before the list.
+        Dim Aux_Indent = Current_Log_Indent
         Try
             Dim strComputer = "winmgmts:\\" & Computer_Name & "\root\CIMV2"
             Dim objWMIService = GetObject(strComputer)
@@ -74,6 +75,7 @@ Partial Module LocalRoutines
                 Log_Indent("-")
             Next
         Catch
+            Current_Log_Indent = Aux_Indent
         End Try
 
         Advance_ProgressBar(5)

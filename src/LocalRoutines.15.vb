@@ -378,6 +378,7 @@ Partial Module LocalRoutines
                 'Verify installation -------------------------------------------------------------------------------------------------------------------------------------------------------------------------------------------------------------
                 Log_Message("Normal", "Verifying installation")
                 Log_Indent("+")
+                Dim Registered_Version_Previous As Object = Registered_Version_Actual 'Package version before the upgrade
                 Registered_Key_Actual = Get_Registered_Key(Aux_Product_Name, PackageDefinition_RegistrationNameList, PackageDefinition_RegistrationExeptionList, False)
 
                 Registered_Version_Actual = Get_Registered_Version(Aux_Product_Name, PackageDefinition_RegistrationNameList, Registered_Key_Actual, True)
@@ -417,7 +418,7 @@ Partial Module LocalRoutines
 
                 Select Case UCase(PackageDefinition_RebootWarning)
                     Case UCase("Reboot required depending on versions")
-                        If Is_Empty(Registered_Version_Actual) Or Version_Level(Registered_Version_Actual, 1) = Version_Level(PackageDefinition_New_Version, 1) Then
+                        If Is_Empty(Registered_Version_Previous) Or Version_Level(Registered_Version_Previous, 1) = Version_Level(PackageDefinition_New_Version, 1) Then
                             Log_Message("Normal", "Upgraded within the same major version: No reboot required")
                         Else
                             Request_Computer_Shutdown("Upgraded from a older major version", "Restart")

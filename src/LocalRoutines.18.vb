@@ -27,10 +27,10 @@ Partial Module LocalRoutines
                 ElseIf InStr(File_Name_File_Version, UCase("RegistryUninstallStringFolder")) Then
                     Dim Uninstaller = Registry_Read(Aux_Registered_Key & "\UninstallString")
 
-                    ' Quotes are removed first so the dot search and the cut work on the bare
-                    ' path.
+                    ' Quotes are removed first so the ".EXE" search and the cut work on the bare
+                    ' path; a dot in a folder name does not end it.
                     Uninstaller = Replace(Uninstaller, """", "")
-                    Uninstaller = Left(Uninstaller, InStr(Uninstaller, ".") + 3)
+                    Uninstaller = Left(Uninstaller, InStr(UCase(Uninstaller), ".EXE") + 3)
                     Uninstaller = Path.GetDirectoryName(Uninstaller)
                     File_Name_File_Version = Replace(File_Name_File_Version, UCase("RegistryUninstallStringFolder"), UCase(Uninstaller) & "\")
 

@@ -115,10 +115,12 @@ Partial Module LocalRoutines
                 Log_Message("Normal", VLine3)
                 Log_Message("Normal", VLine2)
                 Log_Message("Normal", VLine1)
-                VLastTimeStamp = CDate(Left(VLine1, 16))
+                If IsDate(Left(VLine1, 16)) Then VLastTimeStamp = CDate(Left(VLine1, 16))
                 Log_Message("Normal", "Log timestamp: " & VLastTimeStamp)
                 Log_Indent("-")
-                If DateDiff("d", VLastTimeStamp, Now, vbSunday, vbFirstJan1) > 1 Then
+                If Not IsDate(VLastTimeStamp) Then
+                    Review_Synology_Data_Replicator_Sync = "No timestamp in log " & VLogFile
+                ElseIf DateDiff("d", VLastTimeStamp, Now, vbSunday, vbFirstJan1) > 1 Then
                     Review_Synology_Data_Replicator_Sync = "No recent activity: " & VLastTimeStamp
                 Else
                     Log_Message("Normal", "No problems found")

@@ -82,7 +82,7 @@ Partial Module LocalRoutines
                         Log_Message("Normal", "Empty previous log. Deleting it")
                         Delete_File(Aux_File)
                     End If
-                    Aux_PWD_Expiration_Days = DateDiff("d", Aux_FSO.GetFile(Aux_File).DateLastModified, Now())
+                    If File_Exists(Aux_File) Then Aux_PWD_Expiration_Days = DateDiff("d", Aux_FSO.GetFile(Aux_File).DateLastModified, Now())
                     Log_Message("Normal", "Domain Account control file creation date: " & Aux_File & " - " & Aux_PWD_Expiration_Days)
                     ' A saved answer older than 60 days is only logged as an error. The VPN prompt
                     ' below starts at 45 days.

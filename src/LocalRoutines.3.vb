@@ -65,7 +65,7 @@ Partial Module LocalRoutines
 
                         ' Removal leaves empty separators in the list, which Clean_List tidies
                         ' afterwards.
-                        License_BackupSource = Replace(License_BackupSource, Drive, "")
+                        License_BackupSource = Replace(";" & License_BackupSource & ";", ";" & Drive & ";", ";")
 
                     End If
 
@@ -177,7 +177,7 @@ Partial Module LocalRoutines
                         Log_Message("Normal", "Removing not reachable target: " & TargetPath)
                         ' The full item, including any suffix, is removed from Targets. The
                         ' leftover empty slots are cleaned next.
-                        Targets = Replace(Targets, CStr(Drive), "")
+                        Targets = Replace(";" & Targets & ";", ";" & CStr(Drive) & ";", ";")
 
                     End If
 

@@ -203,7 +203,7 @@ Partial Module LocalRoutines
       Try
 
         'Current configuration
-        Aux_DNS = Join([Object].DNSServerSearchOrder, ";")
+        If IsArray([Object].DNSServerSearchOrder) Then Aux_DNS = Join([Object].DNSServerSearchOrder, ";")
 
         'Process
         If Not GlobalRoutines.Is_On_List(Aux_DNS, New_DNS_Servers, "Match") Then

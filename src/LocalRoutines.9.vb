@@ -22,6 +22,7 @@ Partial Module LocalRoutines
 
         If IsArray(Installed_IE_Addons) Then
             Installed_Packages = Split_List(Join(Installed_Packages, ";|;") & ";|;" & Join(Installed_IE_Addons, ";|;"), ";|;")
+            ReDim Preserve Installed_Packages(UBound(Installed_Packages) + 1)
         End If
 
         'Search Uninstall registry keys: Current OS and Active User and current user

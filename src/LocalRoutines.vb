@@ -145,7 +145,7 @@ Partial Module LocalRoutines
             Log_Error_Message(Get_Text("You do not have enough rights to install") & " " & System_Name & ". " & Get_Text("Please log on with an administrator account"), 0, 0)
         End If
         Log_Indent("-")
-        Computer_Analysis()
+        If Local_Admin_Rights And Process_Name = "Install" Then Computer_Analysis()
         Log_Separator()
     End Sub
 

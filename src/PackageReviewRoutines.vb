@@ -440,7 +440,7 @@ Module PackageReviewRoutines
                     ' still counts.
                     If Found_Text_On_File(History_Log, "Endpoint Protection Full Scan - " & MonthName(Month(Now))) = 0 Then
                         Call Add_History_Log("System", "Scan: Endpoint Protection Full Scan - " & MonthName(Month(Now)))
-                        Call Launch_External_Command(Aux_Command_Line, " -Scan -1", False, False, False)
+                        Call Launch_External_Command(Aux_Command_Line, " -Scan -2", False, False, False)
                     Else
                         ' Outside the monthly run, scans start only on Tuesdays and Sundays.
                         If Now.DayOfWeek = DayOfWeek.Tuesday Or Now.DayOfWeek = DayOfWeek.Sunday Then
@@ -653,7 +653,7 @@ Module PackageReviewRoutines
                                         ' The product code is cut from the uninstall command
                                         ' between the first "{" and the first "}", inclusive.
                                         ' MsiExec.exe /X{ABC-1} gives {ABC-1}.
-                                        Aux_Definitions_Folder = Mid(Aux_Definitions_Folder, InStr(Aux_Definitions_Folder, "{"), 1000)
+                                        Aux_Definitions_Folder = Mid(Aux_Definitions_Folder, InStr(Aux_Definitions_Folder & "{", "{"), 1000)
                                         Aux_Definitions_Folder = Left(Aux_Definitions_Folder, InStr(Aux_Definitions_Folder, "}"))
                                         Aux_Path = "HKEY_LOCAL_MACHINE\" & Registry_Software_Current & "\Norton\" & Aux_Definitions_Folder & "\APPDATA"
                                         Aux_Definitions_Folder = Registry_Read(Aux_Path) & "\Definitions\VirusDefs"
@@ -661,7 +661,7 @@ Module PackageReviewRoutines
 
                                             Aux_Path = Aux_Registered_Key & "\UninstallString"
                                             Aux_Definitions_Folder = Registry_Read(Aux_Path)
-                                            Aux_Definitions_Folder = Mid(Aux_Definitions_Folder, InStr(Aux_Definitions_Folder, "{"), 1000)
+                                            Aux_Definitions_Folder = Mid(Aux_Definitions_Folder, InStr(Aux_Definitions_Folder & "{", "{"), 1000)
                                             Aux_Definitions_Folder = Left(Aux_Definitions_Folder, InStr(Aux_Definitions_Folder, "}"))
                                             Aux_Path = "HKEY_LOCAL_MACHINE\" & Registry_Software_32 & "\Norton\" & Aux_Definitions_Folder & "\APPDATA"
                                             Aux_Definitions_Folder = Registry_Read(Aux_Path) & "\Definitions\VirusDefs"
@@ -873,7 +873,7 @@ Module PackageReviewRoutines
                             Aux_Uninstall_Command = Aux_Uninstall_Command & " /s"
                         ElseIf InStr(Aux_Uninstall_Command, "Dropbox\Client") Then
                             Aux_Uninstall_Command = Aux_Uninstall_Command & " /s"
-                        ElseIf InStr(Aux_Uninstall_Command, "GOOGLE\CHROME") Then
+                        ElseIf InStr(UCase(Aux_Uninstall_Command), "GOOGLE\CHROME") Then
                             Aux_Uninstall_Command = Aux_Uninstall_Command & " --force-uninstall"
                         ElseIf InStr(UCase(Aux_Uninstall_Command), UCase("\Yahoo")) Then
                             If InStr(Aux_Uninstall_Command, "/S") = 0 And InStr(Aux_Uninstall_Command, "/s") = 0 Then Aux_Uninstall_Command = Aux_Uninstall_Command & " /S"
@@ -929,7 +929,7 @@ Module PackageReviewRoutines
                                 ' quotes it, and appends " t". Any other arguments are dropped.
                                 Aux_Uninstall_Command = Chr(34) & Left(Aux_Uninstall_Command, InStr(UCase(Aux_Uninstall_Command), ".EXE") + 3) & Chr(34) & " t"
                             ElseIf InStr(UCase(Aux_Uninstall_Command), UCase("Setup.exe /repair")) Then
-                                Aux_Uninstall_Command = Replace(Aux_Uninstall_Command, "/repair", "/uninstall /passive /norstart")
+                                Aux_Uninstall_Command = Replace(Aux_Uninstall_Command, "/repair", "/uninstall /passive /norestart")
                             ElseIf InStr(Aux_Uninstall_Command, ":\") = 0 Then
                                 Aux_Path = Aux_Key & "\InstallLocation"
                                 Aux_Display_Icon = Registry_Read(Aux_Path)

@@ -223,6 +223,158 @@ Public Class JobsTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub Full_Backup_Process_Keeps_A_Source_Whose_Name_Begins_With_A_Missing_One()
+        TestMachine.Prepare()
+        Dim Missing = Machine_Root & "\JobsTests\Data"
+        Dim Source = Machine_Root & "\JobsTests\Data2"
+        Dim Target = Machine_Root & "\JobsTests\Target"
+        Directory.CreateDirectory(Source)
+        Directory.CreateDirectory(Target)
+        File.WriteAllText(Path.Combine(Source, "Notes.txt"), "notes")
+        Dim Slot = Target & "\" & System_Name & "_Backups_" & Computer_Identifier(Computer_Name, Computer_Serial_Number) & "\D1\" & Source.Replace("/", "_").Replace("\", "_")
+        Dim Saved_Background_Session = Background_Session
+        Try
+            Is_Licensed = True
+            License_BackupSource = Missing & ";" & Source
+            License_BackupTarget = Target
+            License_BackupsToKeep = "1"
+            License_BackupAfterAction = ""
+            Process_Name = "FullBackup"
+            Requested_Function = "FullBackup"
+            Background_Session = False
+
+            Full_Backup_Process()
+
+            Assert.Contains("Adjusted sources: " & Source & vbCrLf, Current_Process_Log_Contents)
+            Assert.Equal("notes", File.ReadAllText(Path.Combine(Slot, "Notes.txt")))
+        Finally
+            Is_Licensed = False
+            License_BackupSource = ""
+            License_BackupTarget = ""
+            License_BackupsToKeep = ""
+            Background_Session = Saved_Background_Session
+            Directory.Delete(Path.Combine(Machine_Root, "JobsTests"), True)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub Initialize_Environment_Takes_The_Home_RoboCopy_Without_A_System_Copy()
+        TestMachine.Prepare()
+        Dim System_Copy = OS_System_Folder_Current & "\RoboCopy.EXE"
+        File.Move(System_Copy, System_Copy & ".Hidden")
+        Try
+            Initialize_Environment()
+            Assert.Equal(Home_Folder & "\RoboCopy.EXE", RoboCopy_Path)
+        Finally
+            File.Move(System_Copy & ".Hidden", System_Copy)
+            Initialize_Environment()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub Review_System_Opens_The_Temp_Folder_To_No_Other_Account()
+        TestMachine.Prepare()
+        Review_System("Update")
+        Assert.Contains("""" & Environment.ExpandEnvironmentVariables("%Temp%") & """ /E /C /T /G Administrators:F", Current_Process_Log_Contents)
+    End Sub
+
+    <Fact>
+    Public Sub Software_Inventory_Keeps_The_Last_Browser_Add_On()
+        TestMachine.Prepare()
+        Dim Package_Key = Registry_Uninstall_Current & "\jobstests_inventory"
+        Using Aux_Key = Registry.LocalMachine.CreateSubKey(Package_Key)
+            Aux_Key.SetValue("DisplayName", "Jobs Inventory Tool")
+            Aux_Key.SetValue("DisplayVersion", "1.0")
+        End Using
+        Dim Saved_Addons = Installed_IE_Addons
+        Try
+            Installed_IE_Addons = New Object() {"SoftInv:" & vbTab & "IEAddOn: Jobs Toolbar" & vbTab & "IEAddon" & vbTab & "HKEY_CURRENT_USER\X\{1}" & vbTab & "N/A" & vbTab & "False" & vbTab & "False", Nothing}
+            Software_Inventory(False)
+            Assert.Contains("IEAddOn: Jobs Toolbar", Installed_Packages_Contents)
+            Assert.Contains("Jobs Inventory Tool", Installed_Packages_Contents)
+        Finally
+            Installed_IE_Addons = Saved_Addons
+            Registry.LocalMachine.DeleteSubKeyTree(Package_Key, False)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub Package_Review_Process_Requests_A_Restart_After_A_Major_Upgrade()
+        TestMachine.Prepare()
+        Dim Uninstall_Folder = Environment.GetEnvironmentVariable("MONO_REGISTRY_PATH") & "/LocalMachine/" & Registry_Uninstall_Current.ToLower().Replace("\", "/")
+        Using Aux_Key = Registry.LocalMachine.CreateSubKey(Registry_Uninstall_Current & "\jobstests_suite_1")
+            Aux_Key.SetValue("DisplayName", "Jobs Suite")
+            Aux_Key.SetValue("DisplayVersion", "1.5")
+        End Using
+        ' The media the download step finds in Temp, and the installer: it replaces the old
+        ' registration by the new one (2.1), as another process.
+        File.WriteAllText(Temp_Folder & "\JobsSuite_Ver_2_0_0_0.EXE", "media")
+        Dim Installer = Home_Folder & "\JobsSuiteSetup.EXE"
+        File.WriteAllText(Installer, "#!/bin/sh" & vbLf &
+            "rm -r """ & Uninstall_Folder & "/jobstests_suite_1""" & vbLf &
+            "mkdir -p """ & Uninstall_Folder & "/jobstests_suite_2""" & vbLf &
+            "printf '<values>\n<value name=""DisplayName"" type=""string"">Jobs Suite</value>\n<value name=""DisplayVersion"" type=""string"">2.1</value>\n</values>\n' > """ & Uninstall_Folder & "/jobstests_suite_2/values.xml""" & vbLf)
+        Process.Start("chmod", "+x """ & Installer.Replace("\", "/") & """").WaitForExit()
+        Dim Saved_Definitions = Package_Definitions_Contents
+        Package_Definitions_Contents = "[Jobs Suite]" & vbCrLf & "Minimum_Version = 2.0" & vbCrLf & "Install_File = JobsSuite.EXE" & vbCrLf &
+                                       "Install_Command = Home_Folder\JobsSuiteSetup.EXE" & vbCrLf & "Reboot_Warning = Reboot required depending on versions" & vbCrLf
+        Try
+            Is_Licensed = True
+            Shutdown_Request = ""
+            Package_Review_Process("Jobs Suite")
+            Assert.Contains("Jobs Suite " & Get_Text("Installed version") & ": 2.1.0.0", Current_Process_Log_Contents)
+            Assert.Equal("Restart", Shutdown_Request)
+        Finally
+            Is_Licensed = False
+            Shutdown_Request = ""
+            Package_Definitions_Contents = Saved_Definitions
+            ' The list of subkeys is read afresh; the values of a key read once are cached.
+            For Each Name In {"jobstests_suite_1", "jobstests_suite_2"}
+                If Registry.LocalMachine.OpenSubKey(Registry_Uninstall_Current).GetSubKeyNames().Contains(Name) Then Registry.LocalMachine.DeleteSubKeyTree(Registry_Uninstall_Current & "\" & Name)
+            Next
+            File.Delete(Installer)
+            File.Delete(Media_Cache_Folder & "\JobsSuite_Ver_2_0_0_0.EXE")
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub Post_Verification_Tasks_Go_On_With_An_Antivirus_Uninstall_String_Without_Product_Code()
+        TestMachine.Prepare()
+        Dim Package_Key = Registry_Uninstall_Current & "\jobstests_norton"
+        Using Aux_Key = Registry.LocalMachine.CreateSubKey(Package_Key)
+            Aux_Key.SetValue("DisplayName", "Norton AntiVirus")
+            Aux_Key.SetValue("DisplayVersion", "22.1")
+            Aux_Key.SetValue("UninstallString", """C:\Program Files\Norton\Uninstall.exe"" /S")
+        End Using
+        Try
+            Post_Verification_Tasks("Norton Antivirus", "", "", "22.1", "22.1", False, "HKEY_LOCAL_MACHINE\" & Package_Key, False)
+            Assert.Contains("Can not find virus definitions folder", Current_Process_Log_Contents)
+        Finally
+            Registry.LocalMachine.DeleteSubKeyTree(Package_Key, False)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub Standard_Single_Uninstall_Makes_A_Browser_Uninstall_Silent()
+        TestMachine.Prepare()
+        Dim Package_Key = Registry_Uninstall_Current & "\jobstests_browser"
+        Dim Setup = Machine_Root & "\Program Files\Google\Chrome\Application\setup.exe"
+        Using Aux_Key = Registry.LocalMachine.CreateSubKey(Package_Key)
+            Aux_Key.SetValue("DisplayName", "Jobs Browser")
+            Aux_Key.SetValue("DisplayVersion", "120.0")
+            Aux_Key.SetValue("UninstallString", """" & Setup & """ --uninstall")
+        End Using
+        Try
+            Is_Licensed = True
+            Standard_Single_Uninstall("Jobs Browser", "HKEY_LOCAL_MACHINE\" & Package_Key, "")
+            Assert.Contains("Adjusted uninstall command: """ & Setup & """ --uninstall --force-uninstall", Current_Process_Log_Contents)
+        Finally
+            Is_Licensed = False
+            Registry.LocalMachine.DeleteSubKeyTree(Package_Key, False)
+        End Try
+    End Sub
+
     ' Starts the built program as users start it (stubs/start) on the test's machine, as the given
     ' computer and user.
     Private Shared Function Start_Program(Aux_Function As String, Aux_Computer As String, Aux_User As String) As Process

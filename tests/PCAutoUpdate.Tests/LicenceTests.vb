@@ -47,8 +47,13 @@ Public Class LicenceTests
     <Fact>
     Public Sub Process_Definition_File_Refuses_Text_Not_Starting_With_A_Section()
         TestMachine.Prepare()
+        Dim Text = "[Notepad Plus]" & vbCrLf & "Install_File = NotepadPlus.EXE"
+        IO.File.WriteAllText(Home_Folder & "\" & Definitions, Encrypt_String(Text), System.Text.Encoding.Unicode)
         IO.File.WriteAllText(Temp_Folder & "\" & Definitions, "<html>Not found</html>")
-        Assert.Equal("", Read_Definitions().Contents)
+        Dim Read = Read_Definitions()
+        Assert.Equal("", Read.Contents)
+        ' The definitions stored in Home are kept.
+        Assert.Equal(Text, Decrypt_String(Read.Stored))
     End Sub
 
     ' Runs Process_Definition_File on the test's definition file, notes what it leaves in Home
