@@ -67,6 +67,8 @@ Public Class JobsTests
         ' The settings as users write them, "C:\Data" (the machine root is "C:").
         Dim Source = Machine_Root & "\JobsTests\Source"
         Dim Target = Machine_Root & "\JobsTests\Target"
+        ' A missing source whose name begins Source's is dropped alone.
+        Dim Missing = Machine_Root & "\JobsTests\Sour"
         Directory.CreateDirectory(Path.Combine(Source, "Letters"))
         Directory.CreateDirectory(Target)
         File.WriteAllText(Path.Combine(Source, "Notes.txt"), New String("n"c, 2048))
@@ -77,7 +79,7 @@ Public Class JobsTests
             ' The licensed state Process_License leaves, with the licence's backup settings; the
             ' backup a user starts from the menu.
             Is_Licensed = True
-            License_BackupSource = Source
+            License_BackupSource = Missing & ";" & Source
             License_BackupTarget = Target
             License_BackupsToKeep = "1"
             License_BackupAfterAction = ""
@@ -87,6 +89,7 @@ Public Class JobsTests
 
             Full_Backup_Process()
 
+            Assert.Contains("Adjusted sources: " & Source & vbCrLf, Current_Process_Log_Contents)
             Assert.Equal(New String("n"c, 2048), File.ReadAllText(Path.Combine(Slot, "Notes.txt")))
             Assert.Equal(New String("l"c, 1024), File.ReadAllText(Path.Combine(Slot, "Letters", "Letter.txt")))
             ' RoboCopy's log is read: its size reaches the process log and the history.
@@ -220,41 +223,6 @@ Public Class JobsTests
             Is_Licensed = False
             If Listed() Then Registry.LocalMachine.DeleteSubKeyTree(Package_Key)
             Directory.Delete(Folder, True)
-        End Try
-    End Sub
-
-    <Fact>
-    Public Sub Full_Backup_Process_Keeps_A_Source_Whose_Name_Begins_With_A_Missing_One()
-        TestMachine.Prepare()
-        Dim Missing = Machine_Root & "\JobsTests\Data"
-        Dim Source = Machine_Root & "\JobsTests\Data2"
-        Dim Target = Machine_Root & "\JobsTests\Target"
-        Directory.CreateDirectory(Source)
-        Directory.CreateDirectory(Target)
-        File.WriteAllText(Path.Combine(Source, "Notes.txt"), "notes")
-        Dim Slot = Target & "\" & System_Name & "_Backups_" & Computer_Identifier(Computer_Name, Computer_Serial_Number) & "\D1\" & Source.Replace("/", "_").Replace("\", "_")
-        Dim Saved_Background_Session = Background_Session
-        Try
-            Is_Licensed = True
-            License_BackupSource = Missing & ";" & Source
-            License_BackupTarget = Target
-            License_BackupsToKeep = "1"
-            License_BackupAfterAction = ""
-            Process_Name = "FullBackup"
-            Requested_Function = "FullBackup"
-            Background_Session = False
-
-            Full_Backup_Process()
-
-            Assert.Contains("Adjusted sources: " & Source & vbCrLf, Current_Process_Log_Contents)
-            Assert.Equal("notes", File.ReadAllText(Path.Combine(Slot, "Notes.txt")))
-        Finally
-            Is_Licensed = False
-            License_BackupSource = ""
-            License_BackupTarget = ""
-            License_BackupsToKeep = ""
-            Background_Session = Saved_Background_Session
-            Directory.Delete(Path.Combine(Machine_Root, "JobsTests"), True)
         End Try
     End Sub
 
