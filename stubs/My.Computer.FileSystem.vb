@@ -1,5 +1,5 @@
-' Stand-in for My.Computer.FileSystem: the members the program calls (GlobalRoutines.23.vb and
-' GlobalRoutines.24.vb). This machine's VB runtime fails CopyFile and DeleteFile with UI options
+' Stand-in for My.Computer.FileSystem: the members the program calls (GlobalRoutines.FileDeletion.vb and
+' GlobalRoutines.FileOperations.vb). This machine's VB runtime fails CopyFile and DeleteFile with UI options
 ' (DirectoryNotFoundException), so those two work on System.IO; the others are handed on to the
 ' runtime's Microsoft.VisualBasic.FileIO.FileSystem.
 

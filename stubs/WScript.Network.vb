@@ -1,5 +1,5 @@
 ' Stand-in for the Windows COM object WScript.Network (CreateObject in GlobalRoutines.vb): the
-' user's domain, and the printer connections of GlobalRoutines.25.vb.
+' user's domain, and the printer connections of GlobalRoutines.Registry.vb.
 
 <System.Runtime.InteropServices.ProgId("WScript.Network")>
 Public Class Aux_WScript_Network

@@ -1,4 +1,4 @@
-' Stand-in for the Windows COM object WScript.Shell (CreateObject in GlobalRoutines.13.vb):
+' Stand-in for the Windows COM object WScript.Shell (CreateObject in GlobalRoutines.ShortcutsAndForm.vb):
 ' CreateShortcut, the only member the program calls. A shortcut's Save writes a small text file
 ' at the shortcut's path that records its fields; there are no .LNK files here.
 
