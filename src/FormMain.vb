@@ -55,7 +55,7 @@ Public Class FormMain
         NotifyIcon.Visible = True
     End Sub
 
-    Private Sub Timer1_Tick(sender As Object, e As EventArgs) Handles BlinkLicenseTimer.Tick
+    Private Sub BlinkLicenseTimer_Tick(sender As Object, e As EventArgs) Handles BlinkLicenseTimer.Tick
         ' Each 500 ms tick flips visibility and the colour changes only when the label reappears,
         ' so it shows red and normal in turn, a full cycle every 2 s.
         Header_License.Visible = Not Header_License.Visible

@@ -1,6 +1,6 @@
 Public Class FormMultiPurposeReport
 
-    Private Sub Timer_Tick(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles TimerTimeOut.Tick
+    Private Sub TimerTimeOut_Tick(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles TimerTimeOut.Tick
         ' A timeout closes without setting the response, so the caller's preset value stands.
         Log_Message("Hidden", "Timeout")
         Me.Close()
@@ -25,7 +25,7 @@ Public Class FormMultiPurposeReport
         Me.Close()
     End Sub
 
-    Private Sub MultiPurposeReportForm_FormClosed(ByVal sender As Object, ByVal e As System.Windows.Forms.FormClosedEventArgs) Handles MyBase.FormClosed
+    Private Sub FormMultiPurposeReport_FormClosed(ByVal sender As Object, ByVal e As System.Windows.Forms.FormClosedEventArgs) Handles MyBase.FormClosed
         ' The case-insensitive window title picks what happens on close, so titles must match
         ' these strings exactly.
         Select Case UCase(Me.Text)

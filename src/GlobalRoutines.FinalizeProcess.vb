@@ -7,7 +7,7 @@ Imports System.Reflection
 
 Partial Module GlobalRoutines
 
-'US4.6------------------------------------------------------------------------------------------------
+'------------------------------------------------------------------------------------------------
 	Public Sub Finalize_Process()
 
 		Initialize_ProgressBar(Get_Text("Final Tasks"))
@@ -154,7 +154,7 @@ Partial Module GlobalRoutines
 
 	End Sub
 
-'US10.4------------------------------------------------------------------------------------------------
+'------------------------------------------------------------------------------------------------
 	Public Function Version_Level(ByVal Aux_Version, ByVal Aux_Level)
 
 		Dim Aux_Array : Aux_Array = Version_Parts(Aux_Version)
@@ -171,7 +171,7 @@ Partial Module GlobalRoutines
 
 	End Function
 
-'US11.2.2------------------------------------------------------------------------------------------------
+'------------------------------------------------------------------------------------------------
 	Public Function Is_On_List(ByVal Aux_List As String, ByVal Aux_Value As String, ByVal Aux_Mode As String)
 
 		' The comparison ignores case, and the value is trimmed.

@@ -3,7 +3,6 @@ Imports System.Threading
 
 Partial Module GlobalRoutines
 
-    '   '   Public
     Public Function Is_Lower_Version(ByVal Aux_Value_1 As Object, ByVal Aux_Value_2 As Object) As Object
 
         '   If the given -Aux_Value_1- is lower than -Aux_Value_2-, then the function will return true.
@@ -194,8 +193,6 @@ Partial Module GlobalRoutines
         System.Windows.Forms.Application.DoEvents()
 
     End Sub
-
-    '   Time_Stamp
 
     Public Sub Log_Separator()
 
