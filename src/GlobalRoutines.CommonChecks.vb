@@ -166,8 +166,8 @@ Partial Module GlobalRoutines
         Log_Indent("+")
         Try
             Is_Local_Administrator = False
-            ' &H80000002 is HKEY_LOCAL_MACHINE. 65536 is the DELETE access right.
-            Aux_Registry.CheckAccess(&H80000002, "SYSTEM\CurrentControlSet", 65536, Is_Local_Administrator)
+            ' 65536 is the DELETE access right.
+            Aux_Registry.CheckAccess(HKEY_LOCAL_MACHINE, "SYSTEM\CurrentControlSet", 65536, Is_Local_Administrator)
             Dim Aux_Error, Aux_Not_Is_Local_Administrator
             Aux_Error = Err.Number <> 0
             Aux_Not_Is_Local_Administrator = Not Is_Local_Administrator

@@ -180,7 +180,7 @@ Partial Module GlobalRoutines
             Dim Aux_Location_Stream As System.IO.Stream
 
             'Choose location page by weekday (Mon, Wed, Fri)
-            If VB.Weekday(Date.Now) = 2 Or VB.Weekday(Date.Now) = 4 Or VB.Weekday(Date.Now) = 6 Then
+            If VB.Weekday(Date.Now) = vbMonday Or VB.Weekday(Date.Now) = vbWednesday Or VB.Weekday(Date.Now) = vbFriday Then
                 Aux_Location_Stream = Aux_Client.OpenRead("http://ipinfodb.com/ip_locator.php")
             Else
                 Aux_Location_Stream = Aux_Client.OpenRead("http://ipinfodb.com/my_ip_location.php")

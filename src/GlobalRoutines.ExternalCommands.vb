@@ -189,17 +189,17 @@ Partial Module GlobalRoutines
 
                 ' Anything under 1 MB is shown in Kb, e.g. 512 gives "0.5 Kb" and 1572864 gives
                 ' "1.5 Mb".
-                If Aux_Size < 1024 ^ 2 Then
-                    Format_Size = Math.Round((Aux_Size / 1024), 1) & " Kb"
+                If Aux_Size < Aux_Mb Then
+                    Format_Size = Math.Round((Aux_Size / Aux_Kb), 1) & " Kb"
 
-                ElseIf Aux_Size < 1024 ^ 3 Then '1073741824
-                    Format_Size = Math.Round(Aux_Size / 1024 ^ 2, 1) & " Mb"
+                ElseIf Aux_Size < Aux_Gb Then
+                    Format_Size = Math.Round(Aux_Size / Aux_Mb, 1) & " Mb"
 
-                ElseIf Aux_Size < 1024 ^ 4 Then '1,099,511,627,776
-                    Format_Size = Math.Round(Aux_Size / 1024 ^ 3, 1) & " Gb"
+                ElseIf Aux_Size < Aux_Tb Then
+                    Format_Size = Math.Round(Aux_Size / Aux_Gb, 1) & " Gb"
 
                 Else
-                    Format_Size = Math.Round(Aux_Size / 1024 ^ 4, 1) & " Tb"
+                    Format_Size = Math.Round(Aux_Size / Aux_Tb, 1) & " Tb"
 
                 End If
 
@@ -223,16 +223,16 @@ Partial Module GlobalRoutines
             If InStr(Aux_Size, "Kb") Then
                 ' This inverts Format_Size only to one decimal, e.g. "1.5 Mb" gives 1572864; an
                 ' unknown unit gives 0.
-                Size_Bytes = CDbl(Replace(Aux_Size, " Kb", "")) * 1024
+                Size_Bytes = CDbl(Replace(Aux_Size, " Kb", "")) * Aux_Kb
 
             ElseIf InStr(Aux_Size, "Mb") Then
-                Size_Bytes = CDbl(Replace(Aux_Size, " Mb", "")) * 1024 ^ 2 '1048576
+                Size_Bytes = CDbl(Replace(Aux_Size, " Mb", "")) * Aux_Mb
 
             ElseIf InStr(Aux_Size, "Gb") Then
-                Size_Bytes = CDbl(Replace(Aux_Size, " Gb", "")) * 1024 ^ 3 '1073741824
+                Size_Bytes = CDbl(Replace(Aux_Size, " Gb", "")) * Aux_Gb
 
             ElseIf InStr(Aux_Size, "Tb") Then
-                Size_Bytes = CDbl(Replace(Aux_Size, " Tb", "")) * 1024 ^ 4 '1,099,511,627,776
+                Size_Bytes = CDbl(Replace(Aux_Size, " Tb", "")) * Aux_Tb
 
             Else
                 Size_Bytes = 0

@@ -197,11 +197,11 @@ Partial Module GlobalRoutines
 		Dim Aux_ValueName
 		Dim Aux_Value_Root_Key_Code
 		If UCase(Aux_Value_Root_Key) = "HKEY_LOCAL_MACHINE" Then
-			' Only HKEY_LOCAL_MACHINE maps to &H80000002; every other root falls through to
-			' &H80000001.
-			Aux_Value_Root_Key_Code = &H80000002
+			' Only HKEY_LOCAL_MACHINE maps to its handle; every other root falls through to
+			' HKEY_CURRENT_USER.
+			Aux_Value_Root_Key_Code = HKEY_LOCAL_MACHINE
 		Else
-			Aux_Value_Root_Key_Code = &H80000001
+			Aux_Value_Root_Key_Code = HKEY_CURRENT_USER
 		End If
 		Aux_ValueName = Last_Part(Aux_Value_Path, "\")
 		' Example: "HKEY_LOCAL_MACHINE\Software\X\Val" starts at position 18 + 2 = 20, giving
@@ -222,9 +222,9 @@ Partial Module GlobalRoutines
 		Dim Aux_SubKeyName
 		Dim Aux_Value_Root_Key_Code
 		If UCase(Aux_Value_Root_Key) = "HKEY_LOCAL_MACHINE" Then
-			Aux_Value_Root_Key_Code = &H80000002
+			Aux_Value_Root_Key_Code = HKEY_LOCAL_MACHINE
 		Else
-			Aux_Value_Root_Key_Code = &H80000001
+			Aux_Value_Root_Key_Code = HKEY_CURRENT_USER
 		End If
 		Aux_Value_SubKey = Mid(Aux_Key_Path, Len(Aux_Value_Root_Key) + 2, 5000)
 		' Values and subkeys are removed recursively first, so the key is empty when DeleteKey

@@ -119,9 +119,9 @@ Partial Module GlobalRoutines
 		If Not Is_Empty(Process_Log_Handler) Then
 			Advance_ProgressBar(5)
 			Log_Separator()
-			Process_Log_Handler.Write(Chr(13) & Chr(10))
-			Process_Log_Handler.Write(Chr(13) & Chr(10))
-			Process_Log_Handler.Write(Chr(13) & Chr(10))
+			Process_Log_Handler.Write(vbCrLf)
+			Process_Log_Handler.Write(vbCrLf)
+			Process_Log_Handler.Write(vbCrLf)
 			Process_Log_Handler.Close()
 			Process_Log_Handler = Nothing
 		End If

@@ -9,9 +9,9 @@ Partial Module GlobalRoutines
         ' Only these two hive names are mapped, to their standard numeric hive handles. Any other
         ' root is passed through unchanged.
         If Aux_Key_Root = "HKEY_CURRENT_USER" Then
-            Aux_Root = &H80000001
+            Aux_Root = HKEY_CURRENT_USER
         ElseIf Aux_Key_Root = "HKEY_LOCAL_MACHINE" Then
-            Aux_Root = &H80000002
+            Aux_Root = HKEY_LOCAL_MACHINE
         End If
 
         Try

@@ -147,6 +147,6 @@ Module GlobalVariables
     Public Const HKEY_LOCAL_MACHINE As Integer = -2147483646
     Public Const HKEY_USERS As Integer = -2147483645
     Public Const HKEY_CLASSES_ROOT As Integer = -2147483648
-    Public Const HKEY_CURRENT_CONFIGURATION As Integer = -2147483643
+    Public Const HKEY_CURRENT_CONFIG As Integer = -2147483643
 
 End Module

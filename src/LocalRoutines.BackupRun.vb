@@ -160,12 +160,11 @@ Partial Module LocalRoutines
                 Log_Message("Debug", "Aux_Size: " & Aux_Size)
                 Log_Message("Debug", "Aux_Size_Unit: " & Aux_Size_Unit)
                 ' Unit letters are lowercase. A value with no unit letter is left as plain bytes.
-                ' The L suffix keeps the product in Long, because 1024^4 overflows Integer. For
-                ' example "1.5 g" gives 1.5 * 1073741824 = 1610612736.
-                If Aux_Size_Unit = "t" Then Aux_Size = Aux_Size * (1024L * 1024 * 1024 * 1024) Else _
-                   If Aux_Size_Unit = "g" Then Aux_Size = Aux_Size * (1024L * 1024 * 1024) Else _
-                   If Aux_Size_Unit = "m" Then Aux_Size = Aux_Size * (1024L * 1024) Else _
-                   If Aux_Size_Unit = "k" Then Aux_Size = Aux_Size * 1024L
+                ' For example "1.5 g" gives 1.5 * 1073741824 = 1610612736.
+                If Aux_Size_Unit = "t" Then Aux_Size = Aux_Size * Aux_Tb Else _
+                   If Aux_Size_Unit = "g" Then Aux_Size = Aux_Size * Aux_Gb Else _
+                   If Aux_Size_Unit = "m" Then Aux_Size = Aux_Size * Aux_Mb Else _
+                   If Aux_Size_Unit = "k" Then Aux_Size = Aux_Size * Aux_Kb
             Catch
                 ' Any parse failure, such as a value with no unit so index 1 does not exist,
                 ' counts as 0 bytes. The source still counts as successful.

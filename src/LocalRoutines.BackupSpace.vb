@@ -106,7 +106,7 @@ Partial Module LocalRoutines
 
             If Aux_Size_Total = "" Then
                 'If not available either, we assume 1 Gb
-                Aux_Size_Total = 1073741824
+                Aux_Size_Total = Aux_Gb
             Else
                 'A successful backup has been found
                 'So we get that size

@@ -265,11 +265,11 @@ Partial Module LocalRoutines
 
                     ' Workstations always run the action. Servers run it only in an interactive
                     ' session, on a Sunday, or when the action is DailyRestart.
-                    If Not Is_Server() Or (Is_Server() And Background_Session = False) Or (Is_Server() And Weekday(Now, vbSunday) = 1) Or UCase(License_BackupAfterAction) = UCase("DailyRestart") Then
+                    If Not Is_Server() Or (Is_Server() And Background_Session = False) Or (Is_Server() And Weekday(Now, vbSunday) = vbSunday) Or UCase(License_BackupAfterAction) = UCase("DailyRestart") Then
 
                         Log_Message("Normal", "Is Server: " & Is_Server())
                         Log_Message("Normal", "Background Session: " + CStr(Background_Session))
-                        Log_Message("Normal", "Is Sunday: " + CStr(Weekday(Now, vbSunday) = 1))
+                        Log_Message("Normal", "Is Sunday: " + CStr(Weekday(Now, vbSunday) = vbSunday))
 
                         Request_Computer_Shutdown("After backup actions", License_BackupAfterAction)
 

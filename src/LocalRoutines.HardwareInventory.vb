@@ -42,7 +42,7 @@ Partial Module LocalRoutines
 
             ' 1073741824 bytes is 1 GiB and the cleanup threshold above is 3 GiB, so a drive
             ' between those sizes is cleaned but not reported as low.
-            If intOSFreeSpace <= 1073741824 Then
+            If intOSFreeSpace <= Aux_Gb Then
                 ' intCalcSpaceUsed holds the percentage free, not used: 20 GB free of 100 GB gives
                 ' 20.
                 strSpace = Get_Text("Low on disk") & ". " & Get_Text("Amount of free space on") & " " & Aux_FSO.GetDriveName(OS_Folder) & " " & Get_Text("is low") & ": " & intCalcSpaceUsed & "% (" & Format_Size(intOSFreeSpace) & " of " & Format_Size(intOSSize) & ")"

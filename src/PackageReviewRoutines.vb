@@ -472,7 +472,7 @@ Module PackageReviewRoutines
                             Try
                                 ' A preferences file over 10 MB (10,485,760 bytes) is deleted
                                 ' rather than rewritten, so the check below skips that profile.
-                                If Aux_FSO.GetFile(Aux_SubFolder.Path & "\Prefs.js").Size > 10 * 1024 * 1024 Then Delete_File(Aux_SubFolder.Path & "\Prefs.js")
+                                If Aux_FSO.GetFile(Aux_SubFolder.Path & "\Prefs.js").Size > 10 * Aux_Mb Then Delete_File(Aux_SubFolder.Path & "\Prefs.js")
                             Catch
                             End Try
                         End If
@@ -995,7 +995,7 @@ Module PackageReviewRoutines
                         ' wildcard deletes below remove what remains.
                         For Each Aux_Item In Aux_FSO.GetFolder(OS_System_Folder_32 & "\Macromed\Flash").Files
                             If UCase(IO.Path.GetExtension(Aux_Item.Name)) = ".OCX" Then Call Launch_External_Command(OS_RegSvr32_Path, " /u /s """ & Aux_Item.Path & """", True, True, False)
-                            Call Set_Attributes(Aux_Item.Path, 0)
+                            Call Set_Attributes(Aux_Item.Path, vbNormal)
                             Call Delete_File(Aux_Item.Path)
                         Next
                     Catch

@@ -101,9 +101,9 @@ Public Class StdRegProv
 
     Private Function Hive(ByVal Aux_Hive) As Microsoft.Win32.RegistryKey
         Select Case CInt(Aux_Hive)
-            Case &H80000001
+            Case HKEY_CURRENT_USER
                 Return Microsoft.Win32.Registry.CurrentUser
-            Case &H80000002
+            Case HKEY_LOCAL_MACHINE
                 Return Microsoft.Win32.Registry.LocalMachine
         End Select
         Throw New ArgumentException("Unknown hive: " & Aux_Hive)
