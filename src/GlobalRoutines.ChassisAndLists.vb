@@ -181,7 +181,6 @@ Partial Module GlobalRoutines
         If Registry_Read(Aux_Reg_Path) <> License_AdminGroup Then
             Dim Aux_Type As String = "Normal"
             Dim Aux_Text As String = "Detected change in Admingroup. From "
-            Aux_Reg_Path = "HKEY_LOCAL_MACHINE\" & Registry_Uninstall_32 & "\" & System_Name & "\AdminGroup"
             ' The old value is read for the log before it is overwritten, so this must come before
             ' the write.
             Log_Message(Aux_Type, Aux_Text & Registry_Read(Aux_Reg_Path) & " To " & License_AdminGroup)

@@ -87,7 +87,6 @@ Partial Module GlobalRoutines
     End Function
     Public Sub Set_NotifyIcon_Text(ByVal Aux_Section, ByVal Aux_Progress)
         Dim Aux_Message
-        Aux_Message = ""
         Aux_Message = (Application_Name & " by " & Legal_Corporation & vbCrLf & License_SystemFlavor & " - ") & System_Version
         If Aux_Section <> "" Then
             Aux_Message = Aux_Message & vbCrLf & Aux_Section
@@ -168,12 +167,9 @@ Partial Module GlobalRoutines
             Is_Local_Administrator = False
             ' 65536 is the DELETE access right.
             Aux_Registry.CheckAccess(HKEY_LOCAL_MACHINE, "SYSTEM\CurrentControlSet", 65536, Is_Local_Administrator)
-            Dim Aux_Error, Aux_Not_Is_Local_Administrator
-            Aux_Error = Err.Number <> 0
-            Aux_Not_Is_Local_Administrator = Not Is_Local_Administrator
             ' Group membership is checked as a fallback on an error, or when the check fails on
             ' 2008 R2.
-            If Aux_Error Or (Aux_Not_Is_Local_Administrator And InStr(UCase(OS_Version), UCase("2008 R2")) <> 0) Then
+            If Err.Number <> 0 Or (Not Is_Local_Administrator And InStr(UCase(OS_Version), UCase("2008 R2")) <> 0) Then
                 ' S-1-5-32-544 is the well-known SID of the built-in Administrators group.
                 Is_Local_Administrator = Is_Group_Member(Computer_Name & "/" & Local_Account_Name("Administrators", "S-1-5-32-544"), User_Domain & "/" & User_Name)
             End If

@@ -5,7 +5,6 @@ Imports Microsoft.VisualBasic.Devices
 Imports System.Security.Cryptography
 Imports System
 Imports System.Runtime.InteropServices
-Imports VB6 = Microsoft.VisualBasic.Compatibility
 Imports System.IO
 Imports System.Drawing
 Imports System.Text.Encoding
@@ -20,7 +19,6 @@ Imports System.Diagnostics
 Imports Microsoft.VisualBasic.CallType
 Imports Microsoft.VisualBasic.ErrObject
 Imports Microsoft.VisualBasic.FileIO
-Imports ADODB
 Imports System.Management
 Imports System.Net.NetworkInformation
 
@@ -58,7 +56,6 @@ Partial Module GlobalRoutines
     ''' turns its filter off, and exclude wins over include.
     ''' </summary>
     Public Sub Delete_Older_Files(ByVal Aux_Folder_Path, ByVal Aux_Include_String, ByVal Aux_Exclude_String, ByVal Aux_Days_to_Save)
-        'Delete_Old_Files - F:\Temp\test4\ - EO_25MB_FILE_5_Days_90.bin - *txt; * - *txt - 1
 
         Log_Message("Normal", "Delete_older_Files - " & Aux_Folder_Path & " - " & Aux_Include_String & " - " & Aux_Exclude_String & " - " & Aux_Days_to_Save)
         ' The closing Log_Indent("-") runs on every path, including the missing-folder and error
@@ -80,7 +77,6 @@ Partial Module GlobalRoutines
 
                 'Loop through all files, check date
                 For Each Aux_Object In GlobalVariables.Aux_FSO.GetFolder(Aux_Folder_Path).Files
-                    Aux_Delete_Status = False
                     ' Only files last modified more than Aux_Days_to_Save days ago qualify. For
                     ' example, with 1 the cutoff is the same time yesterday, and with 0 it is now.
                     Aux_Delete_Status = Aux_Object.DateLastModified < Aux_Compare_Date
@@ -204,7 +200,6 @@ Partial Module GlobalRoutines
             Aux_File_Contents = Replace(Aux_File_Contents, "</STRONG>", "")
 
             Aux_File_Contents = Replace(Aux_File_Contents, "</LI>", "")
-            Aux_File_Contents = Replace(Aux_File_Contents, "", "")
 
             'IP address
             'State/Province
@@ -239,13 +234,7 @@ Partial Module GlobalRoutines
     ''' does not abort the caller.
     ''' </summary>
     Function Get_Value_From_Location_Stream(ByVal Aux_File_Contents, ByVal Aux_Value)
-        Dim Aux_Ini_File As String
-        Dim Aux_Ini_Path As Object
-
-        Get_Value_From_Location_Stream = ""
-        Aux_Ini_Path = Aux_File_Contents
-        Aux_Ini_File = ""
-        Get_Value_From_Location_Stream = Get_INI_Value(Aux_Ini_Path, Aux_Ini_File, UCase(Aux_Value), " :")
+        Get_Value_From_Location_Stream = Get_INI_Value(Aux_File_Contents, "", UCase(Aux_Value), " :")
 
         'Remove additional data
         If InStr(Get_Value_From_Location_Stream, "<") <> 0 Then

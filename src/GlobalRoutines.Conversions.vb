@@ -130,8 +130,8 @@ Partial Module GlobalRoutines
         If Is_Empty(Aux_Date) Then Aux_Date = ""
 
         ' Anything after the first space, such as a time part, is dropped.
-        If InStr(Aux_Date, " ") <> 0 Then Aux_Date = Trim(CStr(Strings.Left(Aux_Date, InStr(Aux_Date, " ") - 1)))
-        If InStr(Aux_Date, "-") <> 0 Then Aux_Date = Trim(CStr(Strings.Left(Aux_Date, InStr(Aux_Date, "-") - 1)))
+        If InStr(Aux_Date, " ") <> 0 Then Aux_Date = Trim(Strings.Left(Aux_Date, InStr(Aux_Date, " ") - 1))
+        If InStr(Aux_Date, "-") <> 0 Then Aux_Date = Trim(Strings.Left(Aux_Date, InStr(Aux_Date, "-") - 1))
 
         Log_Message("Debug", "Convert_To_Local_Date: " & Aux_Date)
 
@@ -183,7 +183,6 @@ Partial Module GlobalRoutines
 
         Aux_Result = Aux_Date
         If IsDate(Aux_Date) Then
-            Aux_Date = CDate(Aux_Date)
             Aux_Year = Aux_Date.Year
             Aux_Month = Aux_Date.Month
             Aux_Day = Aux_Date.Day
@@ -207,7 +206,7 @@ Partial Module GlobalRoutines
         Else
             ' Only the input is upper-cased, so True_String must be upper case for any match. Any
             ' value that contains it anywhere counts as true.
-            Aux_Result = (InStr(UCase(Aux_Value.ToString), True_String) <> 0)
+            Aux_Result = (InStr(UCase(Aux_Value), True_String) <> 0)
         End If
 
         Convert_To_Boolean = Aux_Result
@@ -247,7 +246,6 @@ Partial Module GlobalRoutines
         Dim Aux_Result As Object = Nothing
 
         Try
-            Aux_Result = Aux_Value
             Aux_Result = CLng(Aux_Value)
         Catch
             Aux_Result = Aux_Value

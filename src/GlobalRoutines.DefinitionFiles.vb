@@ -25,8 +25,6 @@ Partial Module GlobalRoutines
 
     Public Function Get_INI_Value(Aux_Contents, Aux_Section, Aux_Key, Aux_Separator)
         Dim Aux_Result
-        Dim Aux_PosIni, Aux_PosFin
-        Dim Aux_Line_Separator
 
         Aux_Result = ""
         'Get section contents
@@ -81,9 +79,7 @@ Partial Module GlobalRoutines
 
     Public Function Local_Account_Name(Aux_Local_Account_English_Name, Aux_Local_Account_SID)
         Dim Aux_Active_Account_Name = ""
-        Dim Global_Instance
         Dim Objeto_Usuario_Grupo
-        Dim Aux_Result = ""
         Dim Aux_Safe_SID
 
         Log_Message("Debug", "Local_Account_Name: " & Aux_Local_Account_English_Name & " - " & Aux_Local_Account_SID)

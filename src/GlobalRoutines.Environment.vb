@@ -95,7 +95,6 @@ Partial Module GlobalRoutines
 
             Reg_Key = "HKEY_LOCAL_MACHINE\SOFTWARE\Microsoft\Windows\CurrentVersion\ProgramFilesDir"
             Program_Files_32 = Registry_Read(Reg_Key)
-            Reg_Key = "HKEY_LOCAL_MACHINE\SOFTWARE\Microsoft\Windows\CurrentVersion\ProgramFilesDir"
             Program_Files_64 = Registry_Read(Reg_Key)
 
             Program_Files_Current = Program_Files_32
@@ -207,7 +206,6 @@ Partial Module GlobalRoutines
 
         ' Get User Domain
         Log_Message("Debug", "Finding User domain")
-        User_Domain = ""
         User_Domain = Aux_Network.UserDomain
         If Is_Empty(User_Domain) Then
             Reg_Key = "HKEY_LOCAL_MACHINE\" & Registry_Software_Current & "\Microsoft\Windows NT\CurrentVersion\Winlogon\AltDefaultDomainName"
@@ -270,12 +268,12 @@ Partial Module GlobalRoutines
             ' Handle the execution from the Home Folder.
             ' Whenever it is executed from home folder, execute "Main" if it is
             ' requested without parameters or parameters does not specify function to be executed.
-            If UCase(Home_Folder) <> UCase(Application.StartupPath.ToString) Then
+            If UCase(Home_Folder) <> UCase(Application.StartupPath) Then
 
                 ' The development check is a case-insensitive substring match on the executable's
                 ' folder, so any folder below Dev_Folder also counts as development and skips both
                 ' install and license handling.
-                If InStr(UCase(IO.Path.GetDirectoryName(Application.ExecutablePath.ToString)), UCase(Dev_Folder)) = 0 Then
+                If InStr(UCase(IO.Path.GetDirectoryName(Application.ExecutablePath)), UCase(Dev_Folder)) = 0 Then
                     If File_Exists(License_File) Then
                         ' The license file and the .INI and .LF files are deleted only after
                         ' Force_Auto_Update returns, and then the run continues as MAIN.

@@ -44,7 +44,6 @@ Partial Module GlobalRoutines
             oProc.StartInfo.Arguments = Aux_Arguments
 
             If Aux_Hidden Then
-                oProc.StartInfo.WindowStyle = ProcessWindowStyle.Minimized
                 oProc.StartInfo.WindowStyle = ProcessWindowStyle.Hidden
                 oProc.StartInfo.CreateNoWindow = True
 
@@ -247,7 +246,7 @@ Partial Module GlobalRoutines
 
     Function Service_Status(ByVal Aux_Name)
         Dim strQuery, objItem, objService, objWMIService, Aux_Query_Name
-        Dim s_Startup, s_Name, s_Description, s_State 'TSPREADD-1526
+        Dim s_Startup, s_Name, s_Description, s_Path_Name 'TSPREADD-1526
         Service_Status = "Service Can Not Be Found"
 
         Try
@@ -264,20 +263,17 @@ Partial Module GlobalRoutines
             objService = objWMIService.ExecQuery(strQuery)
 
             For Each objItem In objService
-                s_Name = "" : s_Startup = "" : s_Description = "" : s_State = ""
-
                 s_Name = objItem.Name
                 s_Description = objItem.Caption
-                ' This field holds the executable path, not the state.
-                s_State = objItem.PathName '** TSP-233 v4.38 : 2012 SEP 11
+                s_Path_Name = objItem.PathName '** TSP-233 v4.38 : 2012 SEP 11
                 Service_Status = objItem.State
                 s_Startup = objItem.StartMode
 
-                Log_Message("Normal", "Service_Status: " & s_Name & " [" & s_Description & "]: " & s_Startup & " - " & Service_Status & " - " & s_State) 'TSPREADD-1526
+                Log_Message("Normal", "Service_Status: " & s_Name & " [" & s_Description & "]: " & s_Startup & " - " & Service_Status & " - " & s_Path_Name) 'TSPREADD-1526
 
                 ' In "All" mode each service is checked for first detection, and the function
                 ' returns "All" instead of a state.
-                If UCase(Aux_Name) = UCase("All") Then Is_Newly_Detected("Service_Status: " & s_Name & " [" & s_Description & "]: ", Get_Text("New service detected") & ": " & s_Name & " [" & s_Description & "]: " & s_Startup & " - " & Service_Status & " - " & s_State, "Revieweing Services", s_State)
+                If UCase(Aux_Name) = UCase("All") Then Is_Newly_Detected("Service_Status: " & s_Name & " [" & s_Description & "]: ", Get_Text("New service detected") & ": " & s_Name & " [" & s_Description & "]: " & s_Startup & " - " & Service_Status & " - " & s_Path_Name, "Revieweing Services", s_Path_Name)
 
             Next
 

@@ -19,14 +19,14 @@ Partial Module GlobalRoutines
 
         'Archive OLD log file
         Copy_Flag = False
-        If [File_Exists](Process_Log_Path) = True Then
+        If File_Exists(Process_Log_Path) = True Then
             If Found_Text_On_File(Process_Log_Path, "Process completed successfully") <> 0 Then
                 Log_Message("Normal", "Complete previous log found")
                 ' The OLD copy is only refreshed from a log that contains the completion marker.
                 Previous_Process_Log_Complete = True
                 ' Replace is case-sensitive, so Process_Log_Path must contain ".LOG" in upper
                 ' case. Without a match the OLD name equals the current log itself.
-                If [File_Exists](Replace(Process_Log_Path, ".LOG", ".OLD")) = True Then
+                If File_Exists(Replace(Process_Log_Path, ".LOG", ".OLD")) = True Then
                     Aux_Date = Aux_FSO.GetFile(Replace(Process_Log_Path, ".LOG", ".OLD")).DateLastModified
                     Log_Message("Normal", "OLD log file date: " & Aux_Date & " - " & DateDiff("d", Aux_Date, Now) & " days")
                     ' DateDiff("d") counts midnights crossed, not 24-hour periods. A file modified
@@ -75,9 +75,9 @@ Partial Module GlobalRoutines
         Old_Process_Log_Contents = "NotFound"
 
         'If we are in BigRepair and no previous BOOT log is found, this avoids a circular function with Read_Settings_File 
-        If [UCase](Process_Name) <> [UCase]("Support") Then
+        If UCase(Process_Name) <> UCase("Support") Then
 
-            If [File_Exists](Replace(Process_Log_Path, ".LOG", ".OLD")) = True Then
+            If File_Exists(Replace(Process_Log_Path, ".LOG", ".OLD")) = True Then
                 Log_Message("Normal", "Reading OLD log contents")
                 Log_Indent("+")
                 ' True replaces control characters in each line with spaces; lines are rejoined
@@ -93,7 +93,7 @@ Partial Module GlobalRoutines
         If InStr(Process_Log_Path, "FullBackup_") = 0 Then
             ' The list is named by swapping "Main_" for "FullBackup_". Only a zero-byte list is
             ' removed; one with content is kept.
-            If [File_Exists](Replace(Process_Log_Path, "Main_", "FullBackup_")) Then
+            If File_Exists(Replace(Process_Log_Path, "Main_", "FullBackup_")) Then
                 If Aux_FSO.GetFile(Replace(Process_Log_Path, "Main_", "FullBackup_")).Size = 0 Then
                     Delete_File(Replace(Process_Log_Path, "Main_", "FullBackup_"))
                 End If
@@ -116,7 +116,7 @@ Partial Module GlobalRoutines
         'Initialize variables
         Read_File = ""
 
-        If [File_Exists](Aux_File_Input) = True Then
+        If File_Exists(Aux_File_Input) = True Then
             File = Aux_FSO.OpenTextFile(Aux_File_Input, 1, True, Is_Unicode(Aux_File_Input))
 
             ' A missing file returns "". Lines are joined with CRLF, with no separator after the
@@ -150,7 +150,7 @@ Partial Module GlobalRoutines
             Aux_Item = Mid(Aux_String, i, 1)
             ' Every character below 32, including tab, CR and LF, becomes one space, so the length
             ' never changes: "a" & vbTab & "b" gives "a b".
-            If [Asc](Aux_Item) < 32 Then
+            If Asc(Aux_Item) < 32 Then
                 Aux_Item = " "
             End If
             Clean_String = Clean_String & Aux_Item
@@ -161,7 +161,7 @@ Partial Module GlobalRoutines
     'Request reboot
     Public Sub Request_Computer_Shutdown(Aux_Message, Aux_Action)
         'Update variables
-        If [UCase](Aux_Action) <> [UCase]("Shutdown") Then
+        If UCase(Aux_Action) <> UCase("Shutdown") Then
             ' Any value other than "Shutdown", in any case, becomes "Restart". This sub only
             ' stores the request in Shutdown_Request; it does not shut down.
             Aux_Action = "Restart"
@@ -187,7 +187,7 @@ Partial Module GlobalRoutines
 
         Dim Aux_Timeout = 300
 
-        If [UCase](Aux_Action) = [UCase]("Shutdown") Then
+        If UCase(Aux_Action) = UCase("Shutdown") Then
             Aux_Cadena = Get_Text("Shutting down") & " "
             ' "s" and "r" become the shutdown.exe switches -s (shut down) and -r (restart). The
             ' history log records the letter, not the word.
@@ -229,11 +229,11 @@ Partial Module GlobalRoutines
         Dim Deletion_Authorized
 
         Dim Aux_Wildcard_File_Path_Upper As String
-        Aux_Wildcard_File_Path_Upper = [UCase](Aux_Wildcard_File_Path)
+        Aux_Wildcard_File_Path_Upper = UCase(Aux_Wildcard_File_Path)
 
         ' Case-insensitive substring match: any path containing Temp_Folder is deleted permanently
         ' instead of going to the Recycle Bin. It is also not reported if it survives.
-        Is_Temp_File = InStr(Aux_Wildcard_File_Path_Upper, [UCase](Temp_Folder)) <> 0
+        Is_Temp_File = InStr(Aux_Wildcard_File_Path_Upper, UCase(Temp_Folder)) <> 0
         If Not Is_Temp_File Then
             Mode = FileIO.RecycleOption.SendToRecycleBin
         Else
@@ -241,7 +241,7 @@ Partial Module GlobalRoutines
         End If
 
         If Not Is_Empty(Aux_Wildcard_File_Path) Then
-            If [File_Exists](Aux_Wildcard_File_Path) = True Then
+            If File_Exists(Aux_Wildcard_File_Path) = True Then
 
                 'We calculate the file location and the wildcard
                 Aux_Wildcard = Last_Part(Aux_Wildcard_File_Path, "\")
@@ -278,7 +278,7 @@ Partial Module GlobalRoutines
 
                 'We report an error is at leat one file remains
                 If Not Is_Temp_File Then
-                    If [File_Exists](Aux_Wildcard_File_Path) = True Then
+                    If File_Exists(Aux_Wildcard_File_Path) = True Then
                         Call Log_Error_Message("File could not be deleted: " & Aux_Wildcard_File_Path, 0, 0)
                     End If
                 End If
@@ -305,7 +305,7 @@ Partial Module GlobalRoutines
                     Try
                         ' This Temp_Folder match is case-sensitive, unlike the one in Delete_File,
                         ' so a temp path written in other case goes to the Recycle Bin.
-                        If [InStr](Aux_Target, Temp_Folder) = 0 Then
+                        If InStr(Aux_Target, Temp_Folder) = 0 Then
                             My.Computer.FileSystem.DeleteDirectory(Aux_Target, FileIO.UIOption.OnlyErrorDialogs,
                         FileIO.RecycleOption.SendToRecycleBin, FileIO.UICancelOption.ThrowException)
                         Else
@@ -368,7 +368,7 @@ Partial Module GlobalRoutines
         ' Both sides are wrapped in ";" and upper-cased, so only a whole list entry matches, in
         ' any case. "C:\Windows" matches an entry "C:\Windows", but "C:\Windows\Temp" does not, so
         ' subfolders of a listed path are not protected by the list.
-        Is_Protected_Flag = InStr([UCase](";" & Protected_Paths_List & ";"), [UCase](";" & Aux_Path & ";")) <> 0
+        Is_Protected_Flag = InStr(UCase(";" & Protected_Paths_List & ";"), UCase(";" & Aux_Path & ";")) <> 0
         If Is_Protected_Flag Then
             Call Log_Error_Message(Aux_Caller & " - Attempt to manage protected path: " & Aux_Path, 0, 0)
         Else

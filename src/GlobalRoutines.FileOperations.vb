@@ -153,10 +153,8 @@ Partial Module GlobalRoutines
 	Function Split_List(Aux_String As String, Aux_Separator As String) As Array
 
 		Clean_List(Aux_String, Aux_Separator)
-		Dim tempList() As String
 		Try
-			tempList = Aux_String.Split(New String() {Aux_Separator}, StringSplitOptions.RemoveEmptyEntries)
-			Split_List = tempList
+			Split_List = Aux_String.Split(New String() {Aux_Separator}, StringSplitOptions.RemoveEmptyEntries)
 		Catch
 			Split_List = New Object() {}
 		End Try

@@ -186,16 +186,16 @@ Partial Module GlobalRoutines
 			If Aux_Mode = "MATCH" Then
 				' MATCH needs a whole item. Wrapping the list and value in ";" stops "AB" from
 				' matching the item "XAB".
-				Is_On_List = CBool(InStr(";" & Aux_List & ";", ";" & Aux_Value & ";") <> 0)
+				Is_On_List = InStr(";" & Aux_List & ";", ";" & Aux_Value & ";") <> 0
 			ElseIf Aux_Mode = "<>" Then
 				' "<>" first checks whether the value appears anywhere in the list text. If not,
 				' the loop below checks whether any item appears inside the value.
-				Is_On_List = CBool(InStr(Aux_List, Aux_Value) <> 0)
+				Is_On_List = InStr(Aux_List, Aux_Value) <> 0
 			End If
 			' PARTIAL is true only when a list item is contained in the value.
 			If (Aux_Mode = "<>" And Not Is_On_List) Or (Aux_Mode = "PARTIAL") Then
 				For Each Aux_Item In Split_List(Aux_List, ";")
-					Is_On_List = Is_On_List Or CBool(InStr(Aux_Value, Aux_Item) <> 0)
+					Is_On_List = Is_On_List Or (InStr(Aux_Value, Aux_Item) <> 0)
 					If Is_On_List Then Exit For
 				Next
 			End If

@@ -148,23 +148,22 @@ Partial Module GlobalRoutines
     End Function
     Public Function Computer_Last_Boot() As Object
         Dim Aux_WMIService As Object
-        Dim Aux_DateTimes As Object
-        Dim Temp_Date_Time As Object
+        Dim Aux_OS_Items As Object
+        Dim Aux_OS_Item As Object
         Dim Aux_LastBootUpTime As Object
 
         Log_Message("Debug", "Computer_Last_Boot")
         Log_Indent("+")
 
-        Aux_LastBootUpTime = "Not_Available"
         Computer_Last_Boot = CDate("1/1/1970")
 
         Try
             Aux_WMIService = GetObject("winmgmts:{impersonationLevel=impersonate}!\\" & Computer_Name & "\root\cimv2")
 
             'DETERMINE OPERATING SYSTEM WMI LAST BOOTUP
-            Aux_DateTimes = Aux_WMIService.ExecQuery("Select * from Win32_OperatingSystem")
-            For Each Temp_Date_Time In Aux_DateTimes
-                Aux_LastBootUpTime = Temp_Date_Time.LastBootUpTime
+            Aux_OS_Items = Aux_WMIService.ExecQuery("Select * from Win32_OperatingSystem")
+            For Each Aux_OS_Item In Aux_OS_Items
+                Aux_LastBootUpTime = Aux_OS_Item.LastBootUpTime
                 Log_Message("Debug", "WMI LastBootTime: " & Aux_LastBootUpTime)
                 ' Characters 1-14 of LastBootUpTime are yyyyMMddHHmmss and are passed on as
                 ' separate strings.

@@ -17,7 +17,7 @@ Partial Module GlobalRoutines
             Case UCase("Install"), UCase("AppRequest")
                 Aux_Temp_Text &= vbNewLine & "Xcopy """ & Temp_Folder & "\" & System_Name & ".EXE"" """ & Home_Folder & "\"" /Y /C /R /H"
                 Aux_Temp_Text &= vbNewLine & "Start """ & System_Name & "_Helper"" """ & Home_Folder & "\" & System_Name & ".EXE"" PostInstall"
-                Aux_Temp_Text &= vbNewLine & "Del """ & Application.ExecutablePath.ToString & """ /Q"
+                Aux_Temp_Text &= vbNewLine & "Del """ & Application.ExecutablePath & """ /Q"
                 Aux_Temp_Text &= vbNewLine & "Del """ & Temp_Folder & "\" & System_Name & ".EXE"" /Q"
             Case UCase("Update")
                 Aux_Temp_Text &= vbNewLine & "Xcopy """ & Temp_Folder & "\" & System_Name & ".EXE"" """ & Home_Folder & "\"" /Y /C /R /H"

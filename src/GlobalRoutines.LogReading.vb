@@ -132,7 +132,7 @@ Partial Module GlobalRoutines
         Create_Log_Header = Create_Log_Header & "Admin Group: " & License_AdminGroup & " " & vbCrLf
         Create_Log_Header = Create_Log_Header & "System Version: " & System_Version & " " & vbCrLf
         Create_Log_Header = Create_Log_Header & "System Flavor: " & License_SystemFlavor & " " & vbCrLf
-        Create_Log_Header = Create_Log_Header & "System Timestamp: " & Aux_FSO.GetFile(System.Windows.Forms.Application.ExecutablePath.ToString).DateLastModified & " " & vbCrLf
+        Create_Log_Header = Create_Log_Header & "System Timestamp: " & Aux_FSO.GetFile(System.Windows.Forms.Application.ExecutablePath).DateLastModified & " " & vbCrLf
         Create_Log_Header = Create_Log_Header & "Process: " & Process_Name & " " & vbCrLf
         Create_Log_Header = Create_Log_Header & "Process Timestamp: " & Get_System_Time_Stamp() & " " & vbCrLf
         Create_Log_Header = Create_Log_Header & "Generic Arguments: " & Generic_Arguments & " " & vbCrLf

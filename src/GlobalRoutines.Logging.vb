@@ -17,9 +17,6 @@ Partial Module GlobalRoutines
         ' needing an update.
         If Not Is_Empty(Aux_Value_1) And Not Is_Empty(Aux_Value_2) Then
 
-            Aux_Value_1_Parts = ""
-            Aux_Value_2_Parts = ""
-
             Aux_Value_1_Parts = Version_Parts(Aux_Value_1)
             Aux_Value_2_Parts = Version_Parts(Aux_Value_2)
 
@@ -127,41 +124,23 @@ Partial Module GlobalRoutines
 
         If Not GlobalVariables.Silent_Mode Then
 
-            Dim Aux_Level As Object
-
             Select Case UCase(Aux_Icon)
 
                 Case "INFO"
 
                     FormMain.NotifyIcon.ShowBalloonTip(15000, GlobalVariables.Application_Name, Aux_Message, ToolTipIcon.Info)
 
-                    Aux_Level = 2
-
                 Case "ERROR"
 
                     FormMain.NotifyIcon.ShowBalloonTip(30000, GlobalVariables.Application_Name, Aux_Message, ToolTipIcon.Error)
-
-                    If GlobalVariables.Current_Process_Errors > 10 Then
-                        Aux_Level = 0
-                    Else
-                        Aux_Level = 5
-                    End If
 
                 Case "WARNING"
 
                     FormMain.NotifyIcon.ShowBalloonTip(30000, GlobalVariables.Application_Name, Aux_Message, ToolTipIcon.Warning)
 
-                    If GlobalVariables.Current_Process_Errors > 10 Then
-                        Aux_Level = 0
-                    Else
-                        Aux_Level = 5
-                    End If
-
                 Case Else
 
                     FormMain.NotifyIcon.ShowBalloonTip(15000, GlobalVariables.Application_Name, Aux_Message, ToolTipIcon.Info)
-
-                    Aux_Level = 2
 
             End Select
 
@@ -434,7 +413,7 @@ Partial Module GlobalRoutines
 
             Aux_Label_Handler = Get_Current_ProgressBar_Label(GlobalVariables.Current_ProgressBar)
 
-            If Not IsNothing((Aux_Label_Handler)) Then
+            If Not IsNothing(Aux_Label_Handler) Then
 
                 Aux_Label_Handler.ForeColor = Color.Red
 

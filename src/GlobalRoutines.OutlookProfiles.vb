@@ -158,7 +158,7 @@ Partial Module GlobalRoutines
                 ' Single-digit hex is padded with a leading zero so every byte adds exactly two
                 ' characters. For example, byte 10 gives "0A" and byte 200 gives "C8".
                 If Len(Hex(Key)) = 1 Then
-                    Aux_Word = CInt("0") & Hex(Key)
+                    Aux_Word = "0" & Hex(Key)
                 Else
                     Aux_Word = Hex(Key)
                 End If
@@ -186,15 +186,12 @@ Partial Module GlobalRoutines
     Sub Document_PST_File(ByVal Aux_GUID As Object)
         Dim PST_File As String = ""
         Dim SubKey As Object
-        Dim PST_Format As String = ""
         Dim PST_Display_Name As String = ""
         Dim Aux_Word_1 As Object = ""
         Dim Aux_Word_2 As Object = ""
         Dim RegistryHive As Object
         Dim ProfileKey As Microsoft.Win32.RegistryKey = Nothing
         Dim Aux_Indent = Current_Log_Indent
-
-        PST_Display_Name = ""
 
         Try
             'Identify PST file path and name
@@ -286,14 +283,13 @@ Partial Module GlobalRoutines
         PST_Registry_Key = ""
 
         Try
-            ProfileKey = Nothing
             ProfileKey = Registry.CurrentUser.OpenSubKey(Aux_GUID)
 
             For Each Key In ProfileKey.GetValue("01023d00", 0)
                 ' Bytes are padded to two hex digits, the same way entry names are built in
                 ' Analize_Profile.
                 If Len(Hex(Key)) = 1 Then
-                    PST_Registry_Key = PST_Registry_Key & CInt("0") & Hex(Key)
+                    PST_Registry_Key = PST_Registry_Key & "0" & Hex(Key)
                 Else
                     PST_Registry_Key = PST_Registry_Key & Hex(Key)
                 End If

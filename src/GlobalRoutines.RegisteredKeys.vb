@@ -141,12 +141,11 @@ Partial Module GlobalRoutines
     End Function
 
     Public Function Local_Group_Name(ByVal Aux_Local_Group_English_Name, ByVal Aux_Local_Group_SID)
-        Dim Aux_Local_Groups_Objects, Aux_Local_Group_Object, Aux_Result
+        Dim Aux_Local_Group_Object, Aux_Result
 
         Log_Message("Debug", "Local_Group_Name: " & Aux_Local_Group_English_Name & " - " & Aux_Local_Group_SID)
         Log_Indent("+")
 
-        Aux_Local_Groups_Objects = Nothing
         Aux_Result = ""
 
         Try
@@ -221,8 +220,6 @@ Partial Module GlobalRoutines
     Public Function Get_Key_Display_Name(ByVal Aux_Tree, ByVal Aux_Key)
         Dim Aux_Result
         Dim Aux_Text As String
-
-        Aux_Result = "NotFound"
 
         Aux_Text = Aux_Tree & "\" & Aux_Key & "\DisplayName"
         Aux_Result = Registry_Read_Silent(Aux_Text)

@@ -53,7 +53,7 @@ Partial Module GlobalRoutines
             Log_Error_Message("Problem finding last part: " & Error_Message() & " - " & Aux_String & " - " & Aux_Separator)
         End Try
 
-        last_part = Aux_Result
+        Last_Part = Aux_Result
     End Function
 
     Public Function First_Part(ByVal Aux_String As String, Optional ByVal Aux_Separator As String = "\") As String
@@ -69,7 +69,7 @@ Partial Module GlobalRoutines
             Log_Error_Message("Problem finding first part: " & Error_Message() & " - " & Aux_String & " - " & Aux_Separator)
         End Try
 
-        first_part = Aux_Result
+        First_Part = Aux_Result
 
     End Function
 
@@ -90,7 +90,7 @@ Partial Module GlobalRoutines
             End Try
         End If
 
-        mid_part = Aux_Result
+        Mid_Part = Aux_Result
 
     End Function
 
@@ -99,7 +99,7 @@ Partial Module GlobalRoutines
     'GET_REGISTRY_KEY
     '###################################################################################################################################################
     Public Function Get_Registry_Key(ByVal Aux_Key As String, ByVal Aux_Writable As Boolean) As RegistryKey
-        Dim First_Part As Object
+        Dim Aux_Hive As Object
         Dim Rest_Of_Key As Object
         Dim Aux_Result As RegistryKey
         Aux_Result = Nothing
@@ -110,18 +110,18 @@ Partial Module GlobalRoutines
         If Right(Aux_Key, 1) <> "\" Then Aux_Key = Aux_Key & "\"
 
         If Not Is_Empty(Aux_Key) Then
-            First_Part = PCAutoUpdate.First_Part(Aux_Key)
-            Rest_Of_Key = PCAutoUpdate.Mid_Part(Aux_Key)
+            Aux_Hive = First_Part(Aux_Key)
+            Rest_Of_Key = Mid_Part(Aux_Key)
             Try
-                If First_Part = "HKEY_LOCAL_MACHINE" Then
+                If Aux_Hive = "HKEY_LOCAL_MACHINE" Then
                     Aux_Result = Registry.LocalMachine.OpenSubKey(Rest_Of_Key, Aux_Writable)
-                ElseIf First_Part = "HKEY_CURRENT_USER" Then
+                ElseIf Aux_Hive = "HKEY_CURRENT_USER" Then
                     Aux_Result = Registry.CurrentUser.OpenSubKey(Rest_Of_Key, Aux_Writable)
-                ElseIf First_Part = "HKEY_CLASSES_ROOT" Then
+                ElseIf Aux_Hive = "HKEY_CLASSES_ROOT" Then
                     Aux_Result = Registry.ClassesRoot.OpenSubKey(Rest_Of_Key, Aux_Writable)
-                ElseIf First_Part = "HKEY_USERS" Then
+                ElseIf Aux_Hive = "HKEY_USERS" Then
                     Aux_Result = Registry.Users.OpenSubKey(Rest_Of_Key, Aux_Writable)
-                ElseIf First_Part = "HKEY_CURRENT_CONFIG" Then
+                ElseIf Aux_Hive = "HKEY_CURRENT_CONFIG" Then
                     Aux_Result = Registry.CurrentConfig.OpenSubKey(Rest_Of_Key, Aux_Writable)
                 Else
                     Aux_Result = Nothing
@@ -130,7 +130,7 @@ Partial Module GlobalRoutines
                 Aux_Result = Nothing
             End Try
         End If
-        get_registry_key = Aux_Result
+        Get_Registry_Key = Aux_Result
     End Function
 
     '###################################################################################################################################################
@@ -259,8 +259,6 @@ Partial Module GlobalRoutines
         End If
 
         ' Always returns an array, which is empty when the key is missing or unreadable.
-        Aux_Result2 = {}
-
         If IsArray(Aux_Result) Then
             Aux_Result2 = Aux_Result
             Aux_Counter = UBound(Aux_Result2) + 1

@@ -12,7 +12,7 @@ Partial Module LocalRoutines
 
         Log_Indent("+")
 
-        Dim Volume, Server, Drive, Space, Org, Targets, TargetDrive, FoundDrive, FullBackup, BackupOK, BackupCount, TargetHistory, BackupSize
+        Dim Volume, Server, Drive, Space, Targets, TargetDrive, FoundDrive, FullBackup, BackupOK, BackupCount, TargetHistory, BackupSize
         ' BackupOK becomes True only when the user declines the backup. In that case the
         ' after-backup action and the helper are skipped.
         BackupOK = False

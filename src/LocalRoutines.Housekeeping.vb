@@ -25,7 +25,6 @@ Partial Module LocalRoutines
         For Each IEAddon_Subkey In Enumerate_Registry("Subkeys", Aux_SubKey)
             ' Gets the CLSID of the IE Addon
             Log_Message("Debug", IEAddon_Subkey)
-            ValueInReg = "NotFound"
             ValueInReg = Registry_Read_Silent("HKEY_CLASSES_ROOT\CLSID\" & IEAddon_Subkey & "\")
 
             If ValueInReg = "NotFound" Then

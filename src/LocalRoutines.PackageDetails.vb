@@ -153,8 +153,6 @@ Partial Module LocalRoutines
             If (InStr(UCase(i), UCase("That's All Folks")) = 0) And (InStr(UCase(i), UCase("ByteCounts")) = 0) Then
 
                 If InStr(i, "[") <> 0 And InStr(i, "]") <> 0 Then
-                    Aux_Package_Name = ""
-
                     Aux_Package_Name = i
                     Aux_Package_Name = Replace(Aux_Package_Name, "[", "")
                     Aux_Package_Name = Replace(Aux_Package_Name, "]", "")

@@ -140,7 +140,7 @@ Partial Module LocalRoutines
         Log_Message("Normal", "Verifying time")
         Log_Indent("+")
 
-        If Now < Aux_FSO.GetFile(Application.ExecutablePath.ToString).DateLastModified Then
+        If Now < Aux_FSO.GetFile(Application.ExecutablePath).DateLastModified Then
             Log_Error_Message("Computer clock incorrectly set: " & Now & " - Executable", 0, 0)
         Else
             If File_Exists(Replace(Process_Log_Path, ".LOG", ".OLD")) Then

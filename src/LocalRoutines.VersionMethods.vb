@@ -50,7 +50,6 @@ Partial Module LocalRoutines
         Log_Message("Debug", "Get_Version_Display_Name")
         Log_Indent("+")
 
-        Get_Version_Display_Name = "NotFound"
         Dim Aux_Name
         Get_Version_Display_Name = Registry_Read(Aux_Registered_Key & "\DisplayName")
         If Not Is_Empty(Get_Version_Display_Name) Then

@@ -160,8 +160,6 @@ Module PackageReviewRoutines
                     Log_Message("Normal", "Verifying definitions")
                     Log_Indent("+")
 
-                    Aux_Definitions_Folder = ""
-
                     Aux_Definitions_Folder = Program_Files_32 & "\AVG\Antivirus\defs"
                     If Not Folder_Exists(Aux_Definitions_Folder) Then
                         Aux_Definitions_Folder = Program_Files_64 & "\AVG\Antivirus\defs"
@@ -303,7 +301,6 @@ Module PackageReviewRoutines
                     Log_Indent("+")
 
                     Dim Aux_Folder_Name
-                    Aux_Folder_Name = ""
 
                     ' Versions are tried newest first. Aux_Folder_Name must stay in step with the
                     ' folder found, because ProductRoot is read later from the same subkey.
@@ -837,12 +834,11 @@ Module PackageReviewRoutines
                             Call Registry_Delete_Key(Aux_Key)
                         Else
                             Add_Package_To_Report(Aux_Product_Name, "Failed to locate uninstall command: " & Aux_Product_Name & " - " & Aux_Key)
-                            Dim Aux_Package_To_Report, Aux_Uninstall_File
+                            Dim Aux_Package_To_Report
                             Aux_Path = Aux_Key & "\DisplayIcon"
                             Aux_Package_To_Report = Registry_Read(Aux_Path)
                             If File_Exists(Aux_Package_To_Report) Then
-                                Aux_Uninstall_File = Aux_FSO.GetFile(Aux_Package_To_Report)
-                                Aux_Package_To_Report = Aux_Uninstall_File.ParentFolder.Path
+                                Aux_Package_To_Report = Aux_FSO.GetFile(Aux_Package_To_Report).ParentFolder.Path
                                 Add_Package_To_Report(Aux_Package_To_Report, "Failed to locate uninstall command: " & Aux_Product_Name & " - " & Aux_Package_To_Report)
                             Else
                                 Log_Message("Normal", "Deleting garbage key: " & Aux_Key)
