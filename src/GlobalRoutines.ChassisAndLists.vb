@@ -118,19 +118,19 @@ Partial Module GlobalRoutines
     ''' </summary>
     Public Function Computer_Chassis()
         Computer_Chassis = "NotFound"
-        Dim Aux_Enum
+        Dim Aux_Chassis_Type
         Dim Aux_Item
         Dim Aux_Query As String
-        Dim Aux_Server
+        Dim Aux_WMIService
         Dim Aux_Collection
         Try
             Aux_Query = "Select * from Win32_SystemEnclosure"
-            Aux_Server = GetObject("winmgmts:{impersonationLevel=impersonate}!\\.\root\cimv2")
-            Aux_Collection = Aux_Server.ExecQuery(Aux_Query)
+            Aux_WMIService = GetObject("winmgmts:{impersonationLevel=impersonate}!\\.\root\cimv2")
+            Aux_Collection = Aux_WMIService.ExecQuery(Aux_Query)
             ' Each enclosure type overwrites the result, so the last type listed wins.
             For Each Aux_Item In Aux_Collection
-                For Each Aux_Enum In Aux_Item.ChassisTypes
-                    Select Case Aux_Enum
+                For Each Aux_Chassis_Type In Aux_Item.ChassisTypes
+                    Select Case Aux_Chassis_Type
                         Case 1 : Computer_Chassis = "Other"
                         Case 2 : Computer_Chassis = "NotFound"
                         Case 3 : Computer_Chassis = "Desktop"

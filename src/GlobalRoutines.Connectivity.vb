@@ -151,13 +151,13 @@ Partial Module GlobalRoutines
         Log_Separator()
         Detail_Feedback("Running Connectivity Validations")
         Log_Indent("+")
-        Dim Aux_Servers
+        Dim Aux_Server
         Log_Message("Normal", "Hosts: " & License_Ping)
         ' Each host is tried even after a failure. Failures are only logged and do not stop the
         ' run.
-        For Each Aux_Servers In Split_List(License_Ping, ";")
-            If Not Is_Reachable(Aux_Servers) Then Log_Error_Message("Failed to ping " & Aux_Servers, 0, 0)
-        Next Aux_Servers
+        For Each Aux_Server In Split_List(License_Ping, ";")
+            If Not Is_Reachable(Aux_Server) Then Log_Error_Message("Failed to ping " & Aux_Server, 0, 0)
+        Next Aux_Server
         Log_Indent("-")
     End Sub
 

@@ -240,13 +240,13 @@ Partial Module GlobalRoutines
                                 ' including the "System" entries this function writes itself.
                                 If InStr(UCase(Aux_Array(2)), UCase("Error")) = 0 And InStr(UCase(Aux_Array(2)), UCase("System")) = 0 Then
 
-                                    Dim Aux_Date = MonthName(CInt(Mid(Aux_Array(0), 5, 2))) & ", " & Mid(Aux_Array(0), 7, 2) & ": "
-                                    Aux_Date = Aux_Date & Aux_Array(2)
-                                    If UBound(Aux_Array) >= 3 Then Aux_Date &= " " & Aux_Array(3)
-                                    If UBound(Aux_Array) >= 4 Then Aux_Date &= " " & Aux_Array(4)
+                                    Dim Aux_History_Entry = MonthName(CInt(Mid(Aux_Array(0), 5, 2))) & ", " & Mid(Aux_Array(0), 7, 2) & ": "
+                                    Aux_History_Entry = Aux_History_Entry & Aux_Array(2)
+                                    If UBound(Aux_Array) >= 3 Then Aux_History_Entry &= " " & Aux_Array(3)
+                                    If UBound(Aux_Array) >= 4 Then Aux_History_Entry &= " " & Aux_Array(4)
 
                                     ' Each entry is prepended, so the newest appears at the top.
-                                    Aux_Message = Aux_Date & vbCrLf & vbCrLf & Aux_Message
+                                    Aux_Message = Aux_History_Entry & vbCrLf & vbCrLf & Aux_Message
                                 End If
                             Catch
                             End Try

@@ -288,7 +288,7 @@ Partial Module GlobalRoutines
     End Function
 
     Sub Delete_From_System_Folder(ByVal Aux_Type, ByVal Aux_File)
-        Dim Aux_Folder, Aux_Common_Folder, Aux_Type_2
+        Dim Aux_Folder, Aux_Common_Folder, Aux_Wildcard
 
         Log_Message("Debug", "Delete_From_System_Folder: " & Aux_Type & " - " & Aux_File)
         Log_Indent("+")
@@ -312,13 +312,13 @@ Partial Module GlobalRoutines
         'TSPREADD-494
         If InStr(Aux_File, ".") = 0 Then
             ' A name without an extension becomes a pattern, e.g. "App" gives "App*.*".
-            Aux_Type_2 = "*.*"
+            Aux_Wildcard = "*.*"
         Else
-            Aux_Type_2 = ""
+            Aux_Wildcard = ""
         End If
         ' Both the per-user and the common folder are cleaned.
-        Delete_File(Aux_Folder & "\" & Aux_File & Aux_Type_2)
-        Delete_File(Aux_Common_Folder & "\" & Aux_File & Aux_Type_2)
+        Delete_File(Aux_Folder & "\" & Aux_File & Aux_Wildcard)
+        Delete_File(Aux_Common_Folder & "\" & Aux_File & Aux_Wildcard)
 
         Log_Indent("-")
 

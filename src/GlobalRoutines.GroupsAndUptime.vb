@@ -21,8 +21,8 @@ Partial Module GlobalRoutines
 
         Dim Aux_Temp_Result As Object : Aux_Temp_Result = ""
         Dim Temp_Member As Object
-        Dim Aux_WMI_Group As Object : Aux_WMI_Group = ""
-        Dim Temp_Member_Parent As Object
+        Dim Aux_ADSI_Group As Object : Aux_ADSI_Group = ""
+        Dim Temp_Member_Path As Object
 
 
         ' WinNT ADsPaths use forward slashes, so "CORP\Admins" becomes "CORP/Admins".
@@ -33,32 +33,32 @@ Partial Module GlobalRoutines
 
         ' If the group cannot be bound, the result stays "" and only a debug message is logged.
         Try
-            Aux_WMI_Group = GetObject("WinNT://" & Aux_Group_Name & ",Group")
+            Aux_ADSI_Group = GetObject("WinNT://" & Aux_Group_Name & ",Group")
         Catch
-            Aux_WMI_Group = ""
+            Aux_ADSI_Group = ""
         End Try
 
-        If Not Is_Empty(Aux_WMI_Group) Then
-            For Each Temp_Member In Aux_WMI_Group.Members
-                Temp_Member_Parent = Temp_Member.Parent
+        If Not Is_Empty(Aux_ADSI_Group) Then
+            For Each Temp_Member In Aux_ADSI_Group.Members
+                Temp_Member_Path = Temp_Member.Parent
 
-                If InStr(StrReverse(Temp_Member_Parent), "/") > 1 Then
-                    Temp_Member_Parent = Last_Part(Temp_Member_Parent, "/")
+                If InStr(StrReverse(Temp_Member_Path), "/") > 1 Then
+                    Temp_Member_Path = Last_Part(Temp_Member_Path, "/")
                 End If
-                Temp_Member_Parent = Temp_Member_Parent & "/" & Temp_Member.Name
+                Temp_Member_Path = Temp_Member_Path & "/" & Temp_Member.Name
                 If Temp_Member.Class = "Group" Then
                     ' Aux_Already_Checked is passed ByRef and grows across the whole recursion, so
                     ' a group nested in more than one place, or in a cycle, is expanded once. The
                     ' test is a case-insensitive match of a whole entry of the ";"-joined list.
-                    If InStr(UCase(Aux_Already_Checked & ";"), UCase(";" & Temp_Member_Parent & ";")) = 0 Then
-                        Aux_Already_Checked = Aux_Already_Checked & ";" & Temp_Member_Parent
+                    If InStr(UCase(Aux_Already_Checked & ";"), UCase(";" & Temp_Member_Path & ";")) = 0 Then
+                        Aux_Already_Checked = Aux_Already_Checked & ";" & Temp_Member_Path
                         ' Nested groups add their members, never their own name, to the result.
-                        Aux_Temp_Result = Aux_Temp_Result & Enumerate_Group(Temp_Member_Parent, Aux_Already_Checked, Aux_Verbose)
+                        Aux_Temp_Result = Aux_Temp_Result & Enumerate_Group(Temp_Member_Path, Aux_Already_Checked, Aux_Verbose)
                     End If
                 Else
-                    Aux_Temp_Result = Aux_Temp_Result & ";" & Temp_Member_Parent
+                    Aux_Temp_Result = Aux_Temp_Result & ";" & Temp_Member_Path
                     If Aux_Verbose Then
-                        Log_Message("Normal", Temp_Member_Parent)
+                        Log_Message("Normal", Temp_Member_Path)
                     End If
                 End If
                 ' This keeps the Windows Forms message loop running during long domain

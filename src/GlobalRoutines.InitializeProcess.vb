@@ -77,16 +77,16 @@ Partial Module GlobalRoutines
         Framework_Versions = ""
         Try
             For Each Framework_Subkey In Enumerate_Registry("Subkeys", Framework_Registry)
-                Dim S_Version As Object = ""
+                Dim Framework_Version As Object = ""
                 Dim Framework_Specific_Key As String = Framework_Registry & "\" & Framework_Subkey & "\Version"
-                S_Version = Registry_Read(Framework_Specific_Key)
-                If Is_Empty(S_Version) Then
+                Framework_Version = Registry_Read(Framework_Specific_Key)
+                If Is_Empty(Framework_Version) Then
                     Framework_Specific_Key = Framework_Registry & "\" & Framework_Subkey & "\Client\Version"
-                    S_Version = Registry_Read(Framework_Specific_Key)
+                    Framework_Version = Registry_Read(Framework_Specific_Key)
                 End If
-                If Not Is_Empty(S_Version) Then
+                If Not Is_Empty(Framework_Version) Then
                     If Framework_Versions <> "" Then Framework_Versions &= ";"
-                    Framework_Versions &= S_Version
+                    Framework_Versions &= Framework_Version
                 End If
             Next Framework_Subkey
         Catch

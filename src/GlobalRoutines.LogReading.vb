@@ -47,7 +47,7 @@ Partial Module GlobalRoutines
         Dim Current_Line
         Dim Upper_Line
         Dim Value_Position
-        Dim Temp_Result_Text_File
+        Dim Temp_Result_Value
         Dim Temp_Result_String
 
         Log_Message("Debug", "Read_Value_From_Log: " & Aux_File_Name & " - " & Aux_Key & " - " & Aux_Mode & " - " & Aux_Position)
@@ -75,28 +75,28 @@ Partial Module GlobalRoutines
                     'Check if the value is before or after
                     If InStr(UCase(Aux_Position), UCase("Before")) = 0 Then
 
-                        Temp_Result_Text_File = Trim(Right(Current_Line, _
+                        Temp_Result_Value = Trim(Right(Current_Line, _
                                                            (Len(Current_Line) - Value_Position - Len(Aux_Key)) + 1))
 
                     Else
 
-                        Temp_Result_Text_File = Trim(Left(Current_Line, Value_Position - 1))
+                        Temp_Result_Value = Trim(Left(Current_Line, Value_Position - 1))
 
                     End If
 
                     'Add value to total list of values to then return to the function
                     If UCase(Aux_Mode) = UCase("First") Then
 
-                        Temp_Result_String = Temp_Result_Text_File
+                        Temp_Result_String = Temp_Result_Value
                         Exit Do
 
                     ElseIf UCase(Aux_Mode) = UCase("Last") Then
 
-                        Temp_Result_String = Temp_Result_Text_File
+                        Temp_Result_String = Temp_Result_Value
 
                     Else
 
-                        Temp_Result_String = Temp_Result_String & ";" & Temp_Result_Text_File
+                        Temp_Result_String = Temp_Result_String & ";" & Temp_Result_Value
 
                     End If
 
@@ -123,7 +123,7 @@ Partial Module GlobalRoutines
     Public Function Create_Log_Header(Aux_Output)
 
         Dim Current_Line
-        Dim Current_Message
+        Dim Current_Time_Stamp
 
         'Creates the header.
         Create_Log_Header = ""
@@ -149,12 +149,12 @@ Partial Module GlobalRoutines
         'Add the header to the pending message to then be recorded in the standard log.
         If Aux_Output Then
 
-            Current_Message = Replace(Pending_Messages, vbCrLf, "")
-            Current_Message = Trim(Left(Current_Message, 18))
+            Current_Time_Stamp = Replace(Pending_Messages, vbCrLf, "")
+            Current_Time_Stamp = Trim(Left(Current_Time_Stamp, 18))
 
             For Each Current_Line In Split_List(Create_Log_Header, vbCrLf)
 
-                Log_Message("Normal", Current_Message & " " & Current_Line)
+                Log_Message("Normal", Current_Time_Stamp & " " & Current_Line)
 
             Next
 

@@ -5,7 +5,7 @@ Imports Microsoft.Win32
 Partial Module GlobalRoutines
 
     Public Function Enumerate_Mapped_Drives(ByVal Aux_Section) As Object
-        Dim MappedDrives As Object
+        Dim objWMIService As Object
         Dim MappedDrive As Object
         Dim Aux_Drives As Object
 
@@ -21,9 +21,9 @@ Partial Module GlobalRoutines
         End If
         Log_Indent("+")
 
-        MappedDrives = GetObject("winmgmts:{impersonationLevel=impersonate}!\\" & Computer_Name & "\root\cimv2")
+        objWMIService = GetObject("winmgmts:{impersonationLevel=impersonate}!\\" & Computer_Name & "\root\cimv2")
 
-        For Each MappedDrive In MappedDrives.ExecQuery("Select * from Win32_MappedLogicalDisk")
+        For Each MappedDrive In objWMIService.ExecQuery("Select * from Win32_MappedLogicalDisk")
             Log_Message("Normal", MappedDrive.DeviceID & " - " & MappedDrive.ProviderName)
 
             ' Each drive is prefixed with ";", so the result starts with ";" when any drive exists
@@ -135,7 +135,7 @@ Partial Module GlobalRoutines
     End Sub
 
     Sub Analize_Profile(ByVal Aux_Profile_Name As Object, ByVal ProfilesRoot As Object)
-        Dim Key As Object
+        Dim Aux_Byte As Object
         Dim Profile_Key As Microsoft.Win32.RegistryKey = Nothing
         Dim GUID_Word_1 As String = "9207f3e0a3b11019908b08002b2a56c2"
         Dim GUID_Word_2 As String = "01023d0e"
@@ -145,22 +145,22 @@ Partial Module GlobalRoutines
         Log_Message("Normal", "Profile: " & Aux_Profile_Name)
         Log_Indent("+")
 
-        Dim RegistryHive As Object
+        Dim Aux_Bytes As Object
 
         Try
             Profile_Key = Registry.CurrentUser.OpenSubKey(ProfilesRoot & "\" & Aux_Profile_Name & "\" & GUID_Word_1)
             ' When the value is missing, GetValue returns 0. The loop over it then throws, so the
             ' profile is logged as an error.
-            RegistryHive = Profile_Key.GetValue(GUID_Word_2, 0)
+            Aux_Bytes = Profile_Key.GetValue(GUID_Word_2, 0)
             Profile_Key.Close()
 
-            For Each Key In RegistryHive
+            For Each Aux_Byte In Aux_Bytes
                 ' Single-digit hex is padded with a leading zero so every byte adds exactly two
                 ' characters. For example, byte 10 gives "0A" and byte 200 gives "C8".
-                If Len(Hex(Key)) = 1 Then
-                    Aux_Word = "0" & Hex(Key)
+                If Len(Hex(Aux_Byte)) = 1 Then
+                    Aux_Word = "0" & Hex(Aux_Byte)
                 Else
-                    Aux_Word = Hex(Key)
+                    Aux_Word = Hex(Aux_Byte)
                 End If
 
                 Aux_GUID = Aux_GUID & Aux_Word
@@ -173,7 +173,7 @@ Partial Module GlobalRoutines
                     End If
                     Aux_GUID = ""
                 End If
-            Next Key
+            Next Aux_Byte
         Catch
             ' Aux_GUID shows the hex gathered up to the point of failure.
             Log_Error_Message("Analize_Profile: " & Aux_Profile_Name & " - " & Aux_GUID & " - " & Error_Message, 0, 0)
@@ -189,17 +189,17 @@ Partial Module GlobalRoutines
         Dim PST_Display_Name As String = ""
         Dim Aux_Word_1 As Object = ""
         Dim Aux_Word_2 As Object = ""
-        Dim RegistryHive As Object
+        Dim Aux_Bytes As Object
         Dim ProfileKey As Microsoft.Win32.RegistryKey = Nothing
         Dim Aux_Indent = Current_Log_Indent
 
         Try
             'Identify PST file path and name
             ProfileKey = Registry.CurrentUser.OpenSubKey(Aux_GUID)
-            RegistryHive = ProfileKey.GetValue("001f6700", 0)
+            Aux_Bytes = ProfileKey.GetValue("001f6700", 0)
 
             ' Every non-zero byte becomes one character, and zero bytes are dropped.
-            For Each SubKey In RegistryHive
+            For Each SubKey In Aux_Bytes
                 If SubKey > 0 Then
                     PST_File = PST_File & Chr(SubKey)
                 End If
@@ -277,7 +277,7 @@ Partial Module GlobalRoutines
     End Function
 
     Function PST_Registry_Key(ByVal Aux_GUID As Object) As Object
-        Dim Key As Object
+        Dim Aux_Byte As Object
         Dim ProfileKey As Microsoft.Win32.RegistryKey = Nothing
 
         PST_Registry_Key = ""
@@ -285,18 +285,18 @@ Partial Module GlobalRoutines
         Try
             ProfileKey = Registry.CurrentUser.OpenSubKey(Aux_GUID)
 
-            For Each Key In ProfileKey.GetValue("01023d00", 0)
+            For Each Aux_Byte In ProfileKey.GetValue("01023d00", 0)
                 ' Bytes are padded to two hex digits, the same way entry names are built in
                 ' Analize_Profile.
-                If Len(Hex(Key)) = 1 Then
-                    PST_Registry_Key = PST_Registry_Key & "0" & Hex(Key)
+                If Len(Hex(Aux_Byte)) = 1 Then
+                    PST_Registry_Key = PST_Registry_Key & "0" & Hex(Aux_Byte)
                 Else
-                    PST_Registry_Key = PST_Registry_Key & Hex(Key)
+                    PST_Registry_Key = PST_Registry_Key & Hex(Aux_Byte)
                 End If
-            Next Key
+            Next Aux_Byte
         Catch
             Log_Error_Message("PST_Registry_Key: " & Aux_GUID & " - " & PST_Registry_Key & " - " & Error_Message, 0, 0)
-            ' On failure the caller receives "", so it opens the profile key itself.
+            ' On failure the caller receives "", so it opens the profile Aux_Byte itself.
             PST_Registry_Key = ""
         Finally
             If Not ProfileKey Is Nothing Then ProfileKey.Close()

@@ -15,11 +15,11 @@ Partial Module GlobalRoutines
         Dim Aux_Message_Array() As Object = {"", ""}
         Dim i As Object = 0
         Dim objItem
-        Dim objUSBHub
+        Dim objWMIService
         Try
-            objUSBHub = GetObject("winmgmts:{impersonationLevel=impersonate}!\\.\root\cimv2")
+            objWMIService = GetObject("winmgmts:{impersonationLevel=impersonate}!\\.\root\cimv2")
 
-            For Each objItem In objUSBHub.ExecQuery("Select * from Win32_USBHub")
+            For Each objItem In objWMIService.ExecQuery("Select * from Win32_USBHub")
                 i += 1
                 ReDim Preserve Aux_Message_Array(i)
                 Aux_Message_Array(i - 1) = objItem.Description & " - " & objItem.DeviceID & " - " & objItem.PNPDeviceID & " - " & objItem.NumberOfPorts & " - " & objItem.USBVersion
@@ -141,12 +141,12 @@ Partial Module GlobalRoutines
         Aux_Result = False
 
         If Not Is_Empty(Aux_Key) Then
-            Dim Aux_Aux_Key As RegistryKey = Get_Registry_Key(Aux_Key, False)
-            If Aux_Aux_Key Is Nothing Then
+            Dim Aux_Registry_Key As RegistryKey = Get_Registry_Key(Aux_Key, False)
+            If Aux_Registry_Key Is Nothing Then
                 Aux_Result = False
             Else
                 Aux_Result = True
-                Aux_Aux_Key.Close()
+                Aux_Registry_Key.Close()
             End If
         End If
 
@@ -167,7 +167,7 @@ Partial Module GlobalRoutines
 
     Public Function Registry_Read_Silent(ByRef Aux_Value As String)
         Dim Aux_Result
-        Dim Aux_Aux_Key
+        Dim Aux_Registry_Key
         Dim Aux_Entry
 
         Try
@@ -178,17 +178,17 @@ Partial Module GlobalRoutines
                 Aux_Entry = Last_Part(Aux_Value)
                 ' Removes the value name and its separator to get the key path. For example,
                 ' "HKEY_CURRENT_USER\Software\Foo\Bar" reads value "Bar" of "Software\Foo".
-                Aux_Aux_Key = Get_Registry_Key(Left(Aux_Value, Len(Aux_Value) - Len(Aux_Entry) - 1), False)
+                Aux_Registry_Key = Get_Registry_Key(Left(Aux_Value, Len(Aux_Value) - Len(Aux_Entry) - 1), False)
 
-                If Aux_Aux_Key Is Nothing Then
+                If Aux_Registry_Key Is Nothing Then
                     Aux_Result = "NotFound"
                 Else
                     If Aux_Entry <> "" Then
-                        Aux_Result = Aux_Aux_Key.GetValue(Aux_Entry, "NotFound")
+                        Aux_Result = Aux_Registry_Key.GetValue(Aux_Entry, "NotFound")
                     Else
-                        Aux_Result = Aux_Aux_Key.GetValue(Aux_Entry, "")
+                        Aux_Result = Aux_Registry_Key.GetValue(Aux_Entry, "")
                     End If
-                    Aux_Aux_Key.Close()
+                    Aux_Registry_Key.Close()
                 End If
             End If
         Catch
@@ -203,19 +203,19 @@ Partial Module GlobalRoutines
     '###################################################################################################################################################
     Public Function Registry_Key_Empty(ByVal Aux_Key) As Object
         Dim Aux_Result As Object = True
-        Dim Aux_Aux_Key
+        Dim Aux_Registry_Key
         Dim Aux_Value_Elements As Object = 0
         Dim Aux_Subkey_Elements As Object = 0
 
         If Not Is_Empty(Aux_Key) Then
-            Aux_Aux_Key = Get_Registry_Key(Aux_Key, False)
+            Aux_Registry_Key = Get_Registry_Key(Aux_Key, False)
             ' A key that is missing or cannot be opened counts as empty.
-            If Aux_Aux_Key Is Nothing Then
+            If Aux_Registry_Key Is Nothing Then
                 Aux_Result = True
             Else
-                Aux_Value_Elements = UBound(Aux_Aux_Key.GetValueNames)
-                Aux_Subkey_Elements = UBound(Aux_Aux_Key.GetSubKeyNames)
-                Aux_Aux_Key.Close()
+                Aux_Value_Elements = UBound(Aux_Registry_Key.GetValueNames)
+                Aux_Subkey_Elements = UBound(Aux_Registry_Key.GetSubKeyNames)
+                Aux_Registry_Key.Close()
 
                 ' UBound of an empty array is -1, so the sum is below -1 only when the key has no
                 ' values and no subkeys. For example, none of either gives -1 + -1 = -2, which is
@@ -234,24 +234,24 @@ Partial Module GlobalRoutines
     'ENUMERATE_REGISTRY
     '###################################################################################################################################################
     Public Function Enumerate_Registry(ByVal Aux_Type, ByVal Aux_Key) As Object
-        Dim Aux_Aux_Key
+        Dim Aux_Registry_Key
         Dim Aux_Result As Object = ""
-        Dim Aux_Result2
+        Dim Aux_Names
         Dim Aux_Counter As Object = 0
 
         If Not Is_Empty(Aux_Key) Then
-            Aux_Aux_Key = Get_Registry_Key(Aux_Key, False)
+            Aux_Registry_Key = Get_Registry_Key(Aux_Key, False)
 
-            If Aux_Aux_Key Is Nothing Then
+            If Aux_Registry_Key Is Nothing Then
                 Aux_Result = ""
             Else
                 ' Any type other than "VALUES", in any case, lists subkeys.
                 If UCase(Aux_Type) = "VALUES" Then
-                    Aux_Result = Aux_Aux_Key.GetValueNames
+                    Aux_Result = Aux_Registry_Key.GetValueNames
                 Else
-                    Aux_Result = Aux_Aux_Key.GetSubKeyNames
+                    Aux_Result = Aux_Registry_Key.GetSubKeyNames
                 End If
-                Aux_Aux_Key.Close()
+                Aux_Registry_Key.Close()
 
             End If
         Else
@@ -260,16 +260,16 @@ Partial Module GlobalRoutines
 
         ' Always returns an array, which is empty when the key is missing or unreadable.
         If IsArray(Aux_Result) Then
-            Aux_Result2 = Aux_Result
-            Aux_Counter = UBound(Aux_Result2) + 1
+            Aux_Names = Aux_Result
+            Aux_Counter = UBound(Aux_Names) + 1
         Else
-            Aux_Result2 = {}
+            Aux_Names = {}
             Aux_Counter = 0
         End If
 
         Log_Message("Debug", "Enumerate_Registry: " & Aux_Type & " - " & Aux_Key & ": " & Aux_Counter)
 
-        Return Aux_Result2
+        Return Aux_Names
     End Function
 
     Public Sub Connect_Printer(ByVal Aux_Printer_UNC, ByVal Aux_Default)

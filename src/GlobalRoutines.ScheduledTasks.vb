@@ -129,11 +129,11 @@ Partial Module GlobalRoutines
     '---------------------------------------------------------------------------------------------------------------
     Public Sub History_Log_Housekeeping()
         Dim Aux_File As Object
-        Dim Aux_File_Aux As Object
-        Dim Aux_New_Lines As Object = ""
+        Dim Aux_New_File As Object
+        Dim Aux_Previous_Lines As Object = ""
         Dim Aux_Line As Object
         Dim Aux_Line_Date As Object
-        Dim Delete_Line As Object
+        Dim Keep_Line As Object
         Dim Log_Size As Object
 
         Log_Message("Normal", "History log housekeeping")
@@ -149,11 +149,11 @@ Partial Module GlobalRoutines
 
             Aux_File = Aux_FSO.OpenTextFile(History_Log, 1, True, Is_Unicode(History_Log))
             ' The new file uses the same encoding as the log it replaces.
-            Aux_File_Aux = Aux_FSO.OpenTextFile(History_Log & "New", 2, True, Is_Unicode(History_Log))
+            Aux_New_File = Aux_FSO.OpenTextFile(History_Log & "New", 2, True, Is_Unicode(History_Log))
 
             Do While Aux_File.AtEndOfStream <> True
                 Aux_Line = Aux_File.ReadLine
-                Delete_Line = False
+                Keep_Line = False
 
                 Try
                     ' The first 8 characters are read as year, month and day digits.
@@ -166,40 +166,39 @@ Partial Module GlobalRoutines
                 End Try
 
                 If InStr(Aux_Line, " - Error - ") = 0 And InStr(Aux_Line, " - System - ") = 0 Then
-                    ' Aux_New_Lines holds every earlier line, kept or not, joined without
+                    ' Aux_Previous_Lines holds every earlier line, kept or not, joined without
                     ' separators, so a line whose text after its first 15 characters appears
                     ' anywhere before counts as a repeat.
-                    If InStr(Aux_New_Lines, Mid(Aux_Line, 16, 1000)) = 0 Then
-                        Delete_Line = True
+                    If InStr(Aux_Previous_Lines, Mid(Aux_Line, 16, 1000)) = 0 Then
+                        Keep_Line = True
                     Else
                         If Aux_Line_Date > DateAdd(DateInterval.Day, -30, Now) Then
-                            Delete_Line = True
+                            Keep_Line = True
                         Else
-                            Delete_Line = False
+                            Keep_Line = False
                         End If
                     End If
 
                     ' Normal lines older than two years are always dropped, whether repeated or
                     ' not.
-                    If Aux_Line_Date < DateAdd(DateInterval.Year, -2, Now) Then Delete_Line = False
+                    If Aux_Line_Date < DateAdd(DateInterval.Year, -2, Now) Then Keep_Line = False
                 Else
                     If InStr(Aux_Line, "Backup:") Then
                         ' Error and System lines about backups are kept for 180 days, the others
                         ' for 15 days.
-                        Delete_Line = Aux_Line_Date > DateAdd(DateInterval.Day, -180, Now)
+                        Keep_Line = Aux_Line_Date > DateAdd(DateInterval.Day, -180, Now)
                     Else
-                        Delete_Line = Aux_Line_Date > DateAdd(DateInterval.Day, -15, Now)
+                        Keep_Line = Aux_Line_Date > DateAdd(DateInterval.Day, -15, Now)
                     End If
                 End If
 
-                ' Delete_Line set to True means the line is kept: only lines with that flag are
-                ' written to the new log, all others are dropped.
-                If Delete_Line Then Aux_File_Aux.Writeline(Aux_Line)
+                ' Only lines with Keep_Line set are written to the new log, all others are dropped.
+                If Keep_Line Then Aux_New_File.Writeline(Aux_Line)
 
-                Aux_New_Lines = Aux_New_Lines & Aux_Line
+                Aux_Previous_Lines = Aux_Previous_Lines & Aux_Line
             Loop
 
-            Aux_File_Aux.Close()
+            Aux_New_File.Close()
             Aux_File.Close()
 
             ' The old log is deleted before the rename, so the new name cannot collide with it.

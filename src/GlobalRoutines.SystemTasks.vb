@@ -65,7 +65,7 @@ Partial Module GlobalRoutines
         Log_Message("Debug", "System_Task_Exists: " & Aux_Type)
         Log_Indent("+")
 
-        Dim Aux_Function As Object
+        Dim Aux_Task_Exists As Object
 
         Dim Aux_Path As Object = ""
         Dim Aux_Extension As Object = ""
@@ -84,22 +84,22 @@ Partial Module GlobalRoutines
             End If
         End If
 
-        Aux_Function = File_Exists(Aux_Path & "\" & System_Name & "_" & Aux_Type & Aux_Extension)
+        Aux_Task_Exists = File_Exists(Aux_Path & "\" & System_Name & "_" & Aux_Type & Aux_Extension)
         Select Case UCase(Aux_Type)
             Case UCase("Download")
-                Aux_Function = Aux_Function And Scheduled_System_Task_Download
+                Aux_Task_Exists = Aux_Task_Exists And Scheduled_System_Task_Download
             Case UCase("Idle")
-                Aux_Function = Aux_Function And Scheduled_System_Task_Idle
+                Aux_Task_Exists = Aux_Task_Exists And Scheduled_System_Task_Idle
             Case UCase("FullBackup")
-                Aux_Function = Aux_Function And Scheduled_System_Task_FullBackup
+                Aux_Task_Exists = Aux_Task_Exists And Scheduled_System_Task_FullBackup
             Case UCase("Startup")
-                If Not Is_Lower_Version(OS_Version_Number, "6.0") Then Aux_Function = Aux_Function And Scheduled_System_Task_Startup
+                If Not Is_Lower_Version(OS_Version_Number, "6.0") Then Aux_Task_Exists = Aux_Task_Exists And Scheduled_System_Task_Startup
         End Select
-        Log_Message("Debug", "System_Task_Exists: " & Aux_Type & " - " & Aux_Path & "\" & System_Name & "_" & Aux_Type & Aux_Extension & " - " & Aux_Function)
+        Log_Message("Debug", "System_Task_Exists: " & Aux_Type & " - " & Aux_Path & "\" & System_Name & "_" & Aux_Type & Aux_Extension & " - " & Aux_Task_Exists)
 
         Log_Indent("-")
 
-        System_Task_Exists = Aux_Function
+        System_Task_Exists = Aux_Task_Exists
     End Function
 
     Public Sub Create_Scheduled_Task(ByVal Aux_Task_Name, ByVal Aux_Arguments)

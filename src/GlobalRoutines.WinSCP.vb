@@ -1,7 +1,7 @@
 Partial Module GlobalRoutines
 
     Public Sub WinSCP_FTP(Aux_Action, Aux_Remote_Folder, Aux_Local_Folder, Aux_Files)
-        Dim Aux_Command_File, Aux_Command_BAT, Aux_Command_LOG, Aux_file1, Aux_file2, Aux_Result, Aux_StartTime, Aux_Value, Aux_File
+        Dim Aux_Command_File, Aux_Command_BAT, Aux_Command_LOG, Aux_Command_File_Handler, Aux_Command_BAT_Handler, Aux_Result, Aux_StartTime, Aux_Value, Aux_File
 
         Log_Message("Normal", "WinSCP_FTP " & Aux_Action & " " & Aux_Files)
         Log_Indent("+")
@@ -36,107 +36,107 @@ Partial Module GlobalRoutines
 
             Log_Message("Debug", "Preparing commands file: " & Aux_Command_File)
 
-            Aux_file1 = Aux_FSO.CreateTextFile(Aux_Command_File, True, False)
+            Aux_Command_File_Handler = Aux_FSO.CreateTextFile(Aux_Command_File, True, False)
 
             If Central_Key <> "" Then
-                Aux_file1.Write("Open sftp://" & Central_Account & ":" & Central_Password & "@" & Central_Server & " -passive=on")
+                Aux_Command_File_Handler.Write("Open sftp://" & Central_Account & ":" & Central_Password & "@" & Central_Server & " -passive=on")
             Else
-                Aux_file1.Write("Open ftp://" & Central_Account & ":" & Central_Password & "@" & Central_Server & " -passive=on")
+                Aux_Command_File_Handler.Write("Open ftp://" & Central_Account & ":" & Central_Password & "@" & Central_Server & " -passive=on")
             End If
             If (Central_Key <> "") Then
-                Aux_file1.WriteLine(" -hostkey=""" & Central_Key & """ ")
+                Aux_Command_File_Handler.WriteLine(" -hostkey=""" & Central_Key & """ ")
             Else
-                Aux_file1.WriteLine(" ")
+                Aux_Command_File_Handler.WriteLine(" ")
             End If
-            Aux_file1.WriteLine("bin")
-            Aux_file1.WriteLine("option batch on")
-            Aux_file1.WriteLine("option batch continue")
+            Aux_Command_File_Handler.WriteLine("bin")
+            Aux_Command_File_Handler.WriteLine("option batch on")
+            Aux_Command_File_Handler.WriteLine("option batch continue")
 
             Select Case UCase(Aux_Action)
                 Case UCase("Send")
-                    Aux_file1.WriteLine("CD " & Central_Home_Folder & "/" & Replace(Aux_Remote_Folder, "\", "/"))
+                    Aux_Command_File_Handler.WriteLine("CD " & Central_Home_Folder & "/" & Replace(Aux_Remote_Folder, "\", "/"))
                     For Each Aux_File In Split(Aux_Files, ";")
-                        Aux_file1.WriteLine("put """ & Aux_File & """ -nopreservetime -nopermissions")
+                        Aux_Command_File_Handler.WriteLine("put """ & Aux_File & """ -nopreservetime -nopermissions")
                     Next
 
                 Case UCase("Receive")
 
                     For Each Aux_File In Split(Aux_Files, ";")
-                        Aux_file1.WriteLine("get " & Central_Home_Folder & "/" & Aux_Remote_Folder & "/" & Aux_File)
+                        Aux_Command_File_Handler.WriteLine("get " & Central_Home_Folder & "/" & Aux_Remote_Folder & "/" & Aux_File)
                     Next
-                    Aux_file1.WriteLine("lcd")
+                    Aux_Command_File_Handler.WriteLine("lcd")
 
                 Case UCase("Delete")
                     For Each Aux_File In Split(Aux_Files, ";")
-                        Aux_file1.WriteLine("rm " & Central_Home_Folder & "/" & Aux_Remote_Folder & "/" & Aux_File)
+                        Aux_Command_File_Handler.WriteLine("rm " & Central_Home_Folder & "/" & Aux_Remote_Folder & "/" & Aux_File)
                     Next
 
                 Case UCase("InitialDownload")
-                    Aux_file1.WriteLine("get " & Central_Home_Folder & "/LicenseFiles/" & Computer_Identifier(Computer_Name, Computer_Serial_Number) & ".LF")
-                    Aux_file1.WriteLine("get " & Central_Home_Folder & "/LicenseRequests/" & Computer_Identifier(Computer_Name, Computer_Serial_Number) & ".LF")
-                    Aux_file1.WriteLine("get " & Central_Home_Folder & "/Affiliates/Affiliates.INI")
-                    Aux_file1.WriteLine("get " & Central_Home_Folder & "/Affiliates/" & License_Affiliate & ".INI")
-                    Aux_file1.WriteLine("get " & Central_Home_Folder & "/AdminGroups/All.INI")
-                    Aux_file1.WriteLine("get " & Central_Home_Folder & "/AdminGroups/" & License_AdminGroup & ".INI")
-                    Aux_file1.WriteLine("get " & Central_Home_Folder & "/" & License_SystemFlavor & "/*.*")
-                    Aux_file1.WriteLine("get " & Central_Home_Folder & "/SoftwareLibrary/*.XML")
-                    Aux_file1.WriteLine("get " & Central_Home_Folder & "/SoftwareLibrary/HTTPDownload.BAT")
-                    Aux_file1.WriteLine("get " & Central_Home_Folder & "/SoftwareLibrary/DeleteFolder.BAT")
-                    Aux_file1.WriteLine("get " & Central_Home_Folder & "/" & License_SystemFlavor & "/" & System_Name & ".EXE")
+                    Aux_Command_File_Handler.WriteLine("get " & Central_Home_Folder & "/LicenseFiles/" & Computer_Identifier(Computer_Name, Computer_Serial_Number) & ".LF")
+                    Aux_Command_File_Handler.WriteLine("get " & Central_Home_Folder & "/LicenseRequests/" & Computer_Identifier(Computer_Name, Computer_Serial_Number) & ".LF")
+                    Aux_Command_File_Handler.WriteLine("get " & Central_Home_Folder & "/Affiliates/Affiliates.INI")
+                    Aux_Command_File_Handler.WriteLine("get " & Central_Home_Folder & "/Affiliates/" & License_Affiliate & ".INI")
+                    Aux_Command_File_Handler.WriteLine("get " & Central_Home_Folder & "/AdminGroups/All.INI")
+                    Aux_Command_File_Handler.WriteLine("get " & Central_Home_Folder & "/AdminGroups/" & License_AdminGroup & ".INI")
+                    Aux_Command_File_Handler.WriteLine("get " & Central_Home_Folder & "/" & License_SystemFlavor & "/*.*")
+                    Aux_Command_File_Handler.WriteLine("get " & Central_Home_Folder & "/SoftwareLibrary/*.XML")
+                    Aux_Command_File_Handler.WriteLine("get " & Central_Home_Folder & "/SoftwareLibrary/HTTPDownload.BAT")
+                    Aux_Command_File_Handler.WriteLine("get " & Central_Home_Folder & "/SoftwareLibrary/DeleteFolder.BAT")
+                    Aux_Command_File_Handler.WriteLine("get " & Central_Home_Folder & "/" & License_SystemFlavor & "/" & System_Name & ".EXE")
 
                 Case UCase("AuxiliarTools")
-                    Aux_file1.WriteLine("get " & Central_Home_Folder & "/SoftwareLibrary/WGet.EXE")
-                    Aux_file1.WriteLine("get " & Central_Home_Folder & "/SoftwareLibrary/WinSCP.com")
-                    Aux_file1.WriteLine("get " & Central_Home_Folder & "/SoftwareLibrary/WinSCP.exe")
-                    Aux_file1.WriteLine("get " & Central_Home_Folder & "/SoftwareLibrary/ZA_Access_Tech-MT.EXE")
-                    Aux_file1.WriteLine("get " & Central_Home_Folder & "/SoftwareLibrary/RoboCopy.EXE")
-                    Aux_file1.WriteLine("get " & Central_Home_Folder & "/SoftwareLibrary/PCAutoUpdate.ICO")
-                    Aux_file1.WriteLine("get " & Central_Home_Folder & "/SoftwareLibrary/WindowsUpdates.PS1")
-                    Aux_file1.WriteLine("get " & Central_Home_Folder & "/SoftwareLibrary/*.XML")
-                    Aux_file1.WriteLine("get " & Central_Home_Folder & "/SoftwareLibrary/HTTPDownload.BAT")
-                    Aux_file1.WriteLine("get " & Central_Home_Folder & "/SoftwareLibrary/DeleteFolder.BAT")
-                    Aux_file1.WriteLine("get " & Central_Home_Folder & "/SoftwareLibrary/CleanupTools.ZIP")
+                    Aux_Command_File_Handler.WriteLine("get " & Central_Home_Folder & "/SoftwareLibrary/WGet.EXE")
+                    Aux_Command_File_Handler.WriteLine("get " & Central_Home_Folder & "/SoftwareLibrary/WinSCP.com")
+                    Aux_Command_File_Handler.WriteLine("get " & Central_Home_Folder & "/SoftwareLibrary/WinSCP.exe")
+                    Aux_Command_File_Handler.WriteLine("get " & Central_Home_Folder & "/SoftwareLibrary/ZA_Access_Tech-MT.EXE")
+                    Aux_Command_File_Handler.WriteLine("get " & Central_Home_Folder & "/SoftwareLibrary/RoboCopy.EXE")
+                    Aux_Command_File_Handler.WriteLine("get " & Central_Home_Folder & "/SoftwareLibrary/PCAutoUpdate.ICO")
+                    Aux_Command_File_Handler.WriteLine("get " & Central_Home_Folder & "/SoftwareLibrary/WindowsUpdates.PS1")
+                    Aux_Command_File_Handler.WriteLine("get " & Central_Home_Folder & "/SoftwareLibrary/*.XML")
+                    Aux_Command_File_Handler.WriteLine("get " & Central_Home_Folder & "/SoftwareLibrary/HTTPDownload.BAT")
+                    Aux_Command_File_Handler.WriteLine("get " & Central_Home_Folder & "/SoftwareLibrary/DeleteFolder.BAT")
+                    Aux_Command_File_Handler.WriteLine("get " & Central_Home_Folder & "/SoftwareLibrary/CleanupTools.ZIP")
 
                 Case UCase("FinalUpload")
-                    Aux_file1.WriteLine("rm " & Central_Home_Folder & "/ProcessLogs/Errors" & "_" & Computer_Identifier(Computer_Name, Computer_Serial_Number) & ".LOG")
-                    Aux_file1.WriteLine("rm " & Central_Home_Folder & "/ProcessLogs/FullBackup" & "_" & Computer_Identifier(Computer_Name, Computer_Serial_Number) & ".LOG")
-                    Aux_file1.WriteLine("rm " & Central_Home_Folder & "/Messages/Errors" & "_" & Computer_Identifier(Computer_Name, Computer_Serial_Number) & ".LOG")
-                    Aux_file1.WriteLine("put " & Temp_Folder & "\" & "History" & "_" & Computer_Identifier(Computer_Name, Computer_Serial_Number) & ".LOG" & " " & Central_Home_Folder & "/ProcessLogs/" & "History" & "_" & Computer_Identifier(Computer_Name, Computer_Serial_Number) & ".LOG")
-                    Aux_file1.WriteLine("put " & Temp_Folder & "\" & "WindowsUpdates" & "_" & Computer_Identifier(Computer_Name, Computer_Serial_Number) & ".LOG" & " " & Central_Home_Folder & "/ProcessLogs/" & "WindowsUpdates" & "_" & Computer_Identifier(Computer_Name, Computer_Serial_Number) & ".LOG")
-                    Aux_file1.WriteLine("put " & Temp_Folder & "\" & "DomainAccount" & "_" & Computer_Identifier(Computer_Name, Computer_Serial_Number) & ".LOG" & " " & Central_Home_Folder & "/ProcessLogs/" & "DomainAccount" & "_" & Computer_Identifier(Computer_Name, Computer_Serial_Number) & ".LOG")
-                    Aux_file1.WriteLine("put " & Temp_Folder & "\" & "FullBackup" & "_" & Computer_Identifier(Computer_Name, Computer_Serial_Number) & ".LOG" & " " & Central_Home_Folder & "/ProcessLogs/" & "FullBackup" & "_" & Computer_Identifier(Computer_Name, Computer_Serial_Number) & ".LOG")
-                    Aux_file1.WriteLine("put " & Temp_Folder & "\" & "Main" & "_" & Computer_Identifier(Computer_Name, Computer_Serial_Number) & ".LOG" & " " & Central_Home_Folder & "/ProcessLogs/" & "Main" & "_" & Computer_Identifier(Computer_Name, Computer_Serial_Number) & ".LOG")
+                    Aux_Command_File_Handler.WriteLine("rm " & Central_Home_Folder & "/ProcessLogs/Errors" & "_" & Computer_Identifier(Computer_Name, Computer_Serial_Number) & ".LOG")
+                    Aux_Command_File_Handler.WriteLine("rm " & Central_Home_Folder & "/ProcessLogs/FullBackup" & "_" & Computer_Identifier(Computer_Name, Computer_Serial_Number) & ".LOG")
+                    Aux_Command_File_Handler.WriteLine("rm " & Central_Home_Folder & "/Messages/Errors" & "_" & Computer_Identifier(Computer_Name, Computer_Serial_Number) & ".LOG")
+                    Aux_Command_File_Handler.WriteLine("put " & Temp_Folder & "\" & "History" & "_" & Computer_Identifier(Computer_Name, Computer_Serial_Number) & ".LOG" & " " & Central_Home_Folder & "/ProcessLogs/" & "History" & "_" & Computer_Identifier(Computer_Name, Computer_Serial_Number) & ".LOG")
+                    Aux_Command_File_Handler.WriteLine("put " & Temp_Folder & "\" & "WindowsUpdates" & "_" & Computer_Identifier(Computer_Name, Computer_Serial_Number) & ".LOG" & " " & Central_Home_Folder & "/ProcessLogs/" & "WindowsUpdates" & "_" & Computer_Identifier(Computer_Name, Computer_Serial_Number) & ".LOG")
+                    Aux_Command_File_Handler.WriteLine("put " & Temp_Folder & "\" & "DomainAccount" & "_" & Computer_Identifier(Computer_Name, Computer_Serial_Number) & ".LOG" & " " & Central_Home_Folder & "/ProcessLogs/" & "DomainAccount" & "_" & Computer_Identifier(Computer_Name, Computer_Serial_Number) & ".LOG")
+                    Aux_Command_File_Handler.WriteLine("put " & Temp_Folder & "\" & "FullBackup" & "_" & Computer_Identifier(Computer_Name, Computer_Serial_Number) & ".LOG" & " " & Central_Home_Folder & "/ProcessLogs/" & "FullBackup" & "_" & Computer_Identifier(Computer_Name, Computer_Serial_Number) & ".LOG")
+                    Aux_Command_File_Handler.WriteLine("put " & Temp_Folder & "\" & "Main" & "_" & Computer_Identifier(Computer_Name, Computer_Serial_Number) & ".LOG" & " " & Central_Home_Folder & "/ProcessLogs/" & "Main" & "_" & Computer_Identifier(Computer_Name, Computer_Serial_Number) & ".LOG")
                     If File_Exists(Temp_Folder & "\" & "Errors" & "_" & Computer_Identifier(Computer_Name, Computer_Serial_Number) & ".LOG") Then
-                        Aux_file1.WriteLine("put " & Temp_Folder & "\" & "Errors" & "_" & Computer_Identifier(Computer_Name, Computer_Serial_Number) & ".LOG" & " " & Central_Home_Folder & "/Messages/Errors" & "_" & Computer_Identifier(Computer_Name, Computer_Serial_Number) & ".LOG")
+                        Aux_Command_File_Handler.WriteLine("put " & Temp_Folder & "\" & "Errors" & "_" & Computer_Identifier(Computer_Name, Computer_Serial_Number) & ".LOG" & " " & Central_Home_Folder & "/Messages/Errors" & "_" & Computer_Identifier(Computer_Name, Computer_Serial_Number) & ".LOG")
                     End If
                     If License_Temporary_Request Then
                         Copy_File(Home_Folder & "\" & Aux_FSO.GetFileName(License_File), Temp_Folder)
                         Decrypt_File(Temp_Folder & "\" & Aux_FSO.GetFileName(License_File))
-                        Aux_file1.WriteLine("put " & Temp_Folder & "\" & Aux_FSO.GetFileName(License_File) & " " & Central_Home_Folder & "/LicenseRequests/" & Aux_FSO.GetFileName(License_File))
+                        Aux_Command_File_Handler.WriteLine("put " & Temp_Folder & "\" & Aux_FSO.GetFileName(License_File) & " " & Central_Home_Folder & "/LicenseRequests/" & Aux_FSO.GetFileName(License_File))
                     End If
 
                 Case UCase("ArchivedLicense")
-                    Aux_file1.WriteLine("get " & Central_Home_Folder & "/OldLicenseFiles/" & Computer_Identifier(Computer_Name, Computer_Serial_Number) & ".LF")
+                    Aux_Command_File_Handler.WriteLine("get " & Central_Home_Folder & "/OldLicenseFiles/" & Computer_Identifier(Computer_Name, Computer_Serial_Number) & ".LF")
 
                 Case Else
 
                     Log_Error_Message("Invalid WinSCP Command: " & Aux_Action, 0, 10)
             End Select
-            Aux_file1.WriteLine("Close")
-            Aux_file1.WriteLine("Exit")
-            Aux_file1.Close()
+            Aux_Command_File_Handler.WriteLine("Close")
+            Aux_Command_File_Handler.WriteLine("Exit")
+            Aux_Command_File_Handler.Close()
 
             Log_Message("Debug", "Preparing batch file: " & Aux_Command_BAT)
 
-            Aux_file2 = Aux_FSO.CreateTextFile(Aux_Command_BAT, True, False)
+            Aux_Command_BAT_Handler = Aux_FSO.CreateTextFile(Aux_Command_BAT, True, False)
             If Aux_Local_Folder <> "" Then
-                Aux_file2.WriteLine(Aux_FSO.GetDriveName(Aux_Local_Folder))
-                Aux_file2.WriteLine("CD """ & Aux_Local_Folder & """")
+                Aux_Command_BAT_Handler.WriteLine(Aux_FSO.GetDriveName(Aux_Local_Folder))
+                Aux_Command_BAT_Handler.WriteLine("CD """ & Aux_Local_Folder & """")
             End If
-            Aux_file2.WriteLine("""" & Home_Folder & "\WinSCP.COM "" /ini=nul /Script=""" & Aux_Command_File & """ /log=""" & Aux_Command_LOG & """ /LogLevel=0")
-            Aux_file2.WriteLine("Dir """ & Aux_Local_Folder & """ >> """ & Aux_Command_LOG & """")
-            Aux_file2.WriteLine("Exit")
-            Aux_file2.Close()
+            Aux_Command_BAT_Handler.WriteLine("""" & Home_Folder & "\WinSCP.COM "" /ini=nul /Script=""" & Aux_Command_File & """ /log=""" & Aux_Command_LOG & """ /LogLevel=0")
+            Aux_Command_BAT_Handler.WriteLine("Dir """ & Aux_Local_Folder & """ >> """ & Aux_Command_LOG & """")
+            Aux_Command_BAT_Handler.WriteLine("Exit")
+            Aux_Command_BAT_Handler.Close()
 
             Log_Message("Debug", "Running the WinSCP client")
 
