@@ -296,7 +296,7 @@ Partial Module GlobalRoutines
             Next Aux_Byte
         Catch
             Log_Error_Message("PST_Registry_Key: " & Aux_GUID & " - " & PST_Registry_Key & " - " & Error_Message, 0, 0)
-            ' On failure the caller receives "", so it opens the profile Aux_Byte itself.
+            ' On failure the caller receives "", so it opens the profile key itself.
             PST_Registry_Key = ""
         Finally
             If Not ProfileKey Is Nothing Then ProfileKey.Close()

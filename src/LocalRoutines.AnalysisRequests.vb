@@ -19,8 +19,8 @@ Partial Module LocalRoutines
     Detail_Feedback(Get_Text("Processing Analysis Requests"))
     Log_Indent("+")
 
-    For Each DesiredState As Object In Split_List(License_PackagesToReport, ";")
-      Analyze_Application(DesiredState)
+    For Each Aux_Package_Name As Object In Split_List(License_PackagesToReport, ";")
+      Analyze_Application(Aux_Package_Name)
     Next
 
     ' Advances once after the loop, however many packages were listed, including none.

@@ -5,14 +5,14 @@ Partial Module LocalRoutines
         If Not (Is_Empty(Aux_String)) Then
             Log_Message("Normal", "Analyzing Application: " & Aux_String)
             Log_Indent("+")
-            Dim Aux_Tree = ""
+            Dim Aux_Folders = ""
             Log_Message("Normal", "Registry details")
             Log_Indent("+")
             ' A string containing ":\" is taken as a ";" list of install folders, one starting
             ' with "HK" as a registry key, and anything else as a package name.
             If InStr(Aux_String, ":\") = 0 Then 'Not an installation folder if there is no :\
                 If UCase(Left(Aux_String, 2)) = "HK" Then
-                    Analyze_Application_Subkeys(Aux_String, "", "", Aux_Tree)
+                    Analyze_Application_Subkeys(Aux_String, "", "", Aux_Folders)
                 Else
                     ' The names to match are the given name plus any Other_Registration_Names from
                     ' the package definition, joined with ";".
@@ -20,21 +20,21 @@ Partial Module LocalRoutines
                     Dim Aux_Keys = Clean_List(Aux_String, ";")
                     Log_Message("Normal", "Names: " & Aux_Registration_Names)
                     Log_Message("Normal", "Keys: " & Aux_Keys)
-                    Analyze_Application_Subkeys("HKEY_CURRENT_USER\" & Registry_Uninstall_Current, Aux_Registration_Names, Aux_Keys, Aux_Tree)
-                    Analyze_Application_Subkeys("HKEY_LOCAL_MACHINE\" & Registry_Uninstall_Current, Aux_Registration_Names, Aux_Keys, Aux_Tree)
+                    Analyze_Application_Subkeys("HKEY_CURRENT_USER\" & Registry_Uninstall_Current, Aux_Registration_Names, Aux_Keys, Aux_Folders)
+                    Analyze_Application_Subkeys("HKEY_LOCAL_MACHINE\" & Registry_Uninstall_Current, Aux_Registration_Names, Aux_Keys, Aux_Folders)
                     ' On a 64-bit OS, 32-bit applications register under a separate uninstall key,
                     ' so that key is searched too.
                     If InStr(OS_Architecture, "64") <> 0 Then
-                        Analyze_Application_Subkeys("HKEY_LOCAL_MACHINE\" & Registry_Uninstall_32, Aux_Registration_Names, Aux_Keys, Aux_Tree)
+                        Analyze_Application_Subkeys("HKEY_LOCAL_MACHINE\" & Registry_Uninstall_32, Aux_Registration_Names, Aux_Keys, Aux_Folders)
                     End If
                 End If
             Else
-                Aux_Tree = Aux_String
+                Aux_Folders = Aux_String
             End If
             Log_Indent("-")
             Log_Message("Normal", "Folder details")
             Log_Indent("+")
-            For Each Aux_Item In Split_List(Aux_Tree, ";")
+            For Each Aux_Item In Split_List(Aux_Folders, ";")
                 Single_Folder_Analysis(Aux_Item, 1)
             Next
             Log_Indent("-")

@@ -85,33 +85,33 @@ Partial Module LocalRoutines
             Dim Aux_Last_Backup_Target = ""
             Dim Aux_Backup_Target_History = ""
             If License_BackupTarget <> "" Or License_BackupSource <> "" Then
-                Dim Aux_Temp
-                Dim Aux_Aux
-                Dim fso
+                Dim Aux_Line
+                Dim Aux_Line_Date
+                Dim Aux_History_File
                 Log_Message("Normal", "History")
                 Log_Indent("+")
                 If File_Exists(History_Log) Then
-                    fso = Aux_FSO.OpenTextFile(History_Log, 1, True, Is_Unicode(History_Log))
-                    Do Until fso.AtEndOfStream = True
-                        Aux_Temp = fso.ReadLine
+                    Aux_History_File = Aux_FSO.OpenTextFile(History_Log, 1, True, Is_Unicode(History_Log))
+                    Do Until Aux_History_File.AtEndOfStream = True
+                        Aux_Line = Aux_History_File.ReadLine
                         ' Each matching line overwrites the previous values, so the last matching
                         ' line in the file is the one reported.
-                        If InStr(Aux_Temp, "Internal Backup:") Then
+                        If InStr(Aux_Line, "Internal Backup:") Then
                             Try
                                 ' The first 8 characters are read as year (1-4), month (5-6) and
                                 ' day (7-8).
-                                Aux_Aux = CInt(Microsoft.VisualBasic.Left(Aux_Temp, 8))
-                                Aux_Aux = CDate(MonthName(CInt(Microsoft.VisualBasic.Mid(Aux_Aux, 5, 2))) & Microsoft.VisualBasic.Mid(Aux_Aux, 7, 2) & ", " & Microsoft.VisualBasic.Left(Aux_Aux, 4))
+                                Aux_Line_Date = CInt(Microsoft.VisualBasic.Left(Aux_Line, 8))
+                                Aux_Line_Date = CDate(MonthName(CInt(Microsoft.VisualBasic.Mid(Aux_Line_Date, 5, 2))) & Microsoft.VisualBasic.Mid(Aux_Line_Date, 7, 2) & ", " & Microsoft.VisualBasic.Left(Aux_Line_Date, 4))
                             Catch
                                 ' An unparsable date becomes 1000 days ago. That gives the same
                                 ' age as the default for "no backup found".
-                                Aux_Aux = DateAdd(DateInterval.Day, -1000, Now)
+                                Aux_Line_Date = DateAdd(DateInterval.Day, -1000, Now)
                             End Try
                             ' The offset of 17 skips the 16 characters of "Internal Backup:" plus
                             ' the following character.
-                            Aux_Temp = Trim(Mid(Aux_Temp, InStrRev(Aux_Temp, "Internal Backup:") + 17, 1000))
-                            Aux_Last_Backup = Aux_Temp
-                            Aux_Last_Backup_Date = Aux_Aux
+                            Aux_Line = Trim(Mid(Aux_Line, InStrRev(Aux_Line, "Internal Backup:") + 17, 1000))
+                            Aux_Last_Backup = Aux_Line
+                            Aux_Last_Backup_Date = Aux_Line_Date
                             Aux_Last_Backup_Age = DateDiff("d", Aux_Last_Backup_Date, Now())
                             Aux_Last_Backup_Target = Aux_Last_Backup
                             ' Without "(", the target stays the whole entry text and is not added
@@ -130,7 +130,7 @@ Partial Module LocalRoutines
                             End If
                         End If
                     Loop
-                    fso.Close()
+                    Aux_History_File.Close()
                     Log_Message("Normal", "Most recent internal backup")
                     Log_Indent("+")
                     Log_Message("Normal", "Last Backup: " & Aux_Last_Backup)
@@ -148,17 +148,17 @@ Partial Module LocalRoutines
                 End If
                 Log_Indent("-")
                 If Process_Name <> "FullBackup" Then
-                    Dim Aux_Started_BackupCaptureError = False
+                    Dim Aux_Backup_Warning_Raised = False
                     If License_BackupWarning <> "" Then
                         If Aux_Last_Backup = "" Then
                             Log_Error_Message(Get_Text("You should consider running a backup") & ". " & Get_Text("There is no backup on record"), 5, 20)
-                            Aux_Started_BackupCaptureError = True
+                            Aux_Backup_Warning_Raised = True
                         ElseIf Aux_Last_Backup_Age > License_BackupWarning Then
                             Log_Error_Message(Get_Text("You should consider running a backup") & ". " & Get_Text("Last backup") & ": " & Aux_Last_Backup_Date, 5, 20)
-                            Aux_Started_BackupCaptureError = True
+                            Aux_Backup_Warning_Raised = True
                         End If
                     End If
-                    If Aux_Started_BackupCaptureError Then
+                    If Aux_Backup_Warning_Raised Then
                         ' A full backup is scheduled only if a warning was raised, the last target
                         ' folder exists, the run was requested as Idle, and the machine is not a
                         ' server.

@@ -230,7 +230,7 @@ Partial Module LocalRoutines
         ' Scan backup folder
         '-----------------------------------------------------------------------
 
-        Dim Aux_Index, Aux_Folder, Aux_Folder_Date, Aux_Count, Aux_Days_To_Keep
+        Dim Aux_Index, Aux_Folder, Aux_Folder_Date, Aux_Folder_Age, Aux_Days_To_Keep
         Dim Aux_Oldest_Backup_Date, Aux_Oldest_Backup_Days, Aux_Previous_Backup_Date
 
         Log_Message("Normal", "Scan Backup Folder: " & Aux_Type & " - " & Aux_To_Keep)
@@ -256,15 +256,15 @@ Partial Module LocalRoutines
                 Aux_Folder_Date = Get_Folder_Time_Stamp(Aux_Folder)
                 ' DateDiff with "d" counts calendar-day boundaries crossed, not full 24-hour
                 ' spans.
-                Aux_Count = DateDiff("d", Aux_Folder_Date, Now())
+                Aux_Folder_Age = DateDiff("d", Aux_Folder_Date, Now())
 
                 ' Slot N of a tier is obsolete once older than N periods. For example, W2 expires
                 ' after 14 days and Y1 after 365.
                 Aux_Days_To_Keep = Aux_Index * Aux_Days_Factor
 
-                Log_Message("Normal", "Folder Date:" & Aux_Folder_Date & " - Folder age: " & Aux_Count & " - Days to keep: " & Aux_Days_To_Keep)
+                Log_Message("Normal", "Folder Date:" & Aux_Folder_Date & " - Folder age: " & Aux_Folder_Age & " - Days to keep: " & Aux_Days_To_Keep)
 
-                If Aux_Count > Aux_Days_To_Keep Then
+                If Aux_Folder_Age > Aux_Days_To_Keep Then
 
                     Log_Message("Normal", "Folder is obsolete")
 
@@ -281,7 +281,7 @@ Partial Module LocalRoutines
                             Log_Message("Normal", "This is the oldest obsolete folder found for now")
                             Aux_Oldest_Backup_Date = Aux_Folder_Date
                             Aux_Oldest_Index = Aux_Index
-                            Aux_Oldest_Backup_Days = Aux_Count
+                            Aux_Oldest_Backup_Days = Aux_Folder_Age
                         End If
                     End If
                 Else

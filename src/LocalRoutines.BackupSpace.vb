@@ -85,7 +85,7 @@ Partial Module LocalRoutines
         Log_Indent("+")
 
         Dim Aux_Size_Total As Object = 0
-        Dim Aux_Size_Valid As Object = False
+        Dim Aux_Size_Invalid As Object = False
 
         'We determine the size of each single source folder
         For Each Aux_Source As Object In Split_List(License_BackupSource, ";")
@@ -94,11 +94,11 @@ Partial Module LocalRoutines
 
             'If we could not get the size of any source folder, the whole result is considered invalid
             If Aux_Source_Size = 0 Then
-                Aux_Size_Valid = True
+                Aux_Size_Invalid = True
             End If
         Next
 
-        If Aux_Size_Valid Then
+        If Aux_Size_Invalid Then
             'If we do not get a valid result of the source size
             'Then we attempt to check the history of any previous backups
             Log_Message("Normal", "Could not calculate single backup size")

@@ -12,10 +12,10 @@ Partial Module LocalRoutines
 
         Log_Indent("+")
 
-        Dim Volume, Server, Drive, Space, Targets, TargetDrive, FoundDrive, FullBackup, BackupOK, BackupCount, TargetHistory, BackupSize
-        ' BackupOK becomes True only when the user declines the backup. In that case the
+        Dim Volume, MatchedTarget, Drive, SubFolder, Targets, HistoryTarget, FoundTargets, RunBackup, BackupCanceled, BackupCount, TargetHistory, BackupSize
+        ' BackupCanceled becomes True only when the user declines the backup. In that case the
         ' after-backup action and the helper are skipped.
-        BackupOK = False
+        BackupCanceled = False
 
         If Is_Licensed = True Then
 
@@ -104,9 +104,9 @@ Partial Module LocalRoutines
 
                     If UCase(Volume.DeviceID) <> UCase(System_Folder_Path("SystemDrive")) And Not Is_Empty(Volume.Size) Then
 
-                        For Each Space In GlobalVariables.Aux_FSO.GetFolder(Volume.DeviceID).SubFolders
+                        For Each SubFolder In GlobalVariables.Aux_FSO.GetFolder(Volume.DeviceID).SubFolders
 
-                            If InStr(UCase(Space.Name), UCase(System_Name & "_Backups_")) <> 0 Then
+                            If InStr(UCase(SubFolder.Name), UCase(System_Name & "_Backups_")) <> 0 Then
 
                                 If InStr(UCase(Targets), UCase(Volume.DeviceID), vbBinaryCompare) = 0 Then
 
@@ -132,27 +132,27 @@ Partial Module LocalRoutines
 
                     Log_Message("Normal", "Backup Target History: " & TargetHistory)
 
-                    FoundDrive = ""
+                    FoundTargets = ""
 
                     ' Each history entry's matching target is cut from the list and appended after
                     ' the remaining ones, in history order. For example, targets "C:#1;D:;E:" with
                     ' history "D:" become "C:#1;E:;D:" once cleaned. The empty slots left by
                     ' entries with no match are removed at the later Clean_List.
-                    For Each TargetDrive In Split_List(TargetHistory, ";")
+                    For Each HistoryTarget In Split_List(TargetHistory, ";")
 
-                        Server = Get_List_Item(Targets, TargetDrive)
+                        MatchedTarget = Get_List_Item(Targets, HistoryTarget)
 
-                        FoundDrive = FoundDrive & ";" & Server
+                        FoundTargets = FoundTargets & ";" & MatchedTarget
 
-                        If Server <> "" Then
+                        If MatchedTarget <> "" Then
 
-                            Targets = Replace(Targets, Server, "")
+                            Targets = Replace(Targets, MatchedTarget, "")
 
                         End If
 
                     Next
 
-                    Targets = Targets & ";" & FoundDrive
+                    Targets = Targets & ";" & FoundTargets
 
                     Log_Message("Normal", "Order adjusted based on history: " & Targets)
 
@@ -195,15 +195,15 @@ Partial Module LocalRoutines
                 ' proceeds without a prompt.
                 If (UCase(Requested_Function) = UCase("ScheduledFullBackup") And Background_Session = False) Then
 
-                    FullBackup = Custom_Message(Get_Text("Would you like to run a backup now") & "?", "Question", 240, True)
+                    RunBackup = Custom_Message(Get_Text("Would you like to run a backup now") & "?", "Question", 240, True)
 
                 Else
 
-                    FullBackup = True
+                    RunBackup = True
 
                 End If
 
-                If FullBackup Then
+                If RunBackup Then
 
                     BackupSize = Single_Backup_Size()
 
@@ -238,7 +238,7 @@ Partial Module LocalRoutines
                 Else
 
                     Log_Message("Normal", "Backup canceled by user")
-                    BackupOK = True
+                    BackupCanceled = True
 
                     Add_History_Log("System", "Backup cancelled by user")
 
@@ -257,7 +257,7 @@ Partial Module LocalRoutines
 
             Log_Indent("+")
 
-            If Not BackupOK Then
+            If Not BackupCanceled Then
 
                 If License_BackupAfterAction <> "" And License_BackupAfterAction <> "Nothing" Then
 

@@ -15,40 +15,38 @@ Partial Module LocalRoutines
         Log_Message("Normal", "Available Space on the OS Drive")
         Log_Indent("+")
         Try
-            Dim oLD As Object
+            Dim objOSDrive As Object
             Dim intOSFreeSpace As Object = 0
             Dim intOSSize As Object = 0
             Dim strSpace As Object
-            Dim intCalcSpaceUsed As Object
-            oLD = Aux_FSO.GetDrive(Aux_FSO.GetDriveName(OS_Folder))
+            Dim intCalcSpaceFree As Object
+            objOSDrive = Aux_FSO.GetDrive(Aux_FSO.GetDriveName(OS_Folder))
             ' Total size is read once and reused below; only free space is read again after the
             ' cache is emptied.
-            intOSSize = oLD.TotalSize
-            oLD = Aux_FSO.GetDrive(Aux_FSO.GetDriveName(OS_Folder))
-            intOSFreeSpace = oLD.FreeSpace
+            intOSSize = objOSDrive.TotalSize
+            objOSDrive = Aux_FSO.GetDrive(Aux_FSO.GetDriveName(OS_Folder))
+            intOSFreeSpace = objOSDrive.FreeSpace
             ' Calculate Free Space
-            intCalcSpaceUsed = Math.Round(100 * (intOSFreeSpace / intOSSize))
+            intCalcSpaceFree = Math.Round(100 * (intOSFreeSpace / intOSSize))
 
             ' If free space is under 3 GB empty cache folder and try again
             If intOSFreeSpace <= 3221225472 Then
                 ' Only the cache is emptied. Free space is then read again so that the 1 GiB check
                 ' and the logged figure reflect the space after cleanup.
                 Empty_Folder(Media_Cache_Folder)
-                oLD = Aux_FSO.GetDrive(Aux_FSO.GetDriveName(OS_Folder))
-                intOSFreeSpace = oLD.FreeSpace
+                objOSDrive = Aux_FSO.GetDrive(Aux_FSO.GetDriveName(OS_Folder))
+                intOSFreeSpace = objOSDrive.FreeSpace
                 ' Calculate Free Space
-                intCalcSpaceUsed = Math.Round(100 * (intOSFreeSpace / intOSSize))
+                intCalcSpaceFree = Math.Round(100 * (intOSFreeSpace / intOSSize))
             End If
 
             ' 1073741824 bytes is 1 GiB and the cleanup threshold above is 3 GiB, so a drive
             ' between those sizes is cleaned but not reported as low.
             If intOSFreeSpace <= Aux_Gb Then
-                ' intCalcSpaceUsed holds the percentage free, not used: 20 GB free of 100 GB gives
-                ' 20.
-                strSpace = Get_Text("Low on disk") & ". " & Get_Text("Amount of free space on") & " " & Aux_FSO.GetDriveName(OS_Folder) & " " & Get_Text("is low") & ": " & intCalcSpaceUsed & "% (" & Format_Size(intOSFreeSpace) & " of " & Format_Size(intOSSize) & ")"
+                strSpace = Get_Text("Low on disk") & ". " & Get_Text("Amount of free space on") & " " & Aux_FSO.GetDriveName(OS_Folder) & " " & Get_Text("is low") & ": " & intCalcSpaceFree & "% (" & Format_Size(intOSFreeSpace) & " of " & Format_Size(intOSSize) & ")"
                 Log_Error_Message(strSpace, 2, 15)
             Else
-                strSpace = "Available space on " & Aux_FSO.GetDriveName(OS_Folder) & " " & intCalcSpaceUsed & "% (" & Format_Size(intOSFreeSpace) & " of " & Format_Size(intOSSize) & ")"
+                strSpace = "Available space on " & Aux_FSO.GetDriveName(OS_Folder) & " " & intCalcSpaceFree & "% (" & Format_Size(intOSFreeSpace) & " of " & Format_Size(intOSSize) & ")"
                 Log_Message("Normal", strSpace)
             End If
         Catch
@@ -196,7 +194,7 @@ Partial Module LocalRoutines
             Dim strVolSN As Object
             Dim strDescription As Object
             Dim strVolName As Object
-            Dim strType As Object
+            Dim strProviderName As Object
 
             objWMIService = GetObject("WINMGMTS:\\.\Root\cimv2")
             colItems = objWMIService.ExecQuery("Select * from Win32_LogicalDisk")
@@ -209,7 +207,7 @@ Partial Module LocalRoutines
                 strVolSN = ""
                 strDescription = ""
                 strVolName = ""
-                strType = ""
+                strProviderName = ""
                 ' Errors are swallowed here, so any fields read before the failure are kept. If
                 ' Size was never formatted, strSize stays empty and the short line is logged.
                 Try
@@ -219,14 +217,14 @@ Partial Module LocalRoutines
                     strVolSN = objItem.VolumeSerialNumber
                     strDescription = objItem.Description
                     strVolName = objItem.VolumeName
-                    strType = objItem.ProviderName
+                    strProviderName = objItem.ProviderName
                 Catch
                 End Try
                 ' The counter advances for every disk, including ones whose details failed, so LD
                 ' numbers match enumeration order.
                 intLogDisk += 1
                 If strSize <> "" Then
-                    Log_Message("Normal", "LD" & intLogDisk & ": " & strLogicalDisk & ": - " & "Size:" & Format_Size(objItem.Size) & " - Free:" & strFreeSpace & " - SN:" & strVolSN & " - Type: " & strDescription & " - Name: " & strVolName & " - Path: " & strType)
+                    Log_Message("Normal", "LD" & intLogDisk & ": " & strLogicalDisk & ": - " & "Size:" & Format_Size(objItem.Size) & " - Free:" & strFreeSpace & " - SN:" & strVolSN & " - Type: " & strDescription & " - Name: " & strVolName & " - Path: " & strProviderName)
                 Else
                     Log_Message("Normal", "LD" & intLogDisk & ": " & strLogicalDisk & ": - Type: " & strDescription)
                 End If
@@ -237,15 +235,15 @@ Partial Module LocalRoutines
         Log_Indent("-")
 
         ' PARTITIONS
-        Dim diskpart
+        Dim colDisks
         Dim item
         item = Nothing
         Log_Message("Normal", "Partitions")
         Log_Indent("+")
         Try
             ' The impersonate moniker makes the query run with the caller's credentials.
-            diskpart = GetObject("winmgmts:{impersonationLevel=impersonate}").InstancesOf("Win32_DiskPartition")
-            For Each item In diskpart
+            colDisks = GetObject("winmgmts:{impersonationLevel=impersonate}").InstancesOf("Win32_DiskPartition")
+            For Each item In colDisks
                 Log_Message("Normal", "DeviceID: " & item.DeviceID & " - " & "Size: " & Format_Size(item.Size) & " - " & "Type: " & item.Type & " - " & "BootPartition: " & item.BootPartition & " - " & "PrimaryPartition: " & item.PrimaryPartition)
             Next
         Catch
@@ -258,8 +256,8 @@ Partial Module LocalRoutines
         Log_Message("Normal", "Drives")
         Log_Indent("+")
         Try
-            diskpart = GetObject("winmgmts:{impersonationLevel=impersonate}").InstancesOf("Win32_DiskDrive ")
-            For Each item In diskpart
+            colDisks = GetObject("winmgmts:{impersonationLevel=impersonate}").InstancesOf("Win32_DiskDrive ")
+            For Each item In colDisks
                 Log_Message("Normal", "DeviceID: " & item.DeviceID & " - " & "Description: " & item.Description & " - " & "Caption: " & item.Caption & " - " & "Manufacturer: " & item.Manufacturer & " - " & "Model: " & item.Model & " - " & "SerialNumber: " & Trim(item.SerialNumber) & " - " & "Size: " & Format_Size(item.Size))
             Next
         Catch

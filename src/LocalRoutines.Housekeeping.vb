@@ -7,8 +7,8 @@ Partial Module LocalRoutines
     ''' </summary>
     Public Sub Review_IE_Addons_Aux(Aux_SubKey)
 
-        Dim ValueInReg
-        Dim IEAddon_Enabled_Aux_SubKey As Object, Index As Object
+        Dim IEAddon_Name
+        Dim IEAddon_Flags As Object, Index As Object
 
         Log_Message("Normal", "Analyzing " & Aux_SubKey)
         Log_Indent("+")
@@ -25,41 +25,41 @@ Partial Module LocalRoutines
         For Each IEAddon_Subkey In Enumerate_Registry("Subkeys", Aux_SubKey)
             ' Gets the CLSID of the IE Addon
             Log_Message("Debug", IEAddon_Subkey)
-            ValueInReg = Registry_Read_Silent("HKEY_CLASSES_ROOT\CLSID\" & IEAddon_Subkey & "\")
+            IEAddon_Name = Registry_Read_Silent("HKEY_CLASSES_ROOT\CLSID\" & IEAddon_Subkey & "\")
 
-            If ValueInReg = "NotFound" Then
+            If IEAddon_Name = "NotFound" Then
                 ' The 32-bit registry view is only tried on a 64-bit OS.
                 If InStr(OS_Architecture, "64") Then
-                    ValueInReg = Registry_Read_Silent("HKEY_CLASSES_ROOT\Wow6432Node\CLSID\" & IEAddon_Subkey & "\")
+                    IEAddon_Name = Registry_Read_Silent("HKEY_CLASSES_ROOT\Wow6432Node\CLSID\" & IEAddon_Subkey & "\")
                 End If
             End If
             ' An add-on whose CLSID yields no name is neither recorded nor disabled.
-            If Not Is_Empty(ValueInReg) Then
+            If Not Is_Empty(IEAddon_Name) Then
                 ' The prefix is stripped and added again, so the path is always rooted in HKCU
                 ' whether or not Aux_SubKey carries it. "HKEY_CURRENT_USER\A" and "{id}" give
                 ' "HKEY_CURRENT_USER\A\{id}\Flags".
-                Dim WhereToReadRegistry = "HKEY_CURRENT_USER\" & Replace(Aux_SubKey & "\" & IEAddon_Subkey, "HKEY_CURRENT_USER\", "") & "\Flags"
+                Dim IEAddon_Flags_Path = "HKEY_CURRENT_USER\" & Replace(Aux_SubKey & "\" & IEAddon_Subkey, "HKEY_CURRENT_USER\", "") & "\Flags"
 
-                IEAddon_Enabled_Aux_SubKey = Registry_Read_Silent(WhereToReadRegistry)
+                IEAddon_Flags = Registry_Read_Silent(IEAddon_Flags_Path)
 
                 ' Only a Flags value of "1" counts as disabled; a missing or other value counts as
                 ' enabled.
-                Dim NoGoon = IEAddon_Enabled_Aux_SubKey <> "1"
+                Dim IEAddon_Enabled = IEAddon_Flags <> "1"
 
-                Dim Is_On_List_Bool = Is_On_List(License_PackagesToTrack, ValueInReg, "<>")
-                Log_Message("Normal", ValueInReg & " - Enabled: " & NoGoon & " - " & IEAddon_Enabled_Aux_SubKey)
+                Dim IEAddon_Tracked = Is_On_List(License_PackagesToTrack, IEAddon_Name, "<>")
+                Log_Message("Normal", IEAddon_Name & " - Enabled: " & IEAddon_Enabled & " - " & IEAddon_Flags)
 
                 ' Check if this IE Add-On is on the package of such add-ons that should be tracked 
                 ' Also checks if the IE Addon is enabled
-                If NoGoon Then
+                If IEAddon_Enabled Then
                     ReDim Preserve Installed_IE_Addons(Index + 1)
-                    Installed_IE_Addons(Index) = "SoftInv:" & vbTab & "IEAddOn: " & ValueInReg & vbTab & "IEAddon" & vbTab & Aux_SubKey & "\" & IEAddon_Subkey & vbTab & "N/A" & vbTab & "False" & vbTab & Is_On_List_Bool
+                    Installed_IE_Addons(Index) = "SoftInv:" & vbTab & "IEAddOn: " & IEAddon_Name & vbTab & "IEAddon" & vbTab & Aux_SubKey & "\" & IEAddon_Subkey & vbTab & "N/A" & vbTab & "False" & vbTab & IEAddon_Tracked
                     Index += 1
 
                     ' Add-ons are recorded without a licence; only disabling needs one.
                     If Is_Licensed Then
-                        If Is_On_List(License_IEAddOnsToDisable, ValueInReg, "<>") Then
-                            Log_Message("Normal", "Disabling " & ValueInReg & " - " & Aux_SubKey & "\" & IEAddon_Subkey)
+                        If Is_On_List(License_IEAddOnsToDisable, IEAddon_Name, "<>") Then
+                            Log_Message("Normal", "Disabling " & IEAddon_Name & " - " & Aux_SubKey & "\" & IEAddon_Subkey)
                             Log_Indent("+")
                             ' Writes to the same HKCU key that was read for Flags.
                             Registry_Write("HKEY_CURRENT_USER", Replace(Aux_SubKey & "\" & IEAddon_Subkey, "HKEY_CURRENT_USER\", ""), "Flags", 1, "DWord")

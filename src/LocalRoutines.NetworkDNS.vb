@@ -16,16 +16,16 @@ Partial Module LocalRoutines
 
     'Prepare query
     Dim WMI_Service = GetObject("winmgmts:{impersonationLevel=impersonate}!\\" & GlobalVariables.Computer_Name & "\root\cimv2")
-    Dim Objects = WMI_Service.ExecQuery("Select * From Win32_NetworkAdapterConfiguration")
+    Dim Aux_Adapters = WMI_Service.ExecQuery("Select * From Win32_NetworkAdapterConfiguration")
 
     'Display configuration
     GlobalRoutines.Log_Message("Normal", "Adapters")
     GlobalRoutines.Log_Indent("+")
-    For Each [Object] In Objects
+    For Each Aux_Adapter In Aux_Adapters
       ' WAN Miniport virtual adapters are skipped, whatever their case.
-      If InStr(UCase([Object].Description), UCase("WAN Miniport")) = 0 Then
+      If InStr(UCase(Aux_Adapter.Description), UCase("WAN Miniport")) = 0 Then
 
-        GlobalRoutines.Log_Message("Normal", "Adapter: " & [Object].Description)
+        GlobalRoutines.Log_Message("Normal", "Adapter: " & Aux_Adapter.Description)
         GlobalRoutines.Log_Indent("+")
 
         'Review info
@@ -44,15 +44,15 @@ Partial Module LocalRoutines
         Try
 
           'Basic info
-          Aux_Enabled = [Object].IPEnabled
-          Aux_IP = GlobalRoutines.Clean_List(Join([Object].IPAddress, ";"), ";")
-          Aux_Subnet = GlobalRoutines.Clean_List(Join([Object].IPSubnet, ";"), ";")
-          Aux_Gateways = GlobalRoutines.Clean_List(Join([Object].DefaultIPGateway, ";"), ";")
-          Aux_DHCP = [Object].DHCPEnabled & " - " & [Object].DHCPServer
+          Aux_Enabled = Aux_Adapter.IPEnabled
+          Aux_IP = GlobalRoutines.Clean_List(Join(Aux_Adapter.IPAddress, ";"), ";")
+          Aux_Subnet = GlobalRoutines.Clean_List(Join(Aux_Adapter.IPSubnet, ";"), ";")
+          Aux_Gateways = GlobalRoutines.Clean_List(Join(Aux_Adapter.DefaultIPGateway, ";"), ";")
+          Aux_DHCP = Aux_Adapter.DHCPEnabled & " - " & Aux_Adapter.DHCPServer
 
           'DNS info
-          Aux_DNS = GlobalRoutines.Clean_List(Join([Object].DNSServerSearchOrder, ";"), ";")
-          Aux_WINS = GlobalRoutines.Clean_List([Object].WINSPrimaryServer & ";" & [Object].WINSSecondaryServer, ";")
+          Aux_DNS = GlobalRoutines.Clean_List(Join(Aux_Adapter.DNSServerSearchOrder, ";"), ";")
+          Aux_WINS = GlobalRoutines.Clean_List(Aux_Adapter.WINSPrimaryServer & ";" & Aux_Adapter.WINSSecondaryServer, ";")
 
           'OpenDNS info
           Aux_OpenDNS_General = InStr(UCase(Aux_DNS), UCase(GlobalVariables.OpenDNS_General)) <> 0
@@ -190,31 +190,31 @@ Partial Module LocalRoutines
     'Prepare query
     Dim WMI_Service = GetObject("winmgmts:{impersonationLevel=impersonate}!\\" & GlobalVariables.Computer_Name & "\root\cimv2")
     ' Only IP-enabled adapters are changed, while the review step lists all of them.
-    Dim Objects = WMI_Service.ExecQuery("Select * From Win32_NetworkAdapterConfiguration Where IPEnabled = True")
+    Dim Aux_Adapters = WMI_Service.ExecQuery("Select * From Win32_NetworkAdapterConfiguration Where IPEnabled = True")
 
     'Adjust DNS
-    For Each [Object] In Objects
+    For Each Aux_Adapter In Aux_Adapters
 
       'Collect data
-      GlobalRoutines.Log_Message("Normal", "Adapter: " & [Object].Description)
+      GlobalRoutines.Log_Message("Normal", "Adapter: " & Aux_Adapter.Description)
       GlobalRoutines.Log_Indent("+")
       Dim Aux_DNS = ""
 
       Try
 
         'Current configuration
-        If IsArray([Object].DNSServerSearchOrder) Then Aux_DNS = Join([Object].DNSServerSearchOrder, ";")
+        If IsArray(Aux_Adapter.DNSServerSearchOrder) Then Aux_DNS = Join(Aux_Adapter.DNSServerSearchOrder, ";")
 
         'Process
         If Not GlobalRoutines.Is_On_List(Aux_DNS, New_DNS_Servers, "Match") Then
           GlobalRoutines.Add_History_Log("Normal", "Adjusting DNS : " & Aux_DNS & " - " & New_DNS_Servers)
           ' With no argument this resets the adapter to DNS obtained through DHCP. It always runs
           ' before any new list is applied, so for the DHCP case the adapter stays on DHCP.
-          [Object].SetDNSServerSearchOrder()
+          Aux_Adapter.SetDNSServerSearchOrder()
           ' ";" only comes from the two-slot empty array built for DHCP. A single-server list
           ' never joins to ";".
           If New_DNS_Servers <> ";" Then
-            [Object].SetDNSServerSearchOrder(Aux_DNS_List)
+            Aux_Adapter.SetDNSServerSearchOrder(Aux_DNS_List)
           Else
             GlobalRoutines.Log_Message("Normal", "New DNS empty. Skipping process: " & New_DNS_Servers)
           End If

@@ -143,30 +143,30 @@ Partial Module LocalRoutines
         Log_Indent("+")
 
         Dim Aux_Package_Name
-        Dim Aux_Exp
+        Dim Aux_Other_Names
 
-        Dim Iup = -1
-        Dim i
+        Dim Aux_Package_Index = -1
+        Dim Aux_Line
 
-        For Each i In Split_List(Package_Definitions_Contents, vbCrLf)
+        For Each Aux_Line In Split_List(Package_Definitions_Contents, vbCrLf)
             ' Marker lines are skipped.
-            If (InStr(UCase(i), UCase("That's All Folks")) = 0) And (InStr(UCase(i), UCase("ByteCounts")) = 0) Then
+            If (InStr(UCase(Aux_Line), UCase("That's All Folks")) = 0) And (InStr(UCase(Aux_Line), UCase("ByteCounts")) = 0) Then
 
-                If InStr(i, "[") <> 0 And InStr(i, "]") <> 0 Then
-                    Aux_Package_Name = i
+                If InStr(Aux_Line, "[") <> 0 And InStr(Aux_Line, "]") <> 0 Then
+                    Aux_Package_Name = Aux_Line
                     Aux_Package_Name = Replace(Aux_Package_Name, "[", "")
                     Aux_Package_Name = Replace(Aux_Package_Name, "]", "")
                     Aux_Package_Name = Trim(Aux_Package_Name)
 
                     If Not Is_Empty(Aux_Package_Name) Then
-                        ' Iup starts at -1, so the first package goes to index 0.
-                        Iup += 1
+                        ' Aux_Package_Index starts at -1, so the first package goes to index 0.
+                        Aux_Package_Index += 1
 
                         ReDim Preserve Supported_Package_Names(UBound(Supported_Package_Names) + 1)
                         ReDim Preserve Supported_Package_Other_Names(UBound(Supported_Package_Other_Names) + 1)
 
-                        Supported_Package_Names(Iup) = Aux_Package_Name
-                        Supported_Package_Other_Names(Iup) = ""
+                        Supported_Package_Names(Aux_Package_Index) = Aux_Package_Name
+                        Supported_Package_Other_Names(Aux_Package_Index) = ""
 
                         Call Manage_List("New_Install_Detection_Exceptions", New_Install_Detection_Exceptions, "Add", Aux_Package_Name)
 
@@ -175,19 +175,19 @@ Partial Module LocalRoutines
 
                 Else
 
-                    ' Applies to the most recent section header, through Iup.
-                    If InStr(i, "Other_Registration_Names") Then
-                        Aux_Exp = i
-                        Aux_Exp = Replace(Aux_Exp, "Other_Registration_Names", "")
-                        Aux_Exp = Replace(Aux_Exp, "=", "")
+                    ' Applies to the most recent section header, through Aux_Package_Index.
+                    If InStr(Aux_Line, "Other_Registration_Names") Then
+                        Aux_Other_Names = Aux_Line
+                        Aux_Other_Names = Replace(Aux_Other_Names, "Other_Registration_Names", "")
+                        Aux_Other_Names = Replace(Aux_Other_Names, "=", "")
 
                         ' Semicolon-separated names.
-                        Aux_Exp = Clean_List(Aux_Exp, ";")
+                        Aux_Other_Names = Clean_List(Aux_Other_Names, ";")
 
-                        If Not Is_Empty(Aux_Exp) Then
-                            Supported_Package_Other_Names(Iup) = Aux_Exp
+                        If Not Is_Empty(Aux_Other_Names) Then
+                            Supported_Package_Other_Names(Aux_Package_Index) = Aux_Other_Names
 
-                            Call Manage_List("New_Install_Detection_Exceptions", New_Install_Detection_Exceptions, "Add", Aux_Exp)
+                            Call Manage_List("New_Install_Detection_Exceptions", New_Install_Detection_Exceptions, "Add", Aux_Other_Names)
 
                         End If
 

@@ -12,9 +12,9 @@ Partial Module LocalRoutines
 
         Dim Exit_Command As Object = False
         Dim Found_Update As Object = False
-        Dim Results_Code As Object
+        Dim Confirmation_Timeout As Object
         Dim Results_Command As Object
-        Dim Results_Text As Object
+        Dim Declined_Text As Object
         Dim Install_Result As Object = False
 
         GlobalVariables.Total_Packages_Tested = GlobalVariables.Total_Packages_Tested + 1
@@ -242,19 +242,19 @@ Partial Module LocalRoutines
                     Results_Command = Results_Command & vbCrLf & vbCrLf
                     Results_Command = Results_Command & Get_Text("Do you want to proceed now?")
 
-                    Results_Code = 240
-                    If Math.Round(Computer_Up_Time() / 60, 1) < 10 Then Results_Code = 30
+                    Confirmation_Timeout = 240
+                    If Math.Round(Computer_Up_Time() / 60, 1) < 10 Then Confirmation_Timeout = 30
 
-                    Results_Text = "An important upgrade/install has been declined: " & Aux_Product_Name & " from version " & Registered_Version_Actual & " to version " & PackageDefinition_New_Version
-                    If Found_Text_On_File(GlobalVariables.History_Log, Results_Text) < 10 Then
-                        Found_Update = Custom_Message(Results_Command, "Question", Results_Code, True)
+                    Declined_Text = "An important upgrade/install has been declined: " & Aux_Product_Name & " from version " & Registered_Version_Actual & " to version " & PackageDefinition_New_Version
+                    If Found_Text_On_File(GlobalVariables.History_Log, Declined_Text) < 10 Then
+                        Found_Update = Custom_Message(Results_Command, "Question", Confirmation_Timeout, True)
                         GlobalVariables.Update_Confirmation_Choice = UCase(Found_Update.ToString)
                     Else
                         Found_Update = True
                         Log_Message("Normal", "User has declined upgrade too many times. Forcing it now")
                     End If
                     If Not Found_Update Then
-                        Log_Error_Message(Results_Text, 0, 0)
+                        Log_Error_Message(Declined_Text, 0, 0)
                     End If
                 Else
                     Log_Message("Debug", "A previous update has been already declined")

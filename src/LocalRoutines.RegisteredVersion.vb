@@ -62,14 +62,14 @@ Partial Module LocalRoutines
 
         Dim aux_value_method = "NotFound"
         Dim aux_value_file = "NotFound"
-        Dim aux_result_aux
+        Dim aux_definition_value
         For Each aux_name In Split_List(Aux_Probable_Names, ";")
 
-            aux_result_aux = Get_Package_Definition_Value(aux_name, "Version_Method", "")
-            If Not Is_Empty(aux_result_aux) Then aux_value_method = aux_result_aux
+            aux_definition_value = Get_Package_Definition_Value(aux_name, "Version_Method", "")
+            If Not Is_Empty(aux_definition_value) Then aux_value_method = aux_definition_value
 
-            aux_result_aux = Get_Package_Definition_Value(aux_name, "Version_File", "")
-            If Not Is_Empty(aux_result_aux) Then aux_value_file = aux_result_aux
+            aux_definition_value = Get_Package_Definition_Value(aux_name, "Version_File", "")
+            If Not Is_Empty(aux_definition_value) Then aux_value_file = aux_definition_value
 
         Next
         If aux_value_method = "" Then aux_value_method = "NotFound"
@@ -190,22 +190,22 @@ Partial Module LocalRoutines
             Log_Message("Normal", "Pattern location: " & Aux_Pattern_Location)
             Log_Message("Normal", "Auto Update: " & Aux_Executable)
             Log_Message("Normal", "Current Pattern:" & Aux_Pattern_Date & " - " & DateDiff("d", Aux_Pattern_Date, Now))
-            Dim aux_result_Result
+            Dim aux_definitions_status
             ' The warning threshold is ten days beyond the update threshold. With Aux_Days_Update
             ' = 3, definitions 4 days old are updated but still logged "OK". At 14 days they are
             ' also logged as outdated.
             If DateDiff("d", Aux_Pattern_Date, Now) > (Aux_Days_Update + 10) Then
 
-                aux_result_Result = "Outdated"
+                aux_definitions_status = "Outdated"
                 Log_Error_Message(Aux_Product_Name & " " & Get_Text("is outdated. The current definitions are from") & " " & Aux_Pattern_Date, 1, 25)
             Else
 
-                aux_result_Result = "OK"
+                aux_definitions_status = "OK"
                 Log_Message("Normal", Aux_Product_Name & " " & "definitions are current (" & Aux_Pattern_Date & ")")
 
             End If
 
-            Log_Message("Normal", "Result: " & aux_result_Result)
+            Log_Message("Normal", "Result: " & aux_definitions_status)
 
             ' The notification is shown even when no executable is set. In that case nothing is
             ' launched.

@@ -22,7 +22,7 @@ Partial Module LocalRoutines
 
         Dim Svc As Object
         Dim Var_Services As Object
-        Dim Aux_Counter As Object
+        Dim Aux_Error_Threshold As Object
         Dim Aux_Query As Object = "Select * from win32_service Where (StartMode='Auto') And (State<>'Running')"
         Dim Aux_State As Object
 
@@ -30,9 +30,9 @@ Partial Module LocalRoutines
 
         Select Case UCase(Aux_Application_Name)
             Case UCase("All")
-                Aux_Counter = 3
+                Aux_Error_Threshold = 3
             Case Else
-                Aux_Counter = 0
+                Aux_Error_Threshold = 0
                 Aux_Query = Aux_Query & " And ((Caption Like '%" & Replace(Replace(Aux_Application_Name, "\", "\\"), "'", "\'") & "%') Or (Name Like '%" & Replace(Replace(Aux_Application_Name, "\", "\\"), "'", "\'") & "%'))"
         End Select
 
@@ -51,7 +51,7 @@ Partial Module LocalRoutines
                     End If
 
                     If Aux_State <> "Running" Then
-                        Log_Error_Message(Get_Text("Auto-startup service is not running and can not be restarted") & ": " & Svc.Name & " - " & Svc.Caption & " - " & Svc.PathName, Aux_Counter, 20)
+                        Log_Error_Message(Get_Text("Auto-startup service is not running and can not be restarted") & ": " & Svc.Name & " - " & Svc.Caption & " - " & Svc.PathName, Aux_Error_Threshold, 20)
                         Verify_Auto_StartUp_Services = False
                     End If
                     Log_Indent("-")

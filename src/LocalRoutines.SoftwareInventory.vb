@@ -75,7 +75,7 @@ Partial Module LocalRoutines
         ' previous pass or by the initial ReDim, so no slot is skipped and the array always ends
         ' with one empty entry.
         If Is_Empty(Installed_Packages) Then j = 0 Else j = UBound(Installed_Packages)
-        For Each sSection In Enumerate_Registry("Subkeys", Aux_Uninstall_Key)
+        For Each sSubKey In Enumerate_Registry("Subkeys", Aux_Uninstall_Key)
             ' Per-subkey values are reset so that nothing carries over from the previous entry.
             DisplayName_Found = ""
             Package_Line = ""
@@ -87,7 +87,7 @@ Partial Module LocalRoutines
             Package_Tracking = ""
             '>>>>>>>>>>>>>>>>>>>>>>>>>>>>>>>>>>>>>>>>>>>>>>>>>>>>>>>>>>>>>>>>>>>>
             '##### To get the version use this format under HKEY_LOCAL_MACHINE #####
-            DisplayName_Found = Get_Key_Display_Name(Aux_Uninstall_Key, sSection)
+            DisplayName_Found = Get_Key_Display_Name(Aux_Uninstall_Key, sSubKey)
             Log_Message("Debug", DisplayName_Found)
             Log_Indent("+")
 
@@ -111,7 +111,7 @@ Partial Module LocalRoutines
                     Selected_Package_Name = Supported_Package_Names(i) & ";" & Supported_Package_Other_Names(i)
                     If Is_On_List(Selected_Package_Name, DisplayName_Found, "<>") Then
                         Registration_Exceptions = Get_Package_Definition_Value(Supported_Package_Names(i), "Registration_Exceptions", "")
-                        If Is_Exception(DisplayName_Found, sSection, Registration_Exceptions, "Match") = False Then
+                        If Is_Exception(DisplayName_Found, sSubKey, Registration_Exceptions, "Match") = False Then
                             Package_Line = Supported_Package_Names(i)
                             Version_Found = True
                         End If
@@ -132,7 +132,7 @@ Partial Module LocalRoutines
                     Selected_Version = System_Version
                 Else
                     Other_Names = Get_Package_Definition_Value(Package_Line, "Other_Registration_Names", "")
-                    Selected_Version = Get_Registered_Version(Package_Line, Other_Names, Aux_Uninstall_Key & "\" & sSection, Version_Found)
+                    Selected_Version = Get_Registered_Version(Package_Line, Other_Names, Aux_Uninstall_Key & "\" & sSubKey, Version_Found)
                     Selected_Version = Clean_Version(Selected_Version)
                 End If
                 'Add attention to list
@@ -204,7 +204,7 @@ Partial Module LocalRoutines
                 ' path, display name, Version_Found and tracking flag.
                 Package_Inventory_Line = "SoftInv:" & vbTab & Package_Line & vbTab &
                     Selected_Version & vbTab &
-                    Aux_Uninstall_Key & "\" & sSection & vbTab &
+                    Aux_Uninstall_Key & "\" & sSubKey & vbTab &
                     DisplayName_Found & vbTab &
                     Version_Found & vbTab &
                     Package_Tracking

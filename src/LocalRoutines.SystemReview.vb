@@ -88,8 +88,8 @@ Partial Module LocalRoutines
         ' Valid for WinXP, Win7+
 
         Dim objUser_Account, objUser_Accounts
-        Dim User_SIDedID
-        Dim Warning_Message
+        Dim User_RID_First_Digit
+        Dim Account_Status
 
 
         Log_Separator()
@@ -110,32 +110,32 @@ Partial Module LocalRoutines
                 objUser_Accounts = GetObject("WINMGMTS:{ImpersonationLevel=Impersonate}!\\" & Computer_Name & "\root\cimv2").ExecQuery("Select * From Win32_UserAccount Where Domain = '" & Computer_Name & "' and LocalAccount = 'True'")
                 For Each objUser_Account In objUser_Accounts
                     Log_Message("Debug", objUser_Account.SID & " - " & objUser_Account.Disabled & " - " & objUser_Account.Status)
-                    Warning_Message = ""
+                    Account_Status = ""
                     ' Keeps only the first character after the last hyphen of the SID. For
                     ' example, "...-500" gives "5" and "...-1001" gives "1".
-                    User_SIDedID = Mid(objUser_Account.SID, InStrRev(objUser_Account.SID, "-") + 1, 1)
+                    User_RID_First_Digit = Mid(objUser_Account.SID, InStrRev(objUser_Account.SID, "-") + 1, 1)
                     ' Below version 6.0 the account is listed without its disabled or password
                     ' state.
                     If Is_Lower_Version(OS_Version_Number, "6.0") Then
-                        Warning_Message = "Control not supported in XP"
+                        Account_Status = "Control not supported in XP"
                     Else
                         If objUser_Account.Disabled Then
-                            Warning_Message = "Disabled"
+                            Account_Status = "Disabled"
                         Else
-                            Warning_Message = "Enabled"
+                            Account_Status = "Enabled"
                             If Not objUser_Account.PasswordRequired Then
-                                Warning_Message = Warning_Message & " - No Password"
+                                Account_Status = Account_Status & " - No Password"
                                 ' Compares the one-character string with the number 5, so any
                                 ' account whose final SID part starts with 5 matches.
-                                If User_SIDedID = 5 Then
+                                If User_RID_First_Digit = 5 Then
                                     Log_Message("Normal", "You should assign a password to the default account '" & objUser_Account.Name & "'")
                                 End If
                             Else
-                               Warning_Message = Warning_Message & " - Secured"
+                               Account_Status = Account_Status & " - Secured"
                             End If
                         End If
                     End If
-                    Log_Message("Normal", objUser_Account.Name & ": " & Warning_Message)
+                    Log_Message("Normal", objUser_Account.Name & ": " & Account_Status)
                 Next objUser_Account
             Catch
                 Log_Error_Message("Problem analyzing security: " & Error_Message(), 0, 0)
@@ -173,7 +173,7 @@ Partial Module LocalRoutines
     Sub Review_UpTime()
         '************************************************************************************************************
 
-        Dim Limit_Up_Time, Tolerance_Up_Time, Up_Time, Up_Time_Message
+        Dim Limit_Up_Time, Up_Time_Warning, Up_Time, Up_Time_Message
 
         Log_Separator()
         Detail_Feedback(Get_Text("Reviewing Uptime"))
@@ -182,7 +182,7 @@ Partial Module LocalRoutines
         Up_Time = Computer_Up_Time()
         ' 86400 seconds per day, rounded to the nearest day; 1036800 seconds shows as "12 Days".
         Up_Time_Message = Math.Round(Up_Time / 86400, 0) & " Days"
-        Tolerance_Up_Time = Get_Text("Your computer needs to be restarted. You should turn it off and back on as soon as possible")
+        Up_Time_Warning = Get_Text("Your computer needs to be restarted. You should turn it off and back on as soon as possible")
         Log_Message("Normal", "Uptime: " & Up_Time_Message)
         ' Measured in seconds: 864000 is 10 days, and 20 days when the license group is not
         ' "Home".
@@ -198,14 +198,14 @@ Partial Module LocalRoutines
                 Else
                     ' Outside "Home", a restart is requested only once the warning text is already
                     ' in History_Log at least 4 times; otherwise the warning is logged again.
-                    If Found_Text_On_File(History_Log, Tolerance_Up_Time) > 3 Then
+                    If Found_Text_On_File(History_Log, Up_Time_Warning) > 3 Then
                         Request_Computer_Shutdown("Last reboot: " & Computer_Last_Boot(), "Restart")
                     Else
-                        Log_Error_Message(Tolerance_Up_Time & ". UpTime: " & Up_Time & " - " & Up_Time_Message & " - " & Limit_Up_Time, 0, 15)
+                        Log_Error_Message(Up_Time_Warning & ". UpTime: " & Up_Time & " - " & Up_Time_Message & " - " & Limit_Up_Time, 0, 15)
                     End If
                 End If
             Else
-                Log_Error_Message(Tolerance_Up_Time & ". UpTime: " & Up_Time & " - " & Up_Time_Message & " - " & Limit_Up_Time, 0, 15)
+                Log_Error_Message(Up_Time_Warning & ". UpTime: " & Up_Time & " - " & Up_Time_Message & " - " & Limit_Up_Time, 0, 15)
             End If
         Else
             Log_Message("Normal", "UpTime: " & Up_Time & " - " & Up_Time_Message & " - " & Limit_Up_Time)

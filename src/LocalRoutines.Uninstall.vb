@@ -11,7 +11,7 @@ Partial Module LocalRoutines
 	''' </summary>
 	Public Sub UnInstall_Process(Aux_Confirm_Uninstall As Boolean)
 
-		Dim Item As Object = Nothing
+		Dim Aux_Confirmed As Object = Nothing
 
 		Log_Message("Normal", "UnInstalling " & System_Name)
 		Log_Indent("+")
@@ -25,21 +25,21 @@ Partial Module LocalRoutines
 
 		If Local_Admin_Rights Then
 
-			Item = True
+			Aux_Confirmed = True
 
 			If Aux_Confirm_Uninstall = True Then
 
-				Item = Custom_Message(Get_Text("Are you sure yo want to uninstall") & " " & System_Name & "?", "Question", 0, False)
+				Aux_Confirmed = Custom_Message(Get_Text("Are you sure yo want to uninstall") & " " & System_Name & "?", "Question", 0, False)
 
 			Else
 
 				Custom_Message(System_Name & " " & Get_Text("will be uninstalled now"), "Info", 30, True)
-				Item = True
+				Aux_Confirmed = True
 
 			End If
 
-			' Item is an Object, so the dialog result is converted to Boolean at run time.
-			If Item Then
+			' Aux_Confirmed is an Object, so the dialog result is converted to Boolean at run time.
+			If Aux_Confirmed Then
 
 				' The restore point is taken before any deletion, so everything below can be
 				' rolled back.

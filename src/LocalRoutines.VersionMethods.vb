@@ -91,14 +91,14 @@ Partial Module LocalRoutines
 
         Get_Version_Display_Icon = "NotFound"
         If Not Is_Empty(Aux_Registered_Key) Then
-            Dim Aux_Version = Registry_Read(Aux_Registered_Key & "\DisplayIcon")
-            If InStr(Aux_Version, ",") Then
+            Dim Aux_Icon_Path = Registry_Read(Aux_Registered_Key & "\DisplayIcon")
+            If InStr(Aux_Icon_Path, ",") Then
                 ' DisplayIcon may hold "path,index". Everything from the first comma onward is
                 ' dropped before reading the file version.
-                Aux_Version = Left(Aux_Version, InStr(Aux_Version, ",") - 1)
-                Aux_Version = Trim(Aux_Version)
+                Aux_Icon_Path = Left(Aux_Icon_Path, InStr(Aux_Icon_Path, ",") - 1)
+                Aux_Icon_Path = Trim(Aux_Icon_Path)
             End If
-            Get_Version_Display_Icon = File_Version(Aux_Version)
+            Get_Version_Display_Icon = File_Version(Aux_Icon_Path)
         End If
         Get_Version_Display_Icon = Clean_Version(Get_Version_Display_Icon)
 
