@@ -21,11 +21,11 @@ Module PackageReviewRoutines
 
                 ' Holds the version of the first office edition found. The Professional lookup
                 ' runs only when the Standard one is empty.
-                Dim Aux_PowerPoint_Version = Get_Registered_Version("Microsoft Office Standard", "Microsoft Office Standard", Get_Registered_Key("Microsoft Office Standard", Get_Package_Definition_Value("Microsoft Office Standard", "Other_Registration_Names", ""), Get_Package_Definition_Value("Microsoft Office Standard", "Registration_Exceptions", ""), False), True)
-                If Is_Empty(Aux_PowerPoint_Version) Then Aux_PowerPoint_Version = Get_Registered_Version("Microsoft Office Professional", "Microsoft Office Professional", Get_Registered_Key("Microsoft Office Professional", Get_Package_Definition_Value("Microsoft Office Professional", "Other_Registration_Names", ""), Get_Package_Definition_Value("Microsoft Office Professional", "Registration_Exceptions", ""), False), True)
+                Dim Aux_Office_Version = Get_Registered_Version("Microsoft Office Standard", "Microsoft Office Standard", Get_Registered_Key("Microsoft Office Standard", Get_Package_Definition_Value("Microsoft Office Standard", "Other_Registration_Names", ""), Get_Package_Definition_Value("Microsoft Office Standard", "Registration_Exceptions", ""), False), True)
+                If Is_Empty(Aux_Office_Version) Then Aux_Office_Version = Get_Registered_Version("Microsoft Office Professional", "Microsoft Office Professional", Get_Registered_Key("Microsoft Office Professional", Get_Package_Definition_Value("Microsoft Office Professional", "Other_Registration_Names", ""), Get_Package_Definition_Value("Microsoft Office Professional", "Registration_Exceptions", ""), False), True)
                 ' Only the empty case writes back. When an edition is found, the caller's current
                 ' version stays unchanged.
-                If Is_Empty(Aux_PowerPoint_Version) Then Aux_Current_Version = "NotFound"
+                If Is_Empty(Aux_Office_Version) Then Aux_Current_Version = "NotFound"
 
                 Log_Indent("-")
 
@@ -37,9 +37,9 @@ Module PackageReviewRoutines
     ''' Dispatches on the upper-cased product name. Most antivirus branches do nothing when
     ''' Aux_Just_Installed is True.
     ''' </summary>
-    Public Sub Post_Verification_Tasks(ByRef Aux_Product_Name, ByRef Aux_Install_File, ByRef Aux_Install_Command, ByRef Aux_Minimum_Version, ByRef Aux_Current_Version, ByRef Aux_Uninstall_Before_Update, ByRef Aux_Registered_Key, Aux_Just_Installed)
+    Public Sub Post_Verification_Tasks(ByRef Aux_Product_Name, ByRef Aux_Minimum_Version, ByRef Aux_Install_File, ByRef Aux_Install_Command, ByRef Aux_Current_Version, ByRef Aux_Uninstall_Before_Update, ByRef Aux_Registered_Key, Aux_Just_Installed)
 
-        Dim Aux_Definitions_Folder, Aux_Current_Definitions_Date, Aux_Output_File, Aux_Increment, Aux_Command_Line
+        Dim Aux_Definitions_Folder, Aux_Current_Definitions_Date, Aux_Output_File, Aux_Increment, Aux_Executable
         Dim Aux_Path As String
         ' Trim drops the trailing space when the version is empty. "Product" with "1.2" gives
         ' "Product 1.2", and with "" gives "Product".
@@ -409,13 +409,13 @@ Module PackageReviewRoutines
                     ' Command search order is the platform folder, then
                     ' InstallLocation\Antimalware, then InstallLocation itself. The last candidate
                     ' is not checked.
-                    Aux_Command_Line = Program_Files_Current & "\Windows Defender\MPCmdRun.EXE"
-                    If Not File_Exists(Aux_Command_Line) Then
+                    Aux_Executable = Program_Files_Current & "\Windows Defender\MPCmdRun.EXE"
+                    If Not File_Exists(Aux_Executable) Then
                         Aux_Path = Aux_Registered_Key & "\InstallLocation"
-                        Aux_Command_Line = Registry_Read(Aux_Path) & "\Antimalware\MPCmdRun.EXE"
-                        If Not File_Exists(Aux_Command_Line) Then
+                        Aux_Executable = Registry_Read(Aux_Path) & "\Antimalware\MPCmdRun.EXE"
+                        If Not File_Exists(Aux_Executable) Then
                             Aux_Path = Aux_Registered_Key & "\InstallLocation"
-                            Aux_Command_Line = Registry_Read(Aux_Path) & "\MPCmdRun.EXE"
+                            Aux_Executable = Registry_Read(Aux_Path) & "\MPCmdRun.EXE"
                         End If
                     End If
 
@@ -423,10 +423,10 @@ Module PackageReviewRoutines
                     ' checked, then the second; with neither, an error is reported.
                     If File_Exists(Aux_Definitions_Folder & "\mpavdlta.vdm") Then
                         Aux_Current_Definitions_Date = Aux_FSO.GetFile(Aux_Definitions_Folder & "\mpavdlta.vdm").DateLastModified
-                        Definitions_Update_Process(Aux_PackageID, Aux_Command_Line, "-SignatureUpdate", Aux_Current_Definitions_Date, Aux_Definitions_Folder & "\mpavdlta.vdm", 5)
+                        Definitions_Update_Process(Aux_PackageID, Aux_Executable, "-SignatureUpdate", Aux_Current_Definitions_Date, Aux_Definitions_Folder & "\mpavdlta.vdm", 5)
                     ElseIf File_Exists(Aux_Definitions_Folder & "\mpasdlta.vdm") Then
                         Aux_Current_Definitions_Date = Aux_FSO.GetFile(Aux_Definitions_Folder & "\mpasdlta.vdm").DateLastModified
-                        Definitions_Update_Process(Aux_PackageID, Aux_Command_Line, "-SignatureUpdate", Aux_Current_Definitions_Date, Aux_Definitions_Folder & "\mpasdlta.vdm", 5)
+                        Definitions_Update_Process(Aux_PackageID, Aux_Executable, "-SignatureUpdate", Aux_Current_Definitions_Date, Aux_Definitions_Folder & "\mpasdlta.vdm", 5)
                     Else
                         Log_Error_Message(Aux_Product_Name & ": " & Get_Text("Can not find virus definitions folder") & ": " & Aux_Definitions_Folder, 3, 0)
                         Add_Package_To_Report(Aux_Product_Name, "Can not find virus definitions folder: " & Aux_Definitions_Folder)
@@ -437,12 +437,12 @@ Module PackageReviewRoutines
                     ' still counts.
                     If Found_Text_On_File(History_Log, "Endpoint Protection Full Scan - " & MonthName(Month(Now))) = 0 Then
                         Call Add_History_Log("System", "Scan: Endpoint Protection Full Scan - " & MonthName(Month(Now)))
-                        Call Launch_External_Command(Aux_Command_Line, " -Scan -2", False, False, False)
+                        Call Launch_External_Command(Aux_Executable, " -Scan -2", False, False, False)
                     Else
                         ' Outside the monthly run, scans start only on Tuesdays and Sundays.
                         If Now.DayOfWeek = DayOfWeek.Tuesday Or Now.DayOfWeek = DayOfWeek.Sunday Then
                             Log_Message("Normal", "Running a quick scan")
-                            Call Launch_External_Command(Aux_Command_Line, " -Scan -1", True, False, False)
+                            Call Launch_External_Command(Aux_Executable, " -Scan -1", True, False, False)
                         End If
                     End If
 
@@ -698,45 +698,45 @@ Module PackageReviewRoutines
                         ' own argument, so the argument always matches the executable finally
                         ' chosen. The last candidate is passed even if it does not exist.
                         Aux_Path = "HKEY_LOCAL_MACHINE\" & Registry_Software_32 & "\Symantec\SharedUsage\LiveUpdate"
-                        Aux_Command_Line = Registry_Read(Aux_Path) & "\LUALL.EXE"
+                        Aux_Executable = Registry_Read(Aux_Path) & "\LUALL.EXE"
                         Aux_Increment = "-S"
-                        If Not File_Exists(Aux_Command_Line) Then
+                        If Not File_Exists(Aux_Executable) Then
                             Aux_Path = "HKEY_LOCAL_MACHINE\" & Registry_Software_Current & "\Norton\SecurityStatusSDK\SDKPath64"
-                            Aux_Command_Line = Replace(Registry_Read(Aux_Path), "\SDKCmn.dll", "\uistub.exe")
+                            Aux_Executable = Replace(Registry_Read(Aux_Path), "\SDKCmn.dll", "\uistub.exe")
                             Aux_Increment = "/lu"
                         End If
 
-                        If Not File_Exists(Aux_Command_Line) Then
+                        If Not File_Exists(Aux_Executable) Then
                             Aux_Path = "HKEY_LOCAL_MACHINE\" & Registry_Software_Current & "\Norton\SecurityStatusSDK\SDKPath"
-                            Aux_Command_Line = Replace(Registry_Read(Aux_Path), "\SDKCmn.dll", "\uistub.exe")
+                            Aux_Executable = Replace(Registry_Read(Aux_Path), "\SDKCmn.dll", "\uistub.exe")
                             Aux_Increment = "/lu"
                         End If
 
-                        If Not File_Exists(Aux_Command_Line) Then
+                        If Not File_Exists(Aux_Executable) Then
                             Aux_Path = Aux_Registered_Key & "\InstallLocation"
-                            Aux_Command_Line = Registry_Read(Aux_Path) & "\Engine\"
+                            Aux_Executable = Registry_Read(Aux_Path) & "\Engine\"
                             Aux_Path = Aux_Registered_Key & "\DisplayVersion"
-                            Aux_Command_Line = Aux_Command_Line & Registry_Read(Aux_Path) & "\uistub.exe"
+                            Aux_Executable = Aux_Executable & Registry_Read(Aux_Path) & "\uistub.exe"
                             Aux_Increment = "/lu"
                         End If
 
-                        If Not File_Exists(Aux_Command_Line) Then
+                        If Not File_Exists(Aux_Executable) Then
                             Aux_Path = Aux_Registered_Key & "\InstallLocation"
-                            Aux_Command_Line = Registry_Read(Aux_Path) & "\Engine32\"
+                            Aux_Executable = Registry_Read(Aux_Path) & "\Engine32\"
                             Aux_Path = Aux_Registered_Key & "\DisplayVersion"
-                            Aux_Command_Line = Aux_Command_Line & Registry_Read(Aux_Path) & "\uistub.exe"
+                            Aux_Executable = Aux_Executable & Registry_Read(Aux_Path) & "\uistub.exe"
                             Aux_Increment = "/lu"
                         End If
 
-                        If Not File_Exists(Aux_Command_Line) Then
+                        If Not File_Exists(Aux_Executable) Then
                             Aux_Path = Aux_Registered_Key & "\InstallLocation"
-                            Aux_Command_Line = Registry_Read(Aux_Path) & "\Engine64\"
+                            Aux_Executable = Registry_Read(Aux_Path) & "\Engine64\"
                             Aux_Path = Aux_Registered_Key & "\DisplayVersion"
-                            Aux_Command_Line = Aux_Command_Line & Registry_Read(Aux_Path) & "\uistub.exe"
+                            Aux_Executable = Aux_Executable & Registry_Read(Aux_Path) & "\uistub.exe"
                             Aux_Increment = "/lu"
                         End If
 
-                        Call Definitions_Update_Process(Aux_PackageID, Aux_Command_Line, Aux_Increment, Aux_Current_Definitions_Date, Aux_Definitions_Folder, 5)
+                        Call Definitions_Update_Process(Aux_PackageID, Aux_Executable, Aux_Increment, Aux_Current_Definitions_Date, Aux_Definitions_Folder, 5)
                     Else
                         Log_Error_Message(Aux_Product_Name & ": " & Get_Text("Can not find virus definitions folder") & ": " & Aux_Definitions_Folder, 3, 0)
                         Add_Package_To_Report(Aux_Product_Name, "Can not find virus definitions folder: " & Aux_Definitions_Folder)
@@ -794,8 +794,8 @@ Module PackageReviewRoutines
     ''' </summary>
     Public Sub Standard_Single_Uninstall(Aux_Product_Name, Aux_Key, Aux_Install_File)
 
-        Dim Aux_Uninstall_Command, Aux_Display_Icon, Aux_Display_Name, Aux_Display_Version, Aux_Registered_Key
-        Dim Aux_Process_Name, Aux_Uninstall_Command_Line
+        Dim Aux_Uninstall_Command, Aux_Install_Folder, Aux_Display_Name, Aux_Display_Version, Aux_Registered_Key
+        Dim Aux_Processes_To_Terminate, Aux_Uninstall_Command_Line
         Dim Aux_Path As String
 
         Aux_Display_Name = ""
@@ -859,9 +859,9 @@ Module PackageReviewRoutines
 
                         ' Processes listed in the package definition are ended first, so the
                         ' uninstaller does not meet files in use.
-                        Aux_Process_Name = Get_Package_Definition_Value(Aux_Product_Name, "Processes_To_Terminate", "")
+                        Aux_Processes_To_Terminate = Get_Package_Definition_Value(Aux_Product_Name, "Processes_To_Terminate", "")
 
-                        If Aux_Process_Name <> "" Then Call Terminate_Required_Processes(Aux_Process_Name)
+                        If Aux_Processes_To_Terminate <> "" Then Call Terminate_Required_Processes(Aux_Processes_To_Terminate)
 
                         If InStr(Aux_Uninstall_Command, "DriveImage") Then
                             Aux_Uninstall_Command = Trim(Left(Aux_Uninstall_Command, InStr(Aux_Uninstall_Command, Chr(34) + " " + Chr(34)) + 1)) + " -s"
@@ -928,17 +928,17 @@ Module PackageReviewRoutines
                                 Aux_Uninstall_Command = Replace(Aux_Uninstall_Command, "/repair", "/uninstall /passive /norestart")
                             ElseIf InStr(Aux_Uninstall_Command, ":\") = 0 Then
                                 Aux_Path = Aux_Key & "\InstallLocation"
-                                Aux_Display_Icon = Registry_Read(Aux_Path)
-                                If Is_Empty(Aux_Display_Icon) Then
+                                Aux_Install_Folder = Registry_Read(Aux_Path)
+                                If Is_Empty(Aux_Install_Folder) Then
                                     Aux_Path = Aux_Key & "\DisplayIcon"
-                                    Aux_Display_Icon = Registry_Read(Aux_Path)
-                                    If Not Is_Empty(Aux_Display_Icon) Then Aux_Display_Icon = Replace(Aux_Display_Icon, Last_Part(Aux_Display_Icon, "\"), "")
+                                    Aux_Install_Folder = Registry_Read(Aux_Path)
+                                    If Not Is_Empty(Aux_Install_Folder) Then Aux_Install_Folder = Replace(Aux_Install_Folder, Last_Part(Aux_Install_Folder, "\"), "")
                                 End If
-                                If Not Is_Empty(Aux_Display_Icon) Then
-                                    Aux_Display_Icon = Trim(Aux_Display_Icon)
-                                    If Right(Aux_Display_Icon, 1) <> "\" Then Aux_Display_Icon = Aux_Display_Icon & "\"
+                                If Not Is_Empty(Aux_Install_Folder) Then
+                                    Aux_Install_Folder = Trim(Aux_Install_Folder)
+                                    If Right(Aux_Install_Folder, 1) <> "\" Then Aux_Install_Folder = Aux_Install_Folder & "\"
                                 End If
-                                If Not Is_Empty(Aux_Display_Icon) Then Aux_Uninstall_Command = Aux_Display_Icon & Aux_Uninstall_Command
+                                If Not Is_Empty(Aux_Install_Folder) Then Aux_Uninstall_Command = Aux_Install_Folder & Aux_Uninstall_Command
                             End If
                         End If
 
@@ -1047,10 +1047,10 @@ Module PackageReviewRoutines
                 ' this case is still reported as damaged below.
                 If Not Is_Empty(Aux_Uninstall_Command) Then
                     Aux_Path = Aux_Key & "\InstallLocation"
-                    Aux_Display_Icon = Registry_Read(Aux_Path)
-                    If Not Is_Empty(Aux_Display_Icon) Then
+                    Aux_Install_Folder = Registry_Read(Aux_Path)
+                    If Not Is_Empty(Aux_Install_Folder) Then
 
-                        If Not Folder_Exists(Aux_Display_Icon) Then
+                        If Not Folder_Exists(Aux_Install_Folder) Then
 
                             Call Registry_Delete_Key(Aux_Key)
 

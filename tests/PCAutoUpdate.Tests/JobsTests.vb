@@ -316,7 +316,7 @@ Public Class JobsTests
             Aux_Key.SetValue("UninstallString", """C:\Program Files\Norton\Uninstall.exe"" /S")
         End Using
         Try
-            Post_Verification_Tasks("Norton Antivirus", "", "", "22.1", "22.1", False, "HKEY_LOCAL_MACHINE\" & Package_Key, False)
+            Post_Verification_Tasks("Norton Antivirus", "22.1", "", "", "22.1", False, "HKEY_LOCAL_MACHINE\" & Package_Key, False)
             Assert.Contains("Can not find virus definitions folder", Current_Process_Log_Contents)
         Finally
             Registry.LocalMachine.DeleteSubKeyTree(Package_Key, False)
