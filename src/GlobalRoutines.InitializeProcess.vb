@@ -22,9 +22,9 @@ Partial Module GlobalRoutines
         Log_Message("Normal", "Running version: " & System_Version)
         Log_Message("Normal", "Running Location: " & Application.ExecutablePath)
         ' A copy is made only when the executable's folder differs from Home_Folder, compared
-        ' case-insensitively, and its path does not contain "_Support". InStr returns 0 (vbFalse)
-        ' when there is no match.
-        If UCase(IO.Path.GetDirectoryName(Application.ExecutablePath)) <> UCase(Home_Folder) And InStr(UCase(Application.ExecutablePath), UCase("_Support")) = vbFalse Then
+        ' case-insensitively, and its path does not contain "_Support" (InStr returns 0 when
+        ' there is no match).
+        If UCase(IO.Path.GetDirectoryName(Application.ExecutablePath)) <> UCase(Home_Folder) And InStr(UCase(Application.ExecutablePath), UCase("_Support")) = 0 Then
             Log_Message("Normal", "Process running from a non standard location. Forcing autou-update")
             System_Version = "0.0.0.0"
             Copy_Rename_File(Application.ExecutablePath, Home_Folder & "\" & System_Name & ".EXE")
@@ -100,11 +100,11 @@ Partial Module GlobalRoutines
         For Each HomeFolder_File In Aux_FSO.GetFolder(Home_Folder).Files
             ' These are substring matches on the whole path, not extension checks, so ".LOG"
             ' anywhere in the path also matches.
-            If InStr(UCase(HomeFolder_File.Path), UCase(".LOG")) <> vbFalse Or InStr(UCase(HomeFolder_File.Path), UCase(".LF")) <> vbFalse Or InStr(UCase(HomeFolder_File.Path), UCase(".OLD")) <> vbFalse Then
+            If InStr(UCase(HomeFolder_File.Path), UCase(".LOG")) <> 0 Or InStr(UCase(HomeFolder_File.Path), UCase(".LF")) <> 0 Or InStr(UCase(HomeFolder_File.Path), UCase(".OLD")) <> 0 Then
                 ' Only files whose path holds the computer identifier followed by a dot survive,
                 ' as in Process_Log_Path ("Main_<identifier>.LOG"). Logs from other computers or
                 ' names are deleted.
-                If InStr(UCase(HomeFolder_File.Path), UCase(Computer_Identifier(Computer_Name, Computer_Serial_Number) & ".")) = vbFalse Then
+                If InStr(UCase(HomeFolder_File.Path), UCase(Computer_Identifier(Computer_Name, Computer_Serial_Number) & ".")) = 0 Then
                     Delete_File(HomeFolder_File.Path)
                 End If
             End If

@@ -171,7 +171,7 @@ Partial Module GlobalRoutines
         ' When the lookup fails or throws, the English name is returned as given, so the caller
         ' always gets a non-empty name.
         If Aux_Result = "" Then
-            Log_Message("Debug", "Can not find group naAux_Form. Using default English name")
+            Log_Message("Debug", "Can not find group name. Using default English name")
             Aux_Result = Aux_Local_Group_English_Name
         End If
 
