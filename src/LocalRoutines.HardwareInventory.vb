@@ -30,7 +30,7 @@ Partial Module LocalRoutines
             intCalcSpaceFree = Math.Round(100 * (intOSFreeSpace / intOSSize))
 
             ' If free space is under 3 GB empty cache folder and try again
-            If intOSFreeSpace <= 3221225472 Then
+            If intOSFreeSpace <= 3 * Aux_Gb Then
                 ' Only the cache is emptied. Free space is then read again so that the 1 GiB check
                 ' and the logged figure reflect the space after cleanup.
                 Empty_Folder(Media_Cache_Folder)
@@ -87,7 +87,7 @@ Partial Module LocalRoutines
 
             ' A free value still at 0 has already been set to the total, so an unread figure only
             ' raises an error when the total itself is 50 MiB (52428800 bytes) or less.
-            If intFreeMem <= 52428800 Then
+            If intFreeMem <= 50 * Aux_Mb Then
                 Log_Error_Message(Get_Text("Low on memory") & ". " & Get_Text("Total/Free Memory") & ": " & Format_Size(intTotalMem) & " / " & Format_Size(intFreeMem), 3, 15)
             Else
                 Log_Message("Normal", "Total/Free Memory: " & Format_Size(intTotalMem) & " / " & Format_Size(intFreeMem))
