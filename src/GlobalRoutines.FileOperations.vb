@@ -195,8 +195,7 @@ Partial Module GlobalRoutines
 		Dim Aux_ValueName
 		Dim Aux_Value_Root_Key_Code
 		If UCase(Aux_Value_Root_Key) = "HKEY_LOCAL_MACHINE" Then
-			' Only HKEY_LOCAL_MACHINE maps to its handle; every other root falls through to
-			' HKEY_CURRENT_USER.
+			' Every root other than HKEY_LOCAL_MACHINE falls through to HKEY_CURRENT_USER.
 			Aux_Value_Root_Key_Code = HKEY_LOCAL_MACHINE
 		Else
 			Aux_Value_Root_Key_Code = HKEY_CURRENT_USER

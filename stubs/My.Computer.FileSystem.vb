@@ -1,7 +1,7 @@
-' Stand-in for My.Computer.FileSystem: the members the program calls (GlobalRoutines.FileDeletion.vb and
-' GlobalRoutines.FileOperations.vb). This machine's VB runtime fails CopyFile and DeleteFile with UI options
-' (DirectoryNotFoundException), so those two work on System.IO; the others are handed on to the
-' runtime's Microsoft.VisualBasic.FileIO.FileSystem.
+' Stand-in for My.Computer.FileSystem: the members the program calls (GlobalRoutines.FileDeletion.vb
+' and GlobalRoutines.FileOperations.vb). This machine's VB runtime fails CopyFile and DeleteFile
+' with UI options (DirectoryNotFoundException), so those two work on System.IO; the others are
+' handed on to the runtime's Microsoft.VisualBasic.FileIO.FileSystem.
 
 Namespace My
 

@@ -1,6 +1,7 @@
-' Stand-in for the Windows COM object WScript.Shell (CreateObject in GlobalRoutines.ShortcutsAndForm.vb):
-' CreateShortcut, the only member the program calls. A shortcut's Save writes a small text file
-' at the shortcut's path that records its fields; there are no .LNK files here.
+' Stand-in for the Windows COM object WScript.Shell (CreateObject in
+' GlobalRoutines.ShortcutsAndForm.vb): CreateShortcut, the only member the program calls. A
+' shortcut's Save writes a small text file at the shortcut's path that records its fields; there
+' are no .LNK files here.
 
 <System.Runtime.InteropServices.ProgId("WScript.Shell")>
 Public Class Aux_WScript_Shell
